@@ -1,0 +1,11 @@
+using System.Web;
+using System.Web.UI;
+using System.Web.SessionState;
+using System.Web.Security;
+using System.Web.Profile;
+using ASP;
+using MIVERIX.Web;
+using MIVERIX.Web.Misc;
+using System.Web.UI.WebControls;
+using System.Web.UI.WebControls.WebParts;
+using System.Web.UI.HtmlControls;

@@ -1,0 +1,16 @@
+namespace TimeKeeperApp.My {
+    
+    
+    [global::Microsoft.VisualBasic.CompilerServices.StandardModuleAttribute()]
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+    [global::Microsoft.VisualBasic.HideModuleNameAttribute()]
+    internal sealed class MySettingsProperty {
+        
+        [global::System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")]
+        internal static global::TimeKeeperApp.My.MySettings Settings {
+            get {
+                return global::TimeKeeperApp.My.MySettings.Default;
+            }
+        }
+    }
+}
