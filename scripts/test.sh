@@ -1,0 +1,11 @@
+#!/usr/bin/env bash
+# Builds every part and runs all tests: starts the services the tests need, then `dotnet test` of the solution.
+set -euo pipefail
+cd "$(dirname "$0")/.."
+export MONO_IOMAP=all COMPUTERNAME="${COMPUTERNAME:-$(hostname)}"
+if [ -z "${DISPLAY:-}" ]; then
+  Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 &
+  export DISPLAY=:99
+fi
+dotnet build MIVERIX.slnx
+dotnet test MIVERIX.slnx --no-build
