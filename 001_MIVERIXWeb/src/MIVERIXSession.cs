@@ -147,7 +147,7 @@ namespace MIVERIX.Web
                 UserInfo userInfo;
                 loginStatus = account.login(username, password, out sessionKey, out userInfo);
                 userType = (Account.enUserTypes)userInfo.UserType;
-                if (loginStatus == Account.enLoginStatus.SUCCESSFULLY_LOGIN)
+                if (loginStatus == Account.enLoginStatus.loginSuccessfuly)
                 {
                     setSessionCookie(Response, sessionKey.ToString());
                     return new MIVERIXSession(sessionKey, (int)userType, userInfo);
@@ -188,7 +188,7 @@ namespace MIVERIX.Web
                 UserInfo userInfo;
                 loginStatus = account.login(username, password, out sessionKey, out userInfo);
                 userType = (Account.enUserTypes)userInfo.UserType;
-                if (loginStatus == Account.enLoginStatus.SUCCESSFULLY_LOGIN)
+                if (loginStatus == Account.enLoginStatus.loginSuccessfuly)
                 {
                     return "<Login SID=\"" + sessionKey.ToString() + "\" UserType=\"" + userType.ToString() + "\"/>";
                 }

@@ -64,7 +64,7 @@ namespace MIVERIX.Web
 			}
 			docData.DocumentElement.SetAttribute("Title", name);
 			docData.DocumentElement.SetAttribute("UT", reportParams.UserType.ToString());
-			if (reportParams.UserType < (int)Account.enUserTypes.Client_User) docData.DocumentElement.SetAttribute("IA", "1");
+			if (reportParams.UserType < (int)Account.enUserTypes.LocationManager) docData.DocumentElement.SetAttribute("IA", "1");
 			else docData.DocumentElement.SetAttribute("IA", "0");
 			docData.DocumentElement.SetAttribute("RID", id.ToString());
 			docData.DocumentElement.SetAttribute("RMD", mode);

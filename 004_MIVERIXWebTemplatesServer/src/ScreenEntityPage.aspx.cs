@@ -54,15 +54,11 @@ namespace MIVERIX.Web.TemplatesServer
 				System.Xml.XmlDocument layoutXML = new System.Xml.XmlDocument();
 				switch(MyEntity.TemplateType)
 				{
-					case MIVERIX.SYVELIN.Entities.Common.enTemplateType.EntityList:
+					case MIVERIX.SYVELIN.Entities.Common.enTemplateType.Multi:
 						WC_ScreenEntity1.ScriptBehindURL = MyEntity.ScriptBehindMultiURL;
 						layoutXML = MyEntity.getLegendMulti();
 						break;
-                    case MIVERIX.SYVELIN.Entities.Common.enTemplateType.OpenMaintenance:
-                        WC_ScreenEntity1.ScriptBehindURL = MyEntity.ScriptBehindMultiURL;
-                        layoutXML = MyEntity.getLegendMulti();
-                        break;
-                    case MIVERIX.SYVELIN.Entities.Common.enTemplateType.EntitySingle:
+                    case MIVERIX.SYVELIN.Entities.Common.enTemplateType.Single:
 						WC_ScreenEntity1.ScriptBehindURL = MyEntity.ScriptBehindSingleURL;
 						switch(ws_WM)
 						{
@@ -82,7 +78,7 @@ namespace MIVERIX.Web.TemplatesServer
 								break;
 						}
 						break;
-					case MIVERIX.SYVELIN.Entities.Common.enTemplateType.EntityFind:
+					case MIVERIX.SYVELIN.Entities.Common.enTemplateType.Find:
 						WC_ScreenEntity1.ScriptBehindURL = MyEntity.ScriptBehindFindURL;
 						layoutXML = MyEntity.getLegendMulti();
 						break;

@@ -5,7 +5,7 @@ using System.Web.Security;
 using System.Web.Profile;
 using ASP;
 using MIVERIX.Web;
-using MIVERIX.Web.Misc;
+using static MIVERIX.Web.Misc;
 using System.Web.UI.WebControls;
 using System.Web.UI.WebControls.WebParts;
 using System.Web.UI.HtmlControls;

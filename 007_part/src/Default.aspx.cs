@@ -2,7 +2,7 @@ using System;
 using System.Xml;
 
 using MIVERIX.Web;
-using MIVERIX.Web.Misc;
+using static MIVERIX.Web.Misc;
 using System.Web.UI;
 using System.Web.SessionState;
 using System.Web.Profile;

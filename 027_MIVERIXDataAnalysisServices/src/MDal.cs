@@ -8,6 +8,7 @@ using System.Data;
 using Microsoft.AnalysisServices.AdomdClient;
 using MIVERIX.Data.SqlClient;
 using MIVERIX.Data.OleDb;
+using PropertyCollection = Microsoft.AnalysisServices.AdomdClient.PropertyCollection;
 
 namespace MIVERIX.Data.AnalysisServices {
     /// <summary>

@@ -88,7 +88,7 @@ namespace MIVERIX.Web.TemplatesServer
                     this.ep.LegendSingleUrl = path + "XML\\UserLegend.xml";
                     this.ep.SampleDataSingleUrl = path + "XML\\UserData.xml";
 
-                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Enterprise;
+                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Administartor;
                     break;
 
                 case enEntities.UserSettings:
@@ -102,7 +102,7 @@ namespace MIVERIX.Web.TemplatesServer
                     this.ep.LegendSingleUrl = path + "XML\\UserSettingsLegend.xml";
                     this.ep.SampleDataSingleUrl = path + "XML\\UserSettingsData.xml";
 
-                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Enterprise;
+                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Administartor;
                     break;
 
                 case enEntities.About:
@@ -114,7 +114,7 @@ namespace MIVERIX.Web.TemplatesServer
                     this.ep.LegendSingleUrl = path + "XML\\AboutLegend.xml";
                     this.ep.SampleDataSingleUrl = path + "XML\\AboutData.xml";
 
-                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Enterprise;
+                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Administartor;
                     break;
 
                 case enEntities.Profile:
@@ -127,7 +127,7 @@ namespace MIVERIX.Web.TemplatesServer
                     this.ep.LegendSingleUrl = path + "XML\\ProfileLegend.xml";
                     this.ep.SampleDataSingleUrl = path + "XML\\ProfileData.xml";
 
-                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Enterprise;
+                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Administartor;
                     break;
                 case enEntities.DataSource:
                     path += "Enterprise\\DataSource\\";
@@ -140,7 +140,7 @@ namespace MIVERIX.Web.TemplatesServer
                     this.ep.LegendSingleUrl = path + "XML\\DataSourceLegend.xml";
                     this.ep.SampleDataSingleUrl = path + "XML\\DataSourceData.xml";
 
-                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Enterprise;
+                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Administartor;
                     // Only DataSource gets its own caption; every other type falls back to the
                     // enum name in EntityCaption.
                     this.entityCaption = "DataSourceConnection";
@@ -155,7 +155,7 @@ namespace MIVERIX.Web.TemplatesServer
                     this.ep.LegendSingleUrl = path + "XML\\PublicReportLegend.xml";
                     this.ep.SampleDataSingleUrl = path + "XML\\PublicReportData.xml";
 
-                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Enterprise;
+                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Administartor;
                     break;
                 
                 case enEntities.PublicReportGroup:
@@ -167,7 +167,7 @@ namespace MIVERIX.Web.TemplatesServer
 	                this.ep.LegendSingleUrl = path + "XML\\PublicReportGroupLegend.xml";
 	                this.ep.SampleDataSingleUrl = path + "XML\\PublicReportGroupData.xml";
 
-	                this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Enterprise;
+	                this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Administartor;
 	                break;
 
                 case enEntities.PrivateReport:
@@ -180,7 +180,7 @@ namespace MIVERIX.Web.TemplatesServer
                     this.ep.LegendSingleUrl = path + "XML\\PrivateReportLegend.xml";
                     this.ep.SampleDataSingleUrl = path + "XML\\PrivateReportData.xml";
 
-                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Enterprise;
+                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Administartor;
                     break;
                 
                 case enEntities.PrivateReportGroup:
@@ -192,7 +192,7 @@ namespace MIVERIX.Web.TemplatesServer
                     this.ep.LegendSingleUrl = path + "XML\\PrivateReportGroupLegend.xml";
                     this.ep.SampleDataSingleUrl = path + "XML\\PrivateReportGroupData.xml";
 
-                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Enterprise;
+                    this.ep.EntityLevel = MIVERIX.SYVELIN.Entities.Common.enEntityLevel.Administartor;
                     break;
             }
         }

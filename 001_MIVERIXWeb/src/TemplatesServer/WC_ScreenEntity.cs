@@ -233,14 +233,14 @@ namespace MIVERIX.Web.TemplatesServer
 
             switch (templateType)
             {
-                case MIVERIX.SYVELIN.Entities.Common.enTemplateType.Analysis:
+                case MIVERIX.SYVELIN.Entities.Common.enTemplateType.Multi:
                     sb.Append("<script language=javascript src='../../Templates/Master/Assets/Master.js'></script>");
                     sb.Append("<script language=javascript>function window.onload(){handleDisplay();endInit();}</script>");
                     break;
                 case MIVERIX.SYVELIN.Entities.Common.enTemplateType.Tree:
                     sb.Append("<script language=javascript src='../../Templates/tree/Assets/tree.js'></script>");
                     break;
-                case MIVERIX.SYVELIN.Entities.Common.enTemplateType.Detail:
+                case MIVERIX.SYVELIN.Entities.Common.enTemplateType.Single:
                     sb.Append("<script language=javascript src='../../Templates/Detail/Assets/Detail.js'></script>");
                     sb.Append("<script language=javascript>");
                     sb.Append("function beforeWindowOnload(){return true;}");

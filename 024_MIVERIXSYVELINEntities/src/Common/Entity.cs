@@ -10,6 +10,54 @@ using MIVERIX.SYVELIN.Entities.User;
 
 namespace MIVERIX.SYVELIN.Entities.Common
 {
+    public enum enEntities
+    {
+        None,
+        User,
+        Profile,
+        UserSettings,
+        About,
+        DataSource,
+        PublicReportGroup,
+        PublicReport,
+        PrivateReportGroup,
+        PrivateReport,
+        SystemParamter,
+        /// <summary>
+        /// An explicit value keeps it apart from the sequential entity codes 0 to 10 that are sent
+        /// to procedures as integers.
+        /// </summary>
+        Simulation = 1000
+    }
+
+    public enum enEntityLevel
+    {
+        Administartor,
+        User
+    }
+
+    public enum enValidateType
+    {
+        Code,
+        Name
+    }
+
+    public enum enEntityType
+    {
+        None,
+        Profile,
+        User
+    }
+
+    public enum enTemplateType
+    {
+        None,
+        Multi,
+        Single,
+        Find,
+        Tree
+    }
+
     /// <summary>
     /// Base for every entity: subclasses fill in the stored procedure names and entity names, and
     /// the shared methods here call whichever procedures those fields name.
@@ -456,6 +504,113 @@ namespace MIVERIX.SYVELIN.Entities.Common
                 else
             
             return true;
+        }
+
+        //IEntity Members
+        public string Name
+        {
+            set { entityName = value; }
+            get { return entityName; }
+        }
+
+        public string UniqueName
+        {
+            set { uniqueEntityName = value; }
+            get { return uniqueEntityName; }
+        }
+
+        public virtual XmlDocument getLegendSingleExtended(int entityId)
+        {
+            XmlDocument doc = this.getLegendSingle();
+
+            XmlNode nDataNode = doc.SelectSingleNode("*/Data");
+
+            XmlDocument xEnitity = new XmlDocument();
+            xEnitity.Load(this.getEntityExtended(entityId));
+            nDataNode.AppendChild(doc.ImportNode(xEnitity.DocumentElement, true));
+            return doc;
+        }
+
+        /// <summary>
+        /// An empty name gives null. When character 12 is '2', the SP_DB prefix is followed by
+        /// ".dbo." and the rest from index 13; otherwise SP_DB is prepended to the whole name.
+        /// Shorter names come back unprefixed.
+        /// </summary>
+        protected string getDBSpName(string spName)
+        {
+            if (spName == string.Empty) return null;
+            try
+            {
+                return m_ep.SP_DB + (spName.Substring(12, 1) == "2" ? ".dbo." + spName.Substring(13) : spName);
+            }
+            catch(ArgumentOutOfRangeException e)
+            {
+                return spName;
+            }
+            
+        }
+        /// <summary>
+        /// Reads the Action document: the first child of Filter and of Grid become XML parameters,
+        /// and the optional Id attribute becomes the entity id, 0 when missing.
+        /// </summary>
+        protected SqlParameter[] procParams(Stream stream)
+        {
+            XmlDocument xInDoc = new XmlDocument();
+            xInDoc.Load(stream);
+
+            XmlElement aElement = (XmlElement)xInDoc.DocumentElement;
+
+            XmlElement fElement = (XmlElement)aElement.SelectSingleNode("Filter");
+            XmlElement gElement = (XmlElement)aElement.SelectSingleNode("Grid");
+
+            XmlElement filterElement = null;
+            if (fElement != null)
+                filterElement = (XmlElement)fElement.SelectSingleNode("child::node()");
+
+            XmlElement gridElement = null;
+            if (gElement != null)
+                gridElement = (XmlElement)gElement.SelectSingleNode("child::node()");
+
+            int id = 0;
+            if (aElement.Attributes["Id"] != null)
+                id = Convert.ToInt32(aElement.Attributes["Id"].Value);
+
+            return procParams(filterElement, gridElement, id);
+        }
+
+        protected SqlParameter[] procParams(XmlElement filterElement, XmlElement gridElement, int entityId)
+        {
+            SqlParameter[] arParms = new SqlParameter[7];
+
+            arParms[0] = SQLDal.makeParam("@sessionKey", System.Data.SqlDbType.UniqueIdentifier, m_ep.SessionKey);
+            arParms[1] = SQLDal.makeParam("@entityId", System.Data.SqlDbType.Int, entityId);
+            arParms[2] = SQLDal.makeParam("@entityType", System.Data.SqlDbType.Int, 0);
+            arParms[3] = SQLDal.makeParam("@entityTypeId", System.Data.SqlDbType.Int, (int)_entity);
+            arParms[4] = SQLDal.makeParam("@xFilter", System.Data.SqlDbType.NText, 4000, (filterElement != null ? filterElement.OuterXml : null));
+            arParms[5] = SQLDal.makeParam("@xGrid", System.Data.SqlDbType.NText, 4000, (gridElement != null ? gridElement.OuterXml : null));
+            arParms[6] = SQLDal.makeParam("@xAudit", System.Data.SqlDbType.Text, 4000, "");
+
+            return arParms;
+        }
+
+        protected Stream getSingleActionResult(bool Rc)
+        {
+            XmlDocument doc = new XmlDocument();
+            if (Rc == true)
+                doc.LoadXml("<Message Description='Successful' Number='0'/>");
+            else
+                doc.LoadXml("<Message Description='Failed' Number='-1'/>");
+            return GF.getDocumentStream(doc);
+        }
+
+        protected Stream getAllSiteReport()
+        {
+            return null;
+        }
+
+        protected Stream getAllReportsGroupedBySiteName()
+        {
+            return null;
         }
 
     }

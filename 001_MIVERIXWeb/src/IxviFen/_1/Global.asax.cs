@@ -34,7 +34,7 @@ namespace IxviFen._1
                 MIVERIX.Operational.Authorisation.UserInfo userInfo;
                 Account.enLoginStatus loginStatus = user.login(username, "123", out sessionID, out userInfo);
 
-                if (loginStatus == Account.enLoginStatus.Complete)
+                if (loginStatus == Account.enLoginStatus.loginSuccessfuly)
                 {
                     // If the login is successfull create the session cookie                  
                     MIVERIX.Web.MIVERIXSession.setSessionCookie(Response, sessionID.ToString());

@@ -48,11 +48,11 @@ namespace MIVERIX.Web.Authorisation
             {
                 UserInfo UI;
                 eStatus = acc.login(username, password, out sid, out UI);
-                if (eStatus == Account.enLoginStatus.logged_in_Register)
+                if (eStatus == Account.enLoginStatus.systenNotRegistered)
                 {                    
                     Response.Redirect("../../Enterprise/Registration/RegisterSystem.aspx");
                 }
-                else if (eStatus == Account.enLoginStatus.PASS)
+                else if (eStatus == Account.enLoginStatus.loginSuccessfuly)
                 {
                     MIVERIX.Web.MIVERIXSession.setSessionCookie(Response, sid.ToString());
                     string RedirectPage = "../../Main/Navigation/Navigation.aspx";
@@ -63,7 +63,7 @@ namespace MIVERIX.Web.Authorisation
                     }
                     Response.Redirect(RedirectPage);
                 }
-                else if (eStatus == Account.enLoginStatus.FAIL)
+                else if (eStatus == Account.enLoginStatus.loginFailed)
                 {                    
                     lblErrorMessage.Text = "Login failed";
                 }
