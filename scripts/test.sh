@@ -1,5 +1,6 @@
 #!/usr/bin/env bash
-# Builds every part and runs all tests: starts the services the tests need, then `dotnet test` of the solution.
+# Builds every part and runs all tests: builds the solution, starts the services the tests need (PostgreSQL,
+# the SQL Server stand-in, the site; Xvfb when DISPLAY is unset), then `dotnet test` of the solution.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all COMPUTERNAME="${COMPUTERNAME:-$(hostname)}"
@@ -8,4 +9,5 @@ if [ -z "${DISPLAY:-}" ]; then
   export DISPLAY=:99
 fi
 dotnet build MIVERIX.slnx
+bash scripts/start-site.sh
 dotnet test MIVERIX.slnx --no-build

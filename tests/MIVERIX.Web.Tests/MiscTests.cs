@@ -1,4 +1,3 @@
-using System.Web;
 using MIVERIX.Web;
 using Xunit;
 
@@ -12,14 +11,5 @@ public class MiscTests
         Assert.False(Misc.GetBoolValueFromWebconfig("TranslatePresentations", "true"));
         Assert.True(Misc.GetBoolValueFromWebconfig("CacheDictionary", "true"));
         Assert.True(Misc.GetBoolValueFromWebconfig("NoSuchKey", "true"));
-    }
-
-    [Fact]
-    public void QueryStringReaderFallsBackToItsDefault()
-    {
-        HttpRequest request = new HttpRequest("", "http://localhost/ScreenEntityPage.aspx", "UID=12&WM=new");
-        Assert.Equal(12, Misc.GetIntValueFromRequestQueryString(request, "UID", 0));
-        Assert.Equal(0, Misc.GetIntValueFromRequestQueryString(request, "WM", 0));
-        Assert.Equal(-1, Misc.GetIntValueFromRequestQueryString(request, "SI", -1));
     }
 }

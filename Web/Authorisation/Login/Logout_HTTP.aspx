@@ -1,0 +1,1 @@
+<%@ Page Language="C#" Inherits="Authorisation_Login_Logout_HTTP" %>

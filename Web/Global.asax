@@ -1,0 +1,1 @@
+<%@ Application Inherits="IxviFen._1.Global" %>
