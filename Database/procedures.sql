@@ -152,15 +152,23 @@ CREATE FUNCTION stp_validatesession(sessionkey uuid) RETURNS integer LANGUAGE sq
 $$;
 
 -- The session's effective user and settings; no row for an unknown session.
+-- A key of no session (none sent, or logged out) is an error: the caller would take its empty
+-- answer for an administrator's.
 CREATE FUNCTION stp_accountgetuserinfo(sessionkey uuid)
 RETURNS TABLE ("SessionKey" uuid, "UserId" integer, "UserType" integer, "UserCaption" text,
                "Username" text, "Language" text, "UIDirection" text, "UITheme" text,
                "DefaultReportId" integer, "ReportType" integer, "UITag" text, "UserOlapSecurity" text)
-LANGUAGE sql STABLE AS $$
+LANGUAGE plpgsql STABLE AS $$
+BEGIN
+    RETURN QUERY
     SELECT s.sessionkey, u.id, u.usertype, u.usercaption, u.username, u.language::text,
            u.uidirection, u.uitheme, u.defaultreportid, u.reporttype, u.uitag, u.userolapsecurity
     FROM sessions s JOIN users u ON u.id = coalesce(s.impersonateduserid, s.userid)
-    WHERE s.sessionkey = stp_accountgetuserinfo.sessionkey
+    WHERE s.sessionkey = stp_accountgetuserinfo.sessionkey;
+    IF NOT FOUND THEN
+        RAISE EXCEPTION 'Invalid session';
+    END IF;
+END
 $$;
 
 -- Only an Administrator/DistrictManager (the session's own user) may impersonate, and only a
@@ -455,6 +463,25 @@ CREATE FUNCTION stp_getprivatereportgroups(sessionkey uuid, pagedirection intege
                                            sortby text DEFAULT NULL, direction text DEFAULT NULL, xmlfilter text DEFAULT NULL)
 RETURNS text LANGUAGE sql STABLE AS $$
     SELECT cyr_list('cyr_reportgroups', 'PrivateReportGroups', format('"OwnerId" = %L', coalesce(cyr_user(sessionkey), 0)),
+                    pagedirection, lastrecord, sortby, direction, xmlfilter)
+$$;
+
+-- UserSettings: the session user's own settings record (the same as stp_getUserSettingsExt); About's
+-- validate calls this list too.
+CREATE VIEW cyr_usersettings AS
+SELECT id AS "Id", username AS "Name", usercaption AS "UserCaption", language AS "Language",
+       uidirection AS "UIDirection", uitheme AS "UITheme", defaultreportid AS "DefaultReportId",
+       reporttype AS "ReportType",
+       xmlelement(name "UserSettings", xmlattributes(id AS "Id", username AS "Name", usercaption AS "UserCaption",
+           language AS "Language", uidirection AS "UIDirection", uitheme AS "UITheme",
+           defaultreportid AS "DefaultReportId", reporttype AS "ReportType")) AS xrec
+FROM users;
+
+-- The list procedure of UserSettings (and About), named just "stp_" by the code.
+CREATE FUNCTION stp_(sessionkey uuid, pagedirection integer DEFAULT 0, lastrecord integer DEFAULT 0,
+                     sortby text DEFAULT NULL, direction text DEFAULT NULL, xmlfilter text DEFAULT NULL)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT cyr_list('cyr_usersettings', 'UserSettingsList', format('"Id" = %L', coalesce(cyr_user(sessionkey), 0)),
                     pagedirection, lastrecord, sortby, direction, xmlfilter)
 $$;
 

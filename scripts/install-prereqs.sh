@@ -3,4 +3,4 @@
 set -euo pipefail
 export DEBIAN_FRONTEND=noninteractive
 apt-get update -qq
-apt-get install -y -qq mono-complete postgresql nginx-light mono-fastcgi-server4 xvfb xauth gcc >/dev/null
+apt-get install -y -qq mono-complete postgresql nginx-light mono-fastcgi-server4 xvfb xauth gcc unixodbc odbc-postgresql >/dev/null

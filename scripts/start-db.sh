@@ -43,7 +43,8 @@ fi
 
 # 2. The SQL Server stand-in
 if [ -f "$RUN_DIR/sqlserver.pid" ] && kill -0 "$(cat "$RUN_DIR/sqlserver.pid")" 2>/dev/null; then
-    kill "$(cat "$RUN_DIR/sqlserver.pid")"; sleep 1
+    echo "PostgreSQL on $PGPORT, SQL Server stand-in already running on $SQLSERVER_PORT (pid $(cat "$RUN_DIR/sqlserver.pid"))"
+    exit 0
 fi
 dotnet publish "$ROOT/stubs/SqlServer/SqlServer.csproj" -c Release -o "$RUN_DIR/sqlserver" --nologo -v q >"$RUN_DIR/sqlserver-build.log" 2>&1 \
     || { cat "$RUN_DIR/sqlserver-build.log"; exit 1; }

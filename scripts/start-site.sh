@@ -1,17 +1,30 @@
 #!/usr/bin/env bash
-# Starts the web application: the databases (scripts/start-db.sh), then mono-fastcgi-server4 serving Web/
+# Starts the web application: the databases (scripts/start-db.sh), the XMLA stand-in (scripts/start-olap.sh), the map tile stand-in, then
+# mono-fastcgi-server4 serving Web/ (with http_proxy set to the tile stand-in: tile requests go there, loopback ones bypass it)
 # behind nginx on 127.0.0.1:${HTTP_PORT:-8080}. Build first (dotnet build MIVERIX.slnx).
 set -euo pipefail
 cd "$(dirname "$0")/.."
 ROOT=$PWD/Web RUN=${RUN_DIR:-/tmp/miverix-site}
 HTTP_PORT=${HTTP_PORT:-8080} FCGI_PORT=${FCGI_PORT:-9000}
 mkdir -p "$RUN"
-bash scripts/start-db.sh
+RUN_DIR= bash scripts/start-db.sh
+bash scripts/start-olap.sh
+# the map tile stand-in (stubs/Tiles) on 127.0.0.1:${TILES_PORT:-8082}, kept if running; the site reaches it as its HTTP proxy
+TILES_PORT=${TILES_PORT:-8082} TILES_RUN=/tmp/tiles-standin
+if ! (exec 3<>"/dev/tcp/127.0.0.1/$TILES_PORT") 2>/dev/null; then
+  mkdir -p "$TILES_RUN"
+  dotnet publish stubs/Tiles/Tiles.csproj -c Release -o "$TILES_RUN/tiles" --nologo -v q >"$TILES_RUN/tiles-build.log" 2>&1 || { cat "$TILES_RUN/tiles-build.log"; exit 1; }
+  nohup dotnet "$TILES_RUN/tiles/Tiles.dll" "$TILES_PORT" >"$TILES_RUN/tiles.log" 2>&1 &
+  echo $! >"$TILES_RUN/tiles.pid"
+fi
 # the main database is loaded once, on a machine that does not have it yet
 su postgres -c "psql -XtAc \"select 1 from pg_database where datname='cyrefen'\"" | grep -q 1 || su postgres -c "sh Database/load.sh"
 export MONO_IOMAP=all COMPUTERNAME="${COMPUTERNAME:-$(hostname)}"
 [ -f "$RUN/fastcgi.pid" ] && kill "$(cat "$RUN/fastcgi.pid")" 2>/dev/null || true
-nohup fastcgi-mono-server4 /applications=/:"$ROOT" /socket=tcp:127.0.0.1:"$FCGI_PORT" >"$RUN/fastcgi.log" 2>&1 &
+# its own ASP.NET build folder, apart from other copies of the site; bin/ on the native library path: ASP.NET runs
+# shadow copies of the bin assemblies, and ADOMD.NET's native shim (libkernel32shim.so) is found from there by that path
+mkdir -p "$RUN/tmp"
+http_proxy=http://127.0.0.1:$TILES_PORT TMPDIR="$RUN/tmp" LD_LIBRARY_PATH="$ROOT/bin" nohup fastcgi-mono-server4 /applications=/:"$ROOT" /socket=tcp:127.0.0.1:"$FCGI_PORT" >"$RUN/fastcgi.log" 2>&1 &
 echo $! >"$RUN/fastcgi.pid"
 sed -e "s|@ROOT@|$ROOT|; s|@RUN@|$RUN|g; s|@HTTP_PORT@|$HTTP_PORT|; s|@FCGI_PORT@|$FCGI_PORT|" scripts/nginx.conf >"$RUN/nginx.conf"
 [ -f "$RUN/nginx.pid" ] && nginx -c "$RUN/nginx.conf" -s stop 2>/dev/null || true

@@ -61,12 +61,15 @@ namespace MIVERIX.Web
         /// <summary>
         /// Replaces the page with an HTML page that shows the error, and ends the response. The
         /// ThreadAbortException of Response.End (a login failure or a redirect) is not an error
-        /// and writes nothing. session is null when the error came before or from the login.
+        /// and writes nothing. session is null when the error came before or from the login; a
+        /// session without a key (no session cookie) gets the login-fail page instead.
         /// </summary>
         public static void ShowHTMLError(HttpResponse response, Exception ex, MIVERIXSession session)
         {
             if (ex is ThreadAbortException)
                 return;
+            if (session != null && session.SessionKey == Guid.Empty)
+                MIVERIXSession.doLoginFail(HttpContext.Current.Request, response);
             response.Clear();
             response.ContentType = "text/html";
             response.Write("<html><head><title>Error</title></head><body><h3>Error</h3><p>"

@@ -421,7 +421,7 @@ Public Class cIIS
     ''' Any error is kept only in CurPath and never reported. An empty list can mean no sites or a
     ''' failed connection.
     ''' </summary>
-    Public Function WebSites() As System.Collections.Generic.List(Of String)
+    Public Function WebSites() As System.Collections.Generic.List(Of String) Implements iIIS.WebSites
         Dim clsIIS As IIsService
         Dim ret As New List(Of String)
         Dim CurPath As String
@@ -473,7 +473,7 @@ Public Class cIIS
     ''' Returns the directory names of every site whose description matches case-insensitively.
     ''' Errors yield whatever was gathered so far.
     ''' </summary>
-    Public Function VirDirs(ByVal siteDesc As String) As System.Collections.Generic.List(Of String)
+    Public Function VirDirs(ByVal siteDesc As String) As System.Collections.Generic.List(Of String) Implements iIIS.VirDirs
         Dim clsIIS As IIsService
         Dim ret As New List(Of String)
         Dim CurPath As String

@@ -18,7 +18,7 @@ Public Class cIIS7
     ''' without doing anything.
     ''' </summary>
     Private _ModeIIS As Integer ' 0 - VirtualDir, 1 - Web Site, 2 - Web Site and Virtual Dir
-    Public Property ModeIIS() As Integer
+    Public Property ModeIIS() As Integer Implements iIIS.ModeIIS
         Get
             Return _ModeIIS
         End Get
@@ -166,7 +166,7 @@ Public Class cIIS7
         End Set
     End Property
 
-    Public Function Create(ByRef clsInstall As cInstall) As Boolean
+    Public Function Create(ByRef clsInstall As cInstall) As Boolean Implements iIIS.Create
         ' In mode 2 the site is created before the virtual directory, because the directory is
         ' added under that site. If the site fails, the directory is not attempted.
         Select Case ModeIIS
@@ -183,7 +183,7 @@ Public Class cIIS7
         End Select
     End Function
 
-    Public Function Remove(ByRef clsInstall As cInstall) As Boolean
+    Public Function Remove(ByRef clsInstall As cInstall) As Boolean Implements iIIS.Remove
         ' Removal runs in the reverse order of Create: the directory under the site goes before
         ' the site itself.
         Select Case ModeIIS
@@ -465,7 +465,7 @@ Public Class cIIS7
         Return True
     End Function
 
-    Public Function WebSites() As List(Of String)
+    Public Function WebSites() As List(Of String) Implements iIIS.WebSites
         Dim sitesList As New List(Of String)
         Dim mng As ServerManager
         Try
@@ -521,7 +521,7 @@ Public Class cIIS7
         Return exists
     End Function
 
-    Public Function VirDirs(ByVal siteDesc As String) As List(Of String)
+    Public Function VirDirs(ByVal siteDesc As String) As List(Of String) Implements iIIS.VirDirs
         Dim virDirList As New List(Of String)
         Dim mng As ServerManager
         Try

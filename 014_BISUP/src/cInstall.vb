@@ -33,9 +33,9 @@ Public Class cInstall
         End Set
     End Property
     Public Sub SetMsg(ByVal sMsg As String, ByVal iMsg As Integer)
-        myForm.Invoke(New frmInstallation.d_SetMsg(AddressOf myForm.SetMsg), New Object() {sMsg, iMsg})
+        myForm.Invoke(New frmInstallation.d_SetMsg(AddressOf myForm.SetMsg1), New Object() {sMsg, iMsg})
     End Sub
     Public Sub SetCan(ByVal bEnable As Boolean)
-        myForm.Invoke(New frmInstallation.d_SetCan(AddressOf myForm.SetCan), New Object() {bEnable})
+        myForm.Invoke(New frmInstallation.d_SetCan(AddressOf myForm.SetCan1), New Object() {bEnable})
     End Sub
 End Class

@@ -146,7 +146,7 @@ Public Class frmOlap
         End If
         ' When plan item 3 is off, the first-installation and data location controls are hidden
         ' entirely.
-        If Not gaInstallPlan.Item(3) Then
+        If Not gaInstallPlan(3) Then
             chkFirstInstallation.Visible = False
             lblDataPath.Visible = False
             txtDataPath.Visible = False
@@ -281,7 +281,7 @@ Public Class frmOlap
         If txtDataPath.Text.Trim = "" Then
         End If
 
-        If gaInstallPlan.Item(3) Then
+        If gaInstallPlan(3) Then
 
             ' A prefix match, so a named instance such as "PC1\SQL2" on machine "PC1" is accepted.
             If Not cmbServerName.Text.ToLower.StartsWith(My.Computer.Name.ToLower) Then
@@ -294,7 +294,7 @@ Public Class frmOlap
             ' compared untrimmed.
             If cmbServerName.Text = cCom.clsSQL.ServerName AndAlso cmbAuthentication.SelectedIndex = CInt(cCom.clsSQL.Authentication) AndAlso txtUser.Text = cCom.clsSQL.UserName AndAlso txtPassword.Text = cCom.clsSQL.Password AndAlso cmbDatabase.Text = cCom.clsSQL.Database AndAlso txtDataPath.Text = cCom.clsSQL.DataPath AndAlso cmbLanguage.Text = cCom.clsSQL.Language Then
             Else
-                gaChange.Item(1) = "1"
+                gaChange(1) = "1"
             End If
         End If
 

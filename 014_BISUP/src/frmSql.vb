@@ -127,7 +127,7 @@ Public Class frmSql
                 If m_ind = 1 Then
                     cmbDatabase.Text = gDWH_DBName
                 ElseIf m_ind = 2 Then
-                    cmbDatabase.Text = gIntellisys_DBName
+                    cmbDatabase.Text = gCyrefen_DBName
                 End If
                 cmbDatabase.Enabled = False
                 txtDataPath.Text = System.IO.Directory.GetParent(clsETL.Path).FullName

@@ -1347,7 +1347,7 @@ namespace MIVERIX.Data.AnalysisServices {
         /// <param name="mdx"></param>
         /// <returns></returns>
         public static String drillThroughMdx(Guid sessionKey, int sourceId, string mdx) {
-            return OleDbDal.execSQLRetRecsAsXml(Convert.ToString(sourceId), mdx);
+            return executeDrillThroughActionFromMDX(sessionKey, sourceId, mdx, -1);
         }
 
         /// <summary>

@@ -48,7 +48,20 @@ static class Site
         return name;
     }
 
+    /// <summary>
+    /// One request as a browser sends it. A 502 is asked once more: under load, mono-fastcgi-server4 now and then fails a
+    /// request that ends with Response.End ("Unable to reset abort"), which nginx answers with Bad Gateway.
+    /// </summary>
     public static HttpWebResponse Get(string path, string sid = null, string method = "GET", string body = null, string contentType = "application/x-www-form-urlencoded")
+    {
+        HttpWebResponse response = Send(path, sid, method, body, contentType);
+        if (response.StatusCode != HttpStatusCode.BadGateway)
+            return response;
+        response.Close();
+        return Send(path, sid, method, body, contentType);
+    }
+
+    static HttpWebResponse Send(string path, string sid, string method, string body, string contentType)
     {
         HttpWebRequest request = (HttpWebRequest)WebRequest.Create(Url + path);
         request.Method = method;

@@ -1,0 +1,6 @@
+''' <summary>
+''' One installable component.
+''' </summary>
+Public Interface IInstall
+    Function Create(ByRef clsInstall As cInstall) As Boolean
+End Interface

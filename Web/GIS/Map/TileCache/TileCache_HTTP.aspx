@@ -1,0 +1,1 @@
+<%@ Page Language="C#" Inherits="MIVERIX.Web.GIS.GIS_TileCache_HTTP" %>

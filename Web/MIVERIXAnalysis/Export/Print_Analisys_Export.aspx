@@ -1,0 +1,1 @@
+<%@ Page Language="C#" Inherits="MIVERIX.MIVERIXAnalysis_Print_Analisys_Export" %>

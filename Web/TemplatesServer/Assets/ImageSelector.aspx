@@ -1,0 +1,2 @@
+<%@ Page Language="C#" Inherits="TemplatesServer_Assets_ImageSelector" %>
+<% getTransformDom(); %>
