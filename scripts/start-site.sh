@@ -20,7 +20,9 @@ fi
 # the main database is loaded once, on a machine that does not have it yet
 su postgres -c "psql -XtAc \"select 1 from pg_database where datname='cyrefen'\"" | grep -q 1 || su postgres -c "sh Database/load.sh"
 export MONO_IOMAP=all COMPUTERNAME="${COMPUTERNAME:-$(hostname)}"
-[ -f "$RUN/fastcgi.pid" ] && kill "$(cat "$RUN/fastcgi.pid")" 2>/dev/null || true
+if [ -f "$RUN/fastcgi.pid" ] && kill "$(cat "$RUN/fastcgi.pid")" 2>/dev/null; then
+  while kill -0 "$(cat "$RUN/fastcgi.pid")" 2>/dev/null; do sleep 1; done
+fi
 # its own ASP.NET build folder, apart from other copies of the site; bin/ on the native library path: ASP.NET runs
 # shadow copies of the bin assemblies, and ADOMD.NET's native shim (libkernel32shim.so) is found from there by that path
 mkdir -p "$RUN/tmp"

@@ -1,5 +1,5 @@
 // SQL Server stand-in: one client connection — PRELOGIN, LOGIN7, SQL batches, RPC calls and attention — run on
-// PostgreSQL through Npgsql (see Program.cs for the rules).
+// PostgreSQL through Npgsql (see Program.cs for the rules; the server statements of SMO in Server.cs).
 using System.Buffers.Binary;
 using System.Globalization;
 using System.Net.Sockets;
@@ -10,7 +10,7 @@ using NpgsqlTypes;
 
 namespace SqlServerStandIn;
 
-class Session(TcpClient client, string pgConnectionString, int spid)
+partial class Session(TcpClient client, string pgConnectionString, int spid)
 {
     readonly TdsStream tds = new(client.GetStream(), spid);
     NpgsqlConnection pg;
@@ -39,6 +39,7 @@ class Session(TcpClient client, string pgConnectionString, int spid)
                     case 14: Reply(w => w.Done(TokenWriter.DONE, 0, 0, 0)); break; // transaction manager: not kept
                     default: Console.WriteLine($"spid {spid}: packet type {type} not supported"); return;
                 }
+                if (pg is { State: not System.Data.ConnectionState.Open }) break; // ended on PostgreSQL (KILL)
             }
         }
         catch (Exception ex)
@@ -206,7 +207,8 @@ class Session(TcpClient client, string pgConnectionString, int spid)
     // Runs SQL on PostgreSQL and writes its result sets; returns the rows changed (-1 if none).
     int Execute(TokenWriter w, string sql, List<object> values, bool inProc)
     {
-        using var cmd = new NpgsqlCommand(sql, pg);
+        if (ServerStatement(w, sql, values, inProc)) return -1;
+        using var cmd = new NpgsqlCommand(PgNames(sql), pg);
         foreach (var v in values)
             cmd.Parameters.Add(new NpgsqlParameter { NpgsqlDbType = NpgsqlDbType.Unknown, Value = v == null ? DBNull.Value : Text(v) });
         var results = new List<Result>();

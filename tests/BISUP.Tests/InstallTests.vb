@@ -1,0 +1,297 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Xml
+Imports BI_SUP
+Imports BI_SUP.cCom
+
+''' <summary>
+''' Installations run by the wizard as a person runs it: each test builds its own install media
+''' (InstallMedia), fills the pages and lets frmInstallation run Install_Create against the SQL
+''' Server stand-in (PostgreSQL behind it), the Analysis Services and IIS stand-ins.
+''' </summary>
+Public Class InstallTests
+
+    <SqlServerFact>
+    Public Sub FirstInstallationCreatesAndConfiguresEverything()
+        Using t As New Install()
+            t.Run("111111")
+            Assert.Empty(t.Boxes)
+            ' TK: its scripts ran on the existing database
+            Assert.Equal("8.09", Psql(t.TK, "SELECT version FROM tk_bi_version"))
+            ' Cyrefen and DWH restored from their .bak, then their scripts; the DWH jobs script ran
+            Assert.Equal("media", Psql(t.Cyrefen, "SELECT made FROM media_made"))
+            Assert.Equal("8.09", Psql(t.Cyrefen, "SELECT version FROM bi_upgrade"))
+            Assert.Equal("8.09", Psql(t.DWH, "SELECT version FROM dbo.admin_bi_version"))
+            Assert.Equal("INTL,TimeKeeperApp,TimeKeeperBI_Dwh,TimeKeeper_Dwh_Clocks,TimeKeeper_Update_New_Users",
+                         Psql(t.DWH, "SELECT string_agg(job_name, ',' ORDER BY job_name) FROM dbo.admin_jobs"))
+            Assert.Equal(t.OLAP, Psql(t.DWH, "SELECT olap_db_name FROM dbo.admin_olap_connection"))
+            ' OLAP restored from its .abf and pointed at the DWH's server
+            Dim cube As New XmlDocument()
+            cube.Load(Path.Combine(t.Catalogs, t.OLAP & ".xml"))
+            Assert.Contains("Data Source=" & Environment.MachineName & ";", cube.SelectSingleNode("//DataSource/@ConnectionString").Value)
+            ' ETL files copied, TimeKeeperApp pointed at the DWH
+            Dim etl As New XmlDocument()
+            etl.Load(Path.Combine(t.Target, "ETL", "Debug", "TimekeeperApp.exe.config"))
+            Assert.Contains("Initial Catalog=" & t.DWH & ";", etl.SelectSingleNode("//setting[@name='Rep_ConnectionString']/value").InnerText)
+            ' web files copied, web.config pointed at the installed databases
+            Dim web As New XmlDocument()
+            web.Load(Path.Combine(t.Target, "Cyrefen", "web.config"))
+            Assert.Contains("Initial Catalog=" & t.Cyrefen & ";", web.SelectSingleNode("//appSettings/add[@key='ConnectionString']/@value").Value)
+            Assert.Contains("Initial Catalog=" & t.TK & ";", web.SelectSingleNode("//appSettings/add[@key='LavieDB']/@value").Value)
+            Assert.True(File.Exists(Path.Combine(t.Target, "Cyrefen", "bin", "MIVERIX.Web.dll")) OrElse Not File.Exists(Path.Combine(RepoRoot(), "Web", "bin", "MIVERIX.Web.dll")))
+            ' the virtual directory and its pool in IIS
+            Dim iis As New XmlDocument()
+            iis.Load(t.IisConfig)
+            Dim app As XmlElement = iis.SelectSingleNode("//site[@name='Default Web Site']/application[@path='/" & gCyrefen_WebName & "']")
+            Assert.NotNull(app)
+            Assert.Equal(gCyrefen_WebName, app.GetAttribute("applicationPool"))
+            Assert.Equal(t.Target & "\" & gCyrefen_SDir, app.SelectSingleNode("virtualDirectory[@path='/']/@physicalPath").Value)
+            Assert.NotNull(iis.SelectSingleNode("//applicationPools/add[@name='" & gCyrefen_WebName & "']"))
+            ' Supp_BI.xml
+            Dim ini As New XmlDocument()
+            ini.Load(Path.Combine(t.InstallDir, gIniName))
+            Assert.Equal("111111", ini.SelectSingleNode("/ini/Plan/InstallPlan").InnerText)
+            Assert.Equal(t.Cyrefen, ini.SelectSingleNode("/ini/Cyrefen/Database").InnerText)
+            Assert.Equal(t.Target & "\ETL", ini.SelectSingleNode("/ini/ETL/Path").InnerText)
+        End Using
+    End Sub
+
+    <SqlServerFact>
+    Public Sub AFailingScriptRollsTheInstallationBack()
+        Using t As New Install()
+            t.FailingDwhScript = True
+            t.Run("111111")
+            Assert.True(t.Boxes.Any(Function(s) s.Contains("Errors Sql Server Installation")), String.Join(" | ", t.Boxes) & t.Log())
+            Assert.Equal("0", Psql("postgres", "SELECT count(*) FROM pg_database WHERE datname IN ('" & t.Cyrefen.ToLower() & "', '" & t.DWH.ToLower() & "')"))
+            Assert.False(File.Exists(Path.Combine(t.Catalogs, t.OLAP & ".xml")))
+            Assert.False(File.Exists(Path.Combine(t.InstallDir, gIniName)))
+        End Using
+    End Sub
+
+    <SqlServerFact>
+    Public Sub AModifyRunReadsSuppBi()
+        Using t As New Install()
+            t.Run("000010")
+            Assert.Empty(t.Boxes)
+            Assert.True(File.Exists(Path.Combine(t.InstallDir, gIniName)), t.Log())
+            OnUiThread(Sub()
+                           clsETL = New cETL()
+                           clsIni = New cIni()
+                           Start("2", "000011", t.InstallDir & "\")
+                           Assert.Equal("000000", gRemovePlan)
+                           Assert.Equal("000001", gInstallPlan)
+                           Assert.Equal(t.Target & "\ETL", clsETL.Path)
+                           Assert.Equal(Environment.MachineName, lstSQL(0).ServerName)
+                           Assert.Equal(t.TK, lstSQL(0).Database)
+                           Assert.Equal("sa", lstSQL(0).UserName)
+                           Assert.Equal(t.Target, gInstall_TDir)
+                       End Sub)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' One installation: its media, target folder, catalog folder, IIS configuration and databases
+    ''' (unique names, dropped through PostgreSQL at the end). IIS is the IIS 6 one (cIIS).
+    ''' </summary>
+    Private Class Install
+        Implements IDisposable
+
+        Public ReadOnly Id As String = "bt" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Public ReadOnly TK As String = Id & "_TK"
+        Public ReadOnly DWH As String = Id & "_DWH"
+        Public ReadOnly Cyrefen As String = Id & "_CYR"
+        Public ReadOnly OLAP As String = Id & "_UDM"
+        Public ReadOnly InstallDir As String = NewDir()
+        Public ReadOnly Target As String = NewDir()
+        Public ReadOnly Catalogs As String = NewDir()
+        Public ReadOnly IisConfig As String = Path.Combine(NewDir(), "applicationHost.config")
+        Public FailingDwhScript As Boolean
+        Public Boxes As New List(Of String)
+        Private ReadOnly saved As New Dictionary(Of String, String)
+        Private savedIis As Object
+
+        Private Shared Function NewDir() As String
+            Dim d As String = Path.Combine(Path.GetTempPath(), "bisup_" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(d)
+            Return d
+        End Function
+
+        Public Sub New()
+            For Each v As String In {"XMLA_CATALOGS", "IIS_CONFIG"}
+                saved(v) = Environment.GetEnvironmentVariable(v)
+            Next
+            Environment.SetEnvironmentVariable("XMLA_CATALOGS", Catalogs)
+            Environment.SetEnvironmentVariable("IIS_CONFIG", IisConfig)
+            File.WriteAllText(IisConfig,
+                "<configuration><system.applicationHost><applicationPools><add name=""DefaultAppPool"" /></applicationPools><sites>" &
+                "<site name=""Default Web Site"" id=""1""><application path=""/"" applicationPool=""DefaultAppPool""><virtualDirectory path=""/"" physicalPath=""/var/www/html"" /></application></site>" &
+                "</sites></system.applicationHost></configuration>")
+            Using k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\Microsoft\InetStp")
+                savedIis = k.GetValue("MajorVersion")
+                k.SetValue("MajorVersion", 6)
+            End Using
+            Psql("postgres", "CREATE DATABASE " & TK.ToLower())
+        End Sub
+
+        ''' <summary>A first installation of the plan, page by page, until the installer ends.</summary>
+        Public Sub Run(ByVal plan As String)
+            InstallMedia.Build(InstallDir, Me)
+            OnUiThread(Sub()
+                           ' what a fresh BISUP process starts with (cCom's shared settings objects)
+                           clsETL = New cETL()
+                           clsIni = New cIni()
+                           gDWH_DBName = DWH
+                           gCyrefen_DBName = Cyrefen
+                           gOLAP_DBName = OLAP
+                           Dim answer As New System.Windows.Forms.Timer With {.Interval = 200}
+                           AddHandler answer.Tick, Sub() AnswerBoxes()
+                           answer.Start()
+                           Try
+                               RunPages(plan)
+                           Finally
+                               answer.Dispose()
+                           End Try
+                       End Sub)
+        End Sub
+
+        Private Sub RunPages(ByVal plan As String)
+            Start("1", plan, InstallDir & "\")
+            CurrentPage().Controls.Find("txtTKPath", True)(0).Text = Target
+            Click(CurrentPage(), "btnNext")
+            Dim page As Form = CurrentPage()
+            While TypeOf page IsNot frmStatus
+                If TypeOf page Is frmSql Then
+                    DirectCast(page.Controls.Find("cmbAuthentication", True)(0), ComboBox).SelectedIndex = 0
+                    page.Controls.Find("cmbServerName", True)(0).Text = Environment.MachineName
+                    page.Controls.Find("txtUser", True)(0).Text = "sa"
+                    If gcurInd = lstForms.FindIndex(Function(f) TypeOf f Is frmSql) Then page.Controls.Find("cmbDatabase", True)(0).Text = TK
+                End If
+                Click(page, "btnNext")
+                Assert.True(page IsNot CurrentPage(), page.Name & " did not go on: " & String.Join(" | ", Boxes))
+                page = CurrentPage()
+            End While
+            Click(page, "btnNext")
+            Dim until As Date = Now.AddMinutes(5)
+            While Not gCancelStart AndAlso Now < until
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            End While
+            Assert.True(gCancelStart, "the installation did not end")
+        End Sub
+
+        ''' <summary>The installer's log (in the install folder's Log folder).</summary>
+        Public Function Log() As String
+            Return String.Join(vbLf, Directory.GetFiles(Path.Combine(InstallDir, gLog_SDir)).Select(Function(f) File.ReadAllText(f)))
+        End Function
+
+        ''' <summary>Answers every message box with No (OK when it has no No), keeping its text.</summary>
+        Private Sub AnswerBoxes()
+            For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                If f.GetType().Name = "MessageBoxForm" AndAlso f.Visible Then
+                    Dim text = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                    Boxes.Add(If(text Is Nothing, f.Text, CStr(text.GetValue(f))))
+                    f.DialogResult = If(f.Controls.OfType(Of Button)().Any(Function(b) b.DialogResult = DialogResult.No), DialogResult.No, DialogResult.OK)
+                End If
+            Next
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            gDWH_DBName = "TimeKeeperBI_DWH"
+            gCyrefen_DBName = "TIMEKEEPER_ANALYTICS"
+            gOLAP_DBName = "TimeKeeperBI_UDM"
+            For Each v In saved
+                Environment.SetEnvironmentVariable(v.Key, v.Value)
+            Next
+            Using k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\Microsoft\InetStp")
+                If savedIis Is Nothing Then k.DeleteValue("MajorVersion", False) Else k.SetValue("MajorVersion", savedIis)
+            End Using
+            For Each db As String In {TK, DWH, Cyrefen, Cyrefen & "_TEMP", Id & "_media_cyr", Id & "_media_dwh"}
+                Psql("postgres", "DROP DATABASE IF EXISTS " & db.ToLower() & " WITH (FORCE)")
+            Next
+            For Each d As String In {InstallDir, Target, Catalogs, Path.GetDirectoryName(IisConfig)}
+                If Directory.Exists(d) Then Directory.Delete(d, True)
+            Next
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Builds an install folder as the product's media lays it out (the fixed part is
+    ''' tests/BISUP.Tests/Media, see its README): scripts, the Cyrefen and DWH databases dumped as
+    ''' .bak, the OLAP catalog as .abf, the ETL files (TimeKeeperApp) and the web files (Web/).
+    ''' </summary>
+    Private Class InstallMedia
+        Public Shared Sub Build(ByVal dir As String, ByVal t As Install)
+            Dim root As String = RepoRoot()
+            Dim media As String = Path.Combine(root, "tests", "BISUP.Tests", "Media")
+            CopyDir(Path.Combine(media, "Scripts"), Path.Combine(dir, "Scripts"))
+            If t.FailingDwhScript Then
+                File.WriteAllText(Path.Combine(dir, "Scripts", "Installation", "DWH_Scripts", "Zz_Broken.sql"), "SELECT no_such_column FROM no_such_table" & vbLf & "GO" & vbLf)
+            End If
+            ' Cyrefen: a small database dumped as its .bak
+            Dim cyr As String = t.Id & "_media_cyr"
+            Psql("postgres", "CREATE DATABASE " & cyr)
+            Psql(cyr, "CREATE TABLE media_made (made text); INSERT INTO media_made VALUES ('media')")
+            Directory.CreateDirectory(Path.Combine(dir, gCyrefen_SDir))
+            Pg("pg_dump", "-Fc -f """ & Path.Combine(dir, gCyrefen_SDir, t.Cyrefen & ".bak") & """ " & cyr)
+            ' DWH: the repository's DWH database with the jobs' procedures
+            Dim dwh As String = t.Id & "_media_dwh"
+            Psql("postgres", "CREATE DATABASE " & dwh)
+            Pg("psql", "-q -v ON_ERROR_STOP=1 -d " & dwh & " -f """ & Path.Combine(root, "Database", "dwh", "dwh.sql") & """ -f """ & Path.Combine(media, "DWH_Jobs.sql") & """")
+            Directory.CreateDirectory(Path.Combine(dir, "DWH", "DWH_ENGLISH"))
+            Pg("pg_dump", "-Fc -f """ & Path.Combine(dir, "DWH", "DWH_ENGLISH", t.DWH & ".bak") & """ " & dwh)
+            ' OLAP: a catalog of the Analysis Services stand-in, its data source on another server
+            Directory.CreateDirectory(Path.Combine(dir, "OLAP", "OLAP_2005"))
+            Dim cube As New XmlDocument()
+            cube.Load(Path.Combine(root, "stubs", "AnalysisServices", "sample", "Sales.xml"))
+            DirectCast(cube.SelectSingleNode("//DataSource"), XmlElement).SetAttribute("ConnectionString", "Provider=SQLOLEDB.1;Data Source=BUILDSERVER;Initial Catalog=TimeKeeperBI_DWH")
+            cube.Save(Path.Combine(dir, "OLAP", "OLAP_2005", t.OLAP & ".abf"))
+            ' ETL: TimeKeeperApp, named as the installer looks for its configuration
+            Dim etl As String = Path.Combine(dir, "ETL", "ETL_2008", "ETL", "Debug")
+            Dim app As String = Path.Combine(root, "017_TimeKeeperApp", "src", "bin", "Debug", "net48")
+            Directory.CreateDirectory(etl)
+            For Each f As String In Directory.GetFiles(app)
+                File.Copy(f, Path.Combine(etl, Path.GetFileName(f).Replace("TimeKeeperApp", "TimekeeperApp")))
+            Next
+            ' the web site
+            CopyDir(Path.Combine(root, "Web"), Path.Combine(dir, "Web", "Cyrefen"), "obj")
+        End Sub
+
+        Private Shared Sub CopyDir(ByVal from As String, ByVal [to] As String, ByVal ParamArray skip As String())
+            Directory.CreateDirectory([to])
+            For Each f As String In Directory.GetFiles(from)
+                File.Copy(f, Path.Combine([to], Path.GetFileName(f)))
+            Next
+            For Each d As String In Directory.GetDirectories(from)
+                If Not skip.Contains(Path.GetFileName(d)) Then CopyDir(d, Path.Combine([to], Path.GetFileName(d)))
+            Next
+        End Sub
+    End Class
+
+    Private Shared Function RepoRoot() As String
+        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not File.Exists(Path.Combine(d, "MIVERIX.slnx"))
+            d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
+        End While
+        Return d
+    End Function
+
+    ''' <summary>psql -Atc on a database, with the PostgreSQL login the SQL Server stand-in uses.</summary>
+    Private Shared Function Psql(ByVal db As String, ByVal sql As String) As String
+        Return Pg("psql", "-qAt -v ON_ERROR_STOP=1 -d " & db.ToLower() & " -c """ & sql & """")
+    End Function
+
+    Private Shared Function Pg(ByVal program As String, ByVal args As String) As String
+        Dim psi As New ProcessStartInfo(program, args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        For Each v In {"PGHOST=127.0.0.1", "PGPORT=5432", "PGUSER=postgres", "PGPASSWORD=postgres"}
+            Dim kv = v.Split("="c)
+            psi.EnvironmentVariables(kv(0)) = If(Environment.GetEnvironmentVariable(kv(0)), kv(1))
+        Next
+        Using p = Process.Start(psi)
+            Dim output = p.StandardOutput.ReadToEndAsync()
+            Dim errors As String = p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New InvalidOperationException(program & " " & args & ": " & errors)
+            Return output.Result.Trim()
+        End Using
+    End Function
+End Class
