@@ -10,4 +10,4 @@ if [ -z "${DISPLAY:-}" ]; then
 fi
 dotnet build MIVERIX.slnx
 bash scripts/start-site.sh
-dotnet test MIVERIX.slnx --no-build
+dotnet test MIVERIX.slnx --no-build -m:1   # one test project at a time: they share the site and the databases
