@@ -10,13 +10,8 @@ mkdir -p "$RUN"
 RUN_DIR= bash scripts/start-db.sh
 bash scripts/start-olap.sh
 # the map tile stand-in (stubs/Tiles) on 127.0.0.1:${TILES_PORT:-8082}, kept if running; the site reaches it as its HTTP proxy
-TILES_PORT=${TILES_PORT:-8082} TILES_RUN=/tmp/tiles-standin
-if ! (exec 3<>"/dev/tcp/127.0.0.1/$TILES_PORT") 2>/dev/null; then
-  mkdir -p "$TILES_RUN"
-  dotnet publish stubs/Tiles/Tiles.csproj -c Release -o "$TILES_RUN/tiles" --nologo -v q >"$TILES_RUN/tiles-build.log" 2>&1 || { cat "$TILES_RUN/tiles-build.log"; exit 1; }
-  nohup dotnet "$TILES_RUN/tiles/Tiles.dll" "$TILES_PORT" >"$TILES_RUN/tiles.log" 2>&1 &
-  echo $! >"$TILES_RUN/tiles.pid"
-fi
+TILES_PORT=${TILES_PORT:-8082}
+bash scripts/start-standin.sh stubs/Tiles/Tiles.csproj "$TILES_PORT" /tmp/tiles-standin "$TILES_PORT"
 # the main database is loaded once, on a machine that does not have it yet
 su postgres -c "psql -XtAc \"select 1 from pg_database where datname='cyrefen'\"" | grep -q 1 || su postgres -c "sh Database/load.sh"
 export MONO_IOMAP=all COMPUTERNAME="${COMPUTERNAME:-$(hostname)}"
