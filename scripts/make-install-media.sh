@@ -18,8 +18,8 @@ APP="$ROOT/017_TimeKeeperApp/src/bin/Debug/net48"
 mkdir -p "$DIR"
 cp -r "$ROOT/tests/BISUP.Tests/Media/Scripts" "$DIR/"
 mkdir -p "$DIR/Scripts/Installation/DWH_Jobs" "$DIR/Cyrefen" "$DIR/DWH/DWH_ENGLISH" "$DIR/OLAP/OLAP_2005" "$DIR/ETL/ETL_2008/ETL/Debug" "$DIR/Web/Cyrefen"
-# Cyrefen (the wizard's default name TIMEKEEPER_ANALYTICS): the site's database
-pg_dump -Fc -f "$DIR/Cyrefen/TIMEKEEPER_ANALYTICS.bak" cyrefen
+# Cyrefen (the wizard's default name TIMEKEEPER_ANALYTICS): the site's database, without this computer's registration row
+pg_dump -Fc --exclude-table-data=registration -f "$DIR/Cyrefen/TIMEKEEPER_ANALYTICS.bak" cyrefen
 # DWH (TimeKeeperBI_DWH)
 psql -qd postgres -c "DROP DATABASE IF EXISTS bisup_media_dwh WITH (FORCE)" -c "CREATE DATABASE bisup_media_dwh"
 psql -q -v ON_ERROR_STOP=1 -d bisup_media_dwh -f "$ROOT/Database/dwh/dwh.sql" -f "$ROOT/tests/BISUP.Tests/Media/DWH_Jobs.sql" >/dev/null
@@ -32,5 +32,7 @@ for f in "$APP"/*; do cp "$f" "$DIR/ETL/ETL_2008/ETL/Debug/$(basename "$f" | sed
 # the web site
 cp -r "$ROOT/Web/." "$DIR/Web/Cyrefen/" && rm -rf "$DIR/Web/Cyrefen/obj"
 # the TK database
-[ -n "$(psql -qAtd postgres -c "SELECT 1 FROM pg_database WHERE datname = '$TK'")" ] || psql -qd postgres -c "CREATE DATABASE \"$TK\""
+psql -qXd postgres -v ON_ERROR_STOP=1 -v db="$TK" <<'SQL'
+SELECT format('CREATE DATABASE %I', :'db') WHERE NOT EXISTS (SELECT FROM pg_database WHERE datname = :'db') \gexec
+SQL
 echo "install media in $DIR; TK database $TK"

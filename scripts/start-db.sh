@@ -29,17 +29,17 @@ if [ "$PGPORT" != "$(pg_lsclusters -h | awk '$1==15 && $2=="main" {print $3}')" 
     pg_ctlcluster 15 main stop 2>/dev/null || true
 fi
 pg_ctlcluster 15 main start 2>/dev/null || pg_ctlcluster 15 main status >/dev/null
+# su keeps PGHOST and PGPASSWORD: the postgres user's psql goes to the socket (peer authentication), as a new cluster has it
+LOCAL_PSQL="psql -h /var/run/postgresql -p $PGPORT -U postgres -d postgres -qX -v ON_ERROR_STOP=1"
 for i in $(seq 60); do
-    su postgres -c "psql -p $PGPORT -qAtc 'select 1'" >/dev/null 2>&1 && break
+    su postgres -c "$LOCAL_PSQL -Atc 'select 1'" >/dev/null 2>&1 && break
     sleep 1
 done
 # The stand-in logs in over TCP with a password (pg_hba: scram-sha-256 for 127.0.0.1).
-if [ "$PGUSER" = postgres ]; then
-    su postgres -c "psql -p $PGPORT -qc \"ALTER ROLE postgres PASSWORD '$PGPASSWORD'\""
-else
-    su postgres -c "psql -p $PGPORT -qc \"DO \\\$\\\$BEGIN IF NOT EXISTS (SELECT FROM pg_roles WHERE rolname = '$PGUSER') THEN CREATE ROLE \\\"$PGUSER\\\" LOGIN SUPERUSER; END IF; END\\\$\\\$\"" 
-    su postgres -c "psql -p $PGPORT -qc \"ALTER ROLE \\\"$PGUSER\\\" PASSWORD '$PGPASSWORD'\""
-fi
+su postgres -c "$LOCAL_PSQL -v role=\"\$PGUSER\" -v pw=\"\$PGPASSWORD\"" <<'SQL'
+SELECT format('CREATE ROLE %I LOGIN SUPERUSER', :'role') WHERE NOT EXISTS (SELECT FROM pg_roles WHERE rolname = :'role') \gexec
+ALTER ROLE :"role" PASSWORD :'pw';
+SQL
 
 # 2. The SQL Server stand-in
 if [ -f "$RUN_DIR/sqlserver.pid" ] && kill -0 "$(cat "$RUN_DIR/sqlserver.pid")" 2>/dev/null; then

@@ -8,8 +8,8 @@ set -euo pipefail
 DIR="$(cd "$(dirname "$0")" && pwd)"
 DB="$(echo "${1:-TimeKeeperBI_DWH}" | tr '[:upper:]' '[:lower:]')"
 export PGHOST="${PGHOST:-127.0.0.1}" PGPORT="${PGPORT:-5432}" PGUSER="${PGUSER:-postgres}" PGPASSWORD="${PGPASSWORD:-postgres}"
-if [ -z "$(psql -d postgres -qAtc "SELECT 1 FROM pg_database WHERE datname = '$DB'")" ]; then
-    psql -d postgres -qc "CREATE DATABASE \"$DB\""
-fi
+psql -d postgres -qX -v ON_ERROR_STOP=1 -v db="$DB" <<'SQL'
+SELECT format('CREATE DATABASE %I', :'db') WHERE NOT EXISTS (SELECT FROM pg_database WHERE datname = :'db') \gexec
+SQL
 psql -d "$DB" -q -v ON_ERROR_STOP=1 -f "$DIR/dwh.sql"
 echo "DWH database $DB loaded"
