@@ -3,7 +3,7 @@
 -- through SQLDal; the SQL Server stand-in (stubs/SqlServer) runs `name @a=v` as `name(a => v)`.
 -- Returns: a table = a reader; text/integer = a scalar (ExecuteScalar) or, for execSPRetStream, the
 -- one XML document; SETOF text gives no row (so a C# null) when there is no value; void = nothing.
--- Helpers are named cyr_*. Values from callers are used as data only (parameters, format %L/%I).
+-- Helpers are named cyr_*. Values from callers are used as data only (parameters; names with format %I).
 
 ------------------------------------------------------------------------------------------------
 -- Helpers
@@ -66,19 +66,20 @@ $$;
 
 -- One page of list view v (columns named as the record attributes, plus xrec = the record
 -- element) as <root totalRecords firstRecord lastRecord pageSize>records</root>.
---   cond: the caller's visibility condition (built with format %L).
+--   cond: the caller's visibility condition, in which $1 is val.
 --   Paging: pagedirection 0 = first page; > 0 = the page after row lastrecord; < 0 = the page
 --   before row lastrecord (send the firstRecord you got). Rows are numbered from 1.
 --   Sorting: sortby = an attribute name (default Name), direction 'desc'/'descending' or ascending.
 --   Filter: <Filter><Attribute FieldName Value DataType ValueOp/>...</Filter> (Attribute elements
 --   at any depth); each is ANDed, compared as text without case: ValueOp 3 contains,
 --   4 starts with, anything else (the code sends 2) equals. DataType is not needed for that.
-CREATE FUNCTION cyr_list(v regclass, root text, cond text, pagedirection integer, lastrecord integer,
+CREATE FUNCTION cyr_list(v regclass, root text, cond text, val anyelement, pagedirection integer, lastrecord integer,
                          sortby text, direction text, xmlfilter text)
 RETURNS text LANGUAGE plpgsql STABLE AS $$
 DECLARE
     pagesize CONSTANT integer := 1000;
     w text := cond;
+    vals text[] := '{}';
     f record;
     col text;
     ord text;
@@ -95,11 +96,12 @@ BEGIN
             IF col IS NULL THEN
                 RAISE EXCEPTION 'Unknown filter field %', f.fieldname;
             END IF;
+            vals := vals || coalesce(f.val, '');
             w := w || format(CASE trim(f.valueop)
-                                 WHEN '3' THEN ' AND strpos(lower(%I::text), lower(%L)) > 0'
-                                 WHEN '4' THEN ' AND starts_with(lower(%I::text), lower(%L))'
-                                 ELSE ' AND lower(%I::text) = lower(%L)' END,
-                             col, coalesce(f.val, ''));
+                                 WHEN '3' THEN ' AND strpos(lower(%I::text), lower($2[%s])) > 0'
+                                 WHEN '4' THEN ' AND starts_with(lower(%I::text), lower($2[%s]))'
+                                 ELSE ' AND lower(%I::text) = lower($2[%s])' END,
+                             col, cardinality(vals));
         END LOOP;
     END IF;
 
@@ -107,14 +109,14 @@ BEGIN
     ord := format('%I %s, "Id"', col,
                   CASE WHEN lower(trim(direction)) IN ('desc', 'descending') THEN 'DESC' ELSE 'ASC' END);
 
-    EXECUTE format('SELECT count(*) FROM %s WHERE %s', v, w) INTO total;
+    EXECUTE format('SELECT count(*) FROM %s WHERE %s', v, w) INTO total USING val, vals;
     lastrecord := greatest(coalesce(lastrecord, 0), 0);
     skip := CASE WHEN pagedirection > 0 THEN lastrecord
                  WHEN pagedirection < 0 THEN greatest(lastrecord - 1 - pagesize, 0)
                  ELSE 0 END;
     EXECUTE format('SELECT string_agg(xrec::text, '''' ORDER BY n) FROM '
                    '(SELECT xrec, row_number() OVER (ORDER BY %s) AS n FROM %s WHERE %s) t '
-                   'WHERE n > %s AND n <= %s', ord, v, w, skip, skip + pagesize) INTO body;
+                   'WHERE n > $3 AND n <= $3 + $4', ord, v, w) INTO body USING val, vals, skip, pagesize;
     RETURN format('<%s totalRecords="%s" firstRecord="%s" lastRecord="%s" pageSize="%s">%s</%s>',
                   root, total, least(skip + 1, total), least(skip + pagesize, total), pagesize,
                   coalesce(body, ''), root);
@@ -418,14 +420,14 @@ FROM reportgroups g;
 CREATE FUNCTION stp_getusers(sessionkey uuid, pagedirection integer DEFAULT 0, lastrecord integer DEFAULT 0,
                              sortby text DEFAULT NULL, direction text DEFAULT NULL, xmlfilter text DEFAULT NULL)
 RETURNS text LANGUAGE sql STABLE AS $$
-    SELECT cyr_list('cyr_users', 'Users', cyr_isadmin(sessionkey)::text,
+    SELECT cyr_list('cyr_users', 'Users', '$1', cyr_isadmin(sessionkey),
                     pagedirection, lastrecord, sortby, direction, xmlfilter)
 $$;
 
 CREATE FUNCTION stp_getprofiles(sessionkey uuid, pagedirection integer DEFAULT 0, lastrecord integer DEFAULT 0,
                                 sortby text DEFAULT NULL, direction text DEFAULT NULL, xmlfilter text DEFAULT NULL)
 RETURNS text LANGUAGE sql STABLE AS $$
-    SELECT cyr_list('cyr_profiles', 'Profiles', cyr_isadmin(sessionkey)::text,
+    SELECT cyr_list('cyr_profiles', 'Profiles', '$1', cyr_isadmin(sessionkey),
                     pagedirection, lastrecord, sortby, direction, xmlfilter)
 $$;
 
@@ -433,21 +435,21 @@ $$;
 CREATE FUNCTION stp_getdatasources(sessionkey uuid, pagedirection integer DEFAULT 0, lastrecord integer DEFAULT 0,
                                    sortby text DEFAULT NULL, direction text DEFAULT NULL, xmlfilter text DEFAULT NULL)
 RETURNS text LANGUAGE sql STABLE AS $$
-    SELECT cyr_list('cyr_datasources', 'DataSources', (cyr_user(sessionkey) IS NOT NULL)::text,
+    SELECT cyr_list('cyr_datasources', 'DataSources', '$1', cyr_user(sessionkey) IS NOT NULL,
                     pagedirection, lastrecord, sortby, direction, xmlfilter)
 $$;
 
 CREATE FUNCTION stp_getreports(sessionkey uuid, pagedirection integer DEFAULT 0, lastrecord integer DEFAULT 0,
                                sortby text DEFAULT NULL, direction text DEFAULT NULL, xmlfilter text DEFAULT NULL)
 RETURNS text LANGUAGE sql STABLE AS $$
-    SELECT cyr_list('cyr_reports', 'PublicReports', format('"OwnerId" IS NULL AND %s', (cyr_user(sessionkey) IS NOT NULL)::text),
+    SELECT cyr_list('cyr_reports', 'PublicReports', '"OwnerId" IS NULL AND $1', cyr_user(sessionkey) IS NOT NULL,
                     pagedirection, lastrecord, sortby, direction, xmlfilter)
 $$;
 
 CREATE FUNCTION stp_getreportgroups(sessionkey uuid, pagedirection integer DEFAULT 0, lastrecord integer DEFAULT 0,
                                     sortby text DEFAULT NULL, direction text DEFAULT NULL, xmlfilter text DEFAULT NULL)
 RETURNS text LANGUAGE sql STABLE AS $$
-    SELECT cyr_list('cyr_reportgroups', 'PublicReportGroups', format('"OwnerId" IS NULL AND %s', (cyr_user(sessionkey) IS NOT NULL)::text),
+    SELECT cyr_list('cyr_reportgroups', 'PublicReportGroups', '"OwnerId" IS NULL AND $1', cyr_user(sessionkey) IS NOT NULL,
                     pagedirection, lastrecord, sortby, direction, xmlfilter)
 $$;
 
@@ -455,14 +457,14 @@ $$;
 CREATE FUNCTION stp_getprivatereports(sessionkey uuid, pagedirection integer DEFAULT 0, lastrecord integer DEFAULT 0,
                                       sortby text DEFAULT NULL, direction text DEFAULT NULL, xmlfilter text DEFAULT NULL)
 RETURNS text LANGUAGE sql STABLE AS $$
-    SELECT cyr_list('cyr_reports', 'PrivateReports', format('"OwnerId" = %L', coalesce(cyr_user(sessionkey), 0)),
+    SELECT cyr_list('cyr_reports', 'PrivateReports', '"OwnerId" = $1', coalesce(cyr_user(sessionkey), 0),
                     pagedirection, lastrecord, sortby, direction, xmlfilter)
 $$;
 
 CREATE FUNCTION stp_getprivatereportgroups(sessionkey uuid, pagedirection integer DEFAULT 0, lastrecord integer DEFAULT 0,
                                            sortby text DEFAULT NULL, direction text DEFAULT NULL, xmlfilter text DEFAULT NULL)
 RETURNS text LANGUAGE sql STABLE AS $$
-    SELECT cyr_list('cyr_reportgroups', 'PrivateReportGroups', format('"OwnerId" = %L', coalesce(cyr_user(sessionkey), 0)),
+    SELECT cyr_list('cyr_reportgroups', 'PrivateReportGroups', '"OwnerId" = $1', coalesce(cyr_user(sessionkey), 0),
                     pagedirection, lastrecord, sortby, direction, xmlfilter)
 $$;
 
@@ -481,7 +483,7 @@ FROM users;
 CREATE FUNCTION stp_(sessionkey uuid, pagedirection integer DEFAULT 0, lastrecord integer DEFAULT 0,
                      sortby text DEFAULT NULL, direction text DEFAULT NULL, xmlfilter text DEFAULT NULL)
 RETURNS text LANGUAGE sql STABLE AS $$
-    SELECT cyr_list('cyr_usersettings', 'UserSettingsList', format('"Id" = %L', coalesce(cyr_user(sessionkey), 0)),
+    SELECT cyr_list('cyr_usersettings', 'UserSettingsList', '"Id" = $1', coalesce(cyr_user(sessionkey), 0),
                     pagedirection, lastrecord, sortby, direction, xmlfilter)
 $$;
 

@@ -6,7 +6,8 @@ set -euo pipefail
 cd "$(dirname "$0")/.."
 ROOT=$PWD/Web RUN=${RUN_DIR:-/tmp/miverix-site}
 HTTP_PORT=${HTTP_PORT:-8080} FCGI_PORT=${FCGI_PORT:-9000}
-mkdir -p "$RUN"
+# the run folder, and the folder that web.config names for the mail the site sends (published reports)
+mkdir -p "$RUN" /tmp/miverix-mail
 RUN_DIR= bash scripts/start-db.sh
 bash scripts/start-olap.sh
 # the map tile stand-in (stubs/Tiles) on 127.0.0.1:${TILES_PORT:-8082}, kept if running; the site reaches it as its HTTP proxy

@@ -224,7 +224,9 @@ namespace MIVERIX {
 				return;
 			}
 			SmtpClient client=new SmtpClient(mailHostName) ;
-			client.DeliveryMethod=SmtpDeliveryMethod.PickupDirectoryFromIis;
+			System.Net.Configuration.SmtpSection smtp=(System.Net.Configuration.SmtpSection)System.Configuration.ConfigurationManager.GetSection("system.net/mailSettings/smtp");
+			client.DeliveryMethod=smtp.DeliveryMethod;
+			client.PickupDirectoryLocation=smtp.SpecifiedPickupDirectory.PickupDirectoryLocation;
 			client.Send(mm);
 
 			Response.Clear();
@@ -786,7 +788,7 @@ namespace MIVERIX {
 					xw.WriteAttributeString("Color","#"+cellClr);
 					xw.WriteAttributeString("Name",caption);
 					xw.WriteAttributeString("XValue",caption);
-					xVal = 100;
+					xVal = 0;
 					foreach (XmlElement colNode in colFields) {
 						// check if parse error
 						try {
@@ -1218,6 +1220,7 @@ namespace MIVERIX {
 
 		private void SavePDFObj(Pdf pdf, string sName) {
 			pdf.Save(sName + ".pdf",SaveType.OpenInAcrobat, Response);
+			Response.Flush();
 			Response.End();
 		}
 

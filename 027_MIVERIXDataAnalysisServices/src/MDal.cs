@@ -1596,7 +1596,7 @@ namespace MIVERIX.Data.AnalysisServices {
                         xmlWriter.WriteAttributeString(UNIQUE_NAME_ATTR, m2.UniqueName);
                         xmlWriter.WriteAttributeString("Name", m2.Name);
                         xmlWriter.WriteAttributeString("Level", Convert.ToString(m2.LevelDepth));
-                        xmlWriter.WriteAttributeString("Leaf", Convert.ToString(m2.ChildCount == 0 ? 0 : 1));
+                        xmlWriter.WriteAttributeString("Leaf", Convert.ToString(m2.ChildCount == 0 ? 1 : 0));
                         xmlWriter.WriteEndElement();
                     }
                 }

@@ -7,8 +7,8 @@ using Xunit;
 
 /// <summary>
 /// The OLAP actions of HTTP_Interfaces.aspx and HTTP_ExternalInterfaces.aspx against the Analysis Services stand-in
-/// (scripts/start-olap.sh; XMLA_PORT, XMLA_CATALOGS), on the sample catalog Olap/Sales.xml kept here: each test writes it
-/// into the served folder and adds its own data source (provider 102) pointing at it.
+/// (scripts/start-olap.sh; XMLA_PORT, XMLA_CATALOGS), on the stand-in's sample catalog stubs/AnalysisServices/sample/Sales.xml:
+/// each test writes it into the served folder and adds its own data source (provider 102) pointing at it.
 /// </summary>
 public class OlapTests
 {
@@ -19,7 +19,7 @@ public class OlapTests
     {
         string folder = Environment.GetEnvironmentVariable("XMLA_CATALOGS") ?? "/tmp/miverix-olap";
         Directory.CreateDirectory(folder);
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../Olap/Sales.xml"), Path.Combine(folder, "Sales.xml"), true);
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/AnalysisServices/sample/Sales.xml"), Path.Combine(folder, "Sales.xml"), true);
         string cs = "Data Source=http://127.0.0.1:" + (Environment.GetEnvironmentVariable("XMLA_PORT") ?? "8081")
             + "/olap/msmdpump.dll;Initial Catalog=Sales;User ID=x;Password=x";
         Site.Sql("delete from datasources where name like 'olaptest%'");
@@ -83,6 +83,16 @@ public class OlapTests
         XmlElement parent = Post("HTTP_Interfaces.aspx", "GetMemberParent", sid,
             "<C DataSource='" + ds + "' Cube='Sales' UID='[Product].[Products].[Product].&amp;[21]'/>");
         Assert.Equal("[Product].[Products].[Category].&[2]", parent.GetAttribute("UniqueName"));
+    }
+
+    [Fact]
+    public void MemberSearchFindsTheMembersOfALevelByTheirNameAsLeaves()
+    {
+        string ds = NewDataSource();
+        XmlElement found = Post("HTTP_Interfaces.aspx", "FindMember", Login(), "<F DataSource='" + ds + "'><S Cube='Sales' Level='[Product].[Products].[Product]'"
+            + " start='0' count='10'><MemberFilter PropertyName='Name' FilterType='3' Value='Bike'/></S></F>");
+        Assert.Equal(new[] { "Road Bike", "Mountain Bike" }, found.SelectNodes("Member/@Name").Cast<XmlNode>().Select(a => a.Value));
+        Assert.Equal(new[] { "1", "1" }, found.SelectNodes("Member/@Leaf").Cast<XmlNode>().Select(a => a.Value));
     }
 
     [Fact]

@@ -2,6 +2,8 @@
 <html dir="<%= UIDir %>">
 <head><title>Dictionary</title></head>
 <body class="<%= UITheme %>" data-admin="<%= IsAdmin %>">
-<xml id="DictionaryData"><% GetData(); %></xml>
+<script type="text/xml" id="DictionaryData"><% GetData(); %></script>
+<script src="../../Templates/Assets_UI/Module.js"></script>
+<script src="Assets/Dictionary.js"></script>
 </body>
 </html>

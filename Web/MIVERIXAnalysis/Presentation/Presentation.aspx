@@ -1,11 +1,13 @@
 <%@ Page Language="C#" Inherits="MIVERIXAnalysis_Presentation_Presentation" %>
 <html dir="<%= UIDir %>">
 <head><title><%= STitle %></title>
+<script src="../Assets/Analysis.js"></script>
+<script src="Assets/PresentationViewer.js"></script>
 <%= ScriptBehind %>
 <%= AdminScriptBehind %>
 </head>
 <body class="<%= UITheme %>" data-usertype="<%= UserType %>" data-reportid="<%= ReportId %>" data-reportmode="<%= ReportMode %>">
 <div id="Loading"><%= MSGLoading %></div>
-<xml id="PresentationData"><% GetData(); %></xml>
+<script type="text/xml" id="PresentationData"><% GetData(); %></script>
 </body>
 </html>

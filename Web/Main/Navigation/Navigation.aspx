@@ -2,6 +2,8 @@
 <html dir="<%= UIDir %>">
 <head><title><%= ApplicationName %></title></head>
 <body class="<%= UITheme %>">
-<xml id="NavigationData"><% GetData(); %></xml>
+<script type="text/xml" id="NavigationData"><% GetData(); %></script>
+<script src="../../Templates/Assets_UI/Module.js"></script>
+<script src="Assets/Navigation.js"></script>
 </body>
 </html>
