@@ -258,8 +258,8 @@ Public Class cCom
                 pgb.Refresh()
                 lstForms.Add(My.Forms.frmInstallation)
             End If
-            ' Mode 4 shows only the installation page.
-            If gModeInstallation = "4" Then
+            ' Modes 4 and 5 show only the installation page.
+            If gModeInstallation = "4" Or gModeInstallation = "5" Then
                 pgb.Value = 80
                 pgb.Refresh()
                 lstForms.Add(My.Forms.frmInstallation)

@@ -260,6 +260,7 @@ Public Class frmInstallation
         End If
 
         If gModeInstallation = "4" Or gModeInstallation = "2" Then
+            Install_Remove(clsInstall)
         End If
 
         If gModeInstallation = "1" Or gModeInstallation = "2" Or gModeInstallation = "3" Then
@@ -267,9 +268,13 @@ Public Class frmInstallation
                 Install_Rollback(clsInstall)
             Else
                 ' After a successful mode 2 run, gModifyPlan becomes the install plan before the
-                ' ini is written.
+                ' ini is written, and the present plan keeps the parts of the ini that were not removed.
                 If gModeInstallation = "2" Then
                     gInstallPlan = gModifyPlan
+                    For i As Integer = 0 To 5
+                        gaPresentPlan(i) = gaPresentPlan(i) Or (clsIni.ReadValue("Plan", "PresentPlan", gPresentPlan).Substring(i, 1) = "1" And gRemovePlan.Substring(i, 1) = "0")
+                        Mid(gPresentPlan, i + 1, 1) = If(gaPresentPlan(i), "1", "0")
+                    Next
                 End If
                 clsIni.WriteIni()
             End If

@@ -89,6 +89,37 @@ Public Class InstallTests
         End Using
     End Sub
 
+    <SqlServerFact>
+    Public Sub ABackupThenARemoveRun()
+        Using t As New Install()
+            t.Run("111111")
+            t.Run("111111", "5")
+            Assert.True(File.Exists(Path.Combine(t.InstallDir & "_back", gIniName)), t.Log())
+            t.Run("111111", "4")
+            Assert.Empty(t.Boxes)
+            Assert.Equal("0", Psql("postgres", "SELECT count(*) FROM pg_database WHERE datname IN ('" & t.Cyrefen.ToLower() & "', '" & t.DWH.ToLower() & "')"))
+            Assert.False(File.Exists(Path.Combine(t.Catalogs, t.OLAP & ".xml")))
+            Assert.False(Directory.Exists(Path.Combine(t.Target, "ETL")))
+            Assert.DoesNotContain(gCyrefen_WebName, File.ReadAllText(t.IisConfig))
+            Assert.False(File.Exists(Path.Combine(t.InstallDir, gIniName)))
+        End Using
+    End Sub
+
+    <SqlServerFact>
+    Public Sub AModifyRunKeepsTheSettingsOfThePartsThatStay()
+        Using t As New Install()
+            t.Run("111111")
+            t.Run("111110", "2")
+            Assert.Empty(t.Boxes)
+            Assert.DoesNotContain(gCyrefen_WebName, File.ReadAllText(t.IisConfig))
+            Dim ini As New XmlDocument()
+            ini.Load(Path.Combine(t.InstallDir, gIniName))
+            Assert.Equal("111110", ini.SelectSingleNode("/ini/Plan/PresentPlan").InnerText)
+            Assert.Equal("Plan,BI,TK,DWH,Cyrefen,OLAP,ETL", String.Join(",", ini.DocumentElement.ChildNodes.Cast(Of XmlNode).Select(Function(n) n.Name)))
+            Assert.Equal(t.Cyrefen, ini.SelectSingleNode("/ini/Cyrefen/Database").InnerText)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' One installation: its media, target folder, catalog folder, IIS configuration and databases
     ''' (unique names, dropped through PostgreSQL at the end). IIS is the IIS 6 one (cIIS).
@@ -133,9 +164,9 @@ Public Class InstallTests
             Psql("postgres", "CREATE DATABASE " & TK.ToLower())
         End Sub
 
-        ''' <summary>A first installation of the plan, page by page, until the installer ends.</summary>
-        Public Sub Run(ByVal plan As String)
-            InstallMedia.Build(InstallDir, Me)
+        ''' <summary>A run of the mode (a first installation unless told) with the plan, page by page, until the installer ends.</summary>
+        Public Sub Run(ByVal plan As String, Optional ByVal mode As String = "1")
+            If mode = "1" Then InstallMedia.Build(InstallDir, Me)
             OnUiThread(Sub()
                            ' what a fresh BISUP process starts with (cCom's shared settings objects)
                            clsETL = New cETL()
@@ -147,19 +178,18 @@ Public Class InstallTests
                            AddHandler answer.Tick, Sub() AnswerBoxes()
                            answer.Start()
                            Try
-                               RunPages(plan)
+                               RunPages(plan, mode)
                            Finally
                                answer.Dispose()
                            End Try
                        End Sub)
         End Sub
 
-        Private Sub RunPages(ByVal plan As String)
-            Start("1", plan, InstallDir & "\")
-            CurrentPage().Controls.Find("txtTKPath", True)(0).Text = Target
-            Click(CurrentPage(), "btnNext")
+        Private Sub RunPages(ByVal plan As String, ByVal mode As String)
+            Start(mode, plan, InstallDir & "\")
+            If mode < "4" Then CurrentPage().Controls.Find("txtTKPath", True)(0).Text = Target
             Dim page As Form = CurrentPage()
-            While TypeOf page IsNot frmStatus
+            While TypeOf page IsNot frmInstallation
                 If TypeOf page Is frmSql Then
                     DirectCast(page.Controls.Find("cmbAuthentication", True)(0), ComboBox).SelectedIndex = 0
                     page.Controls.Find("cmbServerName", True)(0).Text = Environment.MachineName
@@ -170,7 +200,6 @@ Public Class InstallTests
                 Assert.True(page IsNot CurrentPage(), page.Name & " did not go on: " & String.Join(" | ", Boxes))
                 page = CurrentPage()
             End While
-            Click(page, "btnNext")
             Dim until As Date = Now.AddMinutes(5)
             While Not gCancelStart AndAlso Now < until
                 Application.DoEvents()
@@ -208,7 +237,7 @@ Public Class InstallTests
             For Each db As String In {TK, DWH, Cyrefen, Cyrefen & "_TEMP", Id & "_media_cyr", Id & "_media_dwh"}
                 Psql("postgres", "DROP DATABASE IF EXISTS " & db.ToLower() & " WITH (FORCE)")
             Next
-            For Each d As String In {InstallDir, Target, Catalogs, Path.GetDirectoryName(IisConfig)}
+            For Each d As String In {InstallDir, InstallDir & "_back", Target, Catalogs, Path.GetDirectoryName(IisConfig)}
                 If Directory.Exists(d) Then Directory.Delete(d, True)
             Next
         End Sub
