@@ -235,7 +235,7 @@ namespace MIVERIX.Web.TemplatesServer
             {
                 case MIVERIX.SYVELIN.Entities.Common.enTemplateType.Multi:
                     sb.Append("<script language=javascript src='../../Templates/Master/Assets/Master.js'></script>");
-                    sb.Append("<script language=javascript>function window.onload(){handleDisplay();endInit();}</script>");
+                    sb.Append("<script language=javascript>window.onload = function(){handleDisplay();endInit();}</script>");
                     break;
                 case MIVERIX.SYVELIN.Entities.Common.enTemplateType.Tree:
                     sb.Append("<script language=javascript src='../../Templates/tree/Assets/tree.js'></script>");
@@ -244,7 +244,7 @@ namespace MIVERIX.Web.TemplatesServer
                     sb.Append("<script language=javascript src='../../Templates/Detail/Assets/Detail.js'></script>");
                     sb.Append("<script language=javascript>");
                     sb.Append("function beforeWindowOnload(){return true;}");
-                    sb.Append("function window.onload(){");
+                    sb.Append("window.onload = function(){");
 
                     if (WorkMode == (int)MIVERIX.SYVELIN.Entities.Common.enWorkMode.New)
                     {
@@ -283,7 +283,7 @@ namespace MIVERIX.Web.TemplatesServer
                     break;
                 case MIVERIX.SYVELIN.Entities.Common.enTemplateType.Find:
                     sb.Append("<script language=javascript src='../../Templates/Find/Assets/Find.js'></script>");
-                    sb.Append("<script language=javascript>function window.onload(){handleDisplay();endInit();}</script>");
+                    sb.Append("<script language=javascript>window.onload = function(){handleDisplay();endInit();}</script>");
                     break;
             }
 
