@@ -271,8 +271,9 @@ Public Class frmInstallation
                 ' ini is written, and the present plan keeps the parts of the ini that were not removed.
                 If gModeInstallation = "2" Then
                     gInstallPlan = gModifyPlan
+                    Dim sOldPresentPlan As String = clsIni.ReadValue("Plan", "PresentPlan", gPresentPlan)
                     For i As Integer = 0 To 5
-                        gaPresentPlan(i) = gaPresentPlan(i) Or (clsIni.ReadValue("Plan", "PresentPlan", gPresentPlan).Substring(i, 1) = "1" And gRemovePlan.Substring(i, 1) = "0")
+                        gaPresentPlan(i) = gaPresentPlan(i) Or (sOldPresentPlan.Substring(i, 1) = "1" And gRemovePlan.Substring(i, 1) = "0")
                         Mid(gPresentPlan, i + 1, 1) = If(gaPresentPlan(i), "1", "0")
                     Next
                 End If
