@@ -45,6 +45,25 @@ public class SiteTests
         Assert.Contains("IA=\"1\"", nav);
     }
 
+    [Theory]
+    [InlineData(Account.enUserTypes.LocationManager)]
+    [InlineData(Account.enUserTypes.Worker)]
+    public void EveryItemOfTheMenuOpensItsPageForTheUsersType(Account.enUserTypes type)
+    {
+        string user;
+        string sid = Login(type, out user);
+        string nav = Site.Text(Site.Get("Main/Navigation/Navigation.aspx", sid));
+        MatchCollection items = Regex.Matches(nav.Substring(nav.IndexOf("<Menu ")), "<Item Id=\"(\\w+)\" Name=\"[^\"]*\" URL=\"\\.\\./\\.\\./([^\"]+)\"");
+        Assert.Equal(5, items.Count);
+        foreach (Match item in items)
+            if (item.Groups[1].Value != "Logout")
+            {
+                HttpWebResponse r = Site.Get(item.Groups[2].Value.Replace("&amp;", "&"), sid);
+                Assert.Equal(HttpStatusCode.OK, r.StatusCode);
+                Assert.DoesNotContain("<title>Error</title>", Site.Text(r));
+            }
+    }
+
     [Fact]
     public void LogoutEndsTheSession()
     {
