@@ -24,9 +24,11 @@ namespace TimeKeeperApp
             }
             catch (Exception)
             {
-                SqlCommand Command = Con.CreateCommand();
-                Command.CommandText = "Insert Into dbo.Admin_TimeKeeperApp_log (ID,Message)Values (1,'Can''''t connect to SQL database! Check the Olap_Roles.exe.Config File to edit the connection string...')";
-                Command.ExecuteNonQuery();
+                // The log table is in the database that cannot be reached, so entry 1 goes to the
+                // console and the run ends as failed.
+                Console.Error.WriteLine("Can't connect to SQL database! Check the Olap_Roles.exe.Config File to edit the connection string...");
+                Environment.ExitCode = 1;
+                return;
             }
             DataSet Olap_Connection_DS = new DataSet();
             string Spr = "Sp_Get_Olap_Connection";
@@ -208,7 +210,7 @@ namespace TimeKeeperApp
                 // Main_Name is not in its schema, the indexers yield null and the failure shows up
                 // inside the try below as log entry 7 or 8.
                 var oTable1 = OlapDB.DataSourceViews[0].Schema.Tables[Row6["Olap_Table"].ToString()];
-                var oColumn1 = oTable1.Columns[Row6["Main_Name"].ToString()];
+                var oColumn1 = oTable1?.Columns[Row6["Main_Name"].ToString()];
                 // The trailing literal picks the first language slot, and slot 2 is requested
                 // further down. The LangID each slot maps to comes from the returned row, not from
                 // this number.

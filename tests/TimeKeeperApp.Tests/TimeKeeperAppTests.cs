@@ -113,5 +113,41 @@ namespace TimeKeeperApp.Tests
 
             Assert.Equal(new List<int> { 5, 6 }, LoggedSteps());
         }
+
+        [Fact]
+        public void TableMissingFromTheDsvLogsSteps7And8AndTheRunGoesOn()
+        {
+            Sql("insert into dbo.admin_olap_connection (olap_connection_string, olap_db_name) values (@p0, 'TkTest')", "Data Source=" + folder);
+            Sql("insert into dbo.admin_olap_attributes values ('Employee', 'Department', 1, 'dim_department', 'department', 'department_he')");
+            Sql("insert into dbo.admin_olap_attribute_translations values ('Employee', 'Department', 1, 1037, 'a'), ('Employee', 'Department', 2, 1033, 'b')");
+
+            Module1.Main();
+
+            Assert.Equal(new List<int> { 7, 8, 3, 4, 6 }, LoggedSteps());
+        }
+
+        [Fact]
+        public void UnreachableDatabaseEndsTheRunWithEntry1OnTheConsole()
+        {
+            // Run as its own process: its configuration names a port that nothing listens on.
+            var listener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((System.Net.IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            string bin = AppDomain.CurrentDomain.BaseDirectory;
+            foreach (string file in new[] { "TimeKeeperApp.exe", "Microsoft.AnalysisServices.dll" })
+                File.Copy(Path.Combine(bin, file), Path.Combine(folder, file));
+            string root = bin;
+            while (!File.Exists(Path.Combine(root, "017_TimeKeeperApp/src/App.config"))) root = Path.GetDirectoryName(root);
+            File.WriteAllText(Path.Combine(folder, "TimeKeeperApp.exe.config"),
+                File.ReadAllText(Path.Combine(root, "017_TimeKeeperApp/src/App.config")).Replace("127.0.0.1,1433", "127.0.0.1," + port));
+
+            Process p = Process.Start(new ProcessStartInfo("mono", "TimeKeeperApp.exe") { UseShellExecute = false, WorkingDirectory = folder, RedirectStandardError = true });
+            string error = p.StandardError.ReadToEnd();
+            p.WaitForExit();
+
+            Assert.Equal(1, p.ExitCode);
+            Assert.Equal("Can't connect to SQL database! Check the Olap_Roles.exe.Config File to edit the connection string...", error.Trim());
+        }
     }
 }
