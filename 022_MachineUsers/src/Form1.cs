@@ -66,14 +66,14 @@ namespace MachineUsers
 
         private void cmdOk_Click(object sender, EventArgs e)
         {
-            // Set before the selection check, so a rejected OK followed by closing the window
-            // still reports success with a null user.
-            m_FinishSuccess = true;
             if (lsvGroups.SelectedItems.Count == 0)
             {
                 MessageBox.Show("You must select an active user in order to proceed!!!", "No Active User", MessageBoxButtons.OK, MessageBoxIcon.Hand);
                 return;
             }
+            // Set after the selection check, so a rejected OK followed by closing the window
+            // does not report success.
+            m_FinishSuccess = true;
             // Text of the first column is the account name, qualified with the domain when a
             // filter was used.
             m_SelectedUser = lsvGroups.SelectedItems[0].Text;

@@ -118,9 +118,9 @@ namespace MachineUsers
                                     add = false;
                                 if (add)
                                 {
-                                    // Only filtered searches prefix the domain and skip repeats
-                                    // here; unfiltered results keep bare names and rely on the
-                                    // merge below.
+                                    // Only filtered searches prefix the domain and join a repeat's
+                                    // group to its first entry here; unfiltered results keep bare
+                                    // names and rely on the merge below.
                                     if (findUser != "")
                                     {
                                         if (user.ToUpper().Contains(findUser.ToUpper()))
@@ -134,7 +134,10 @@ namespace MachineUsers
                                             foreach (UserData ud2 in ud)
                                             {
                                                 if (ud2.User == user)
+                                                {
+                                                    ud2.Group = ud2.Group + ", " + name;
                                                     add = false;
+                                                }
                                             }
                                         }
                                         else

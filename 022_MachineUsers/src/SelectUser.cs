@@ -10,8 +10,8 @@ namespace MachineUsers
         private bool m_FinishSuccess;
 
         /// <summary>
-        /// Blocks until the dialog closes, then copies its outcome. User can be null even when
-        /// finishSuccess is true, so callers should check both.
+        /// Blocks until the dialog closes, then copies its outcome and disposes the dialog.
+        /// finishSuccess is true only when OK was pressed with a user selected.
         /// </summary>
         public void GetUser()
         {
@@ -19,6 +19,7 @@ namespace MachineUsers
             f.ShowDialog();
             m_FinishSuccess = f.finishSuccess;
             m_user = f.SelectedUser;
+            f.Dispose();
         }
 
         public string User

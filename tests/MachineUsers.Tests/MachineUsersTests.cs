@@ -74,5 +74,49 @@ namespace MachineUsers.Tests
             Assert.True(s.finishSuccess);
             Assert.Equal("root", s.User);
         }
+
+        [Fact]
+        public void DialogClosedAfterOkWithoutSelectionReportsNoSuccess()
+        {
+            // OK with no row selected, the warning dismissed, then the window closed. The click is
+            // posted, so the timer keeps ticking while the warning's own loop runs.
+            int step = 0;
+            Timer t = new Timer();
+            t.Interval = 500;
+            t.Tick += delegate
+            {
+                foreach (Form f in Application.OpenForms)
+                {
+                    if (step == 0 && f is Form1 && f.Visible)
+                    {
+                        step = 1;
+                        Button ok = (Button)f.Controls.Find("cmdOk", true)[0];
+                        f.BeginInvoke((MethodInvoker)delegate { ok.PerformClick(); });
+                        return;
+                    }
+                    if (step == 1 && !(f is Form1) && f.Visible)
+                    {
+                        step = 2;
+                        f.Close();
+                        return;
+                    }
+                    if (step == 2 && f is Form1)
+                    {
+                        t.Stop();
+                        f.Close();
+                        return;
+                    }
+                }
+            };
+            t.Start();
+
+            SelectUser s = new SelectUser();
+            s.GetUser();
+            t.Dispose();
+
+            Assert.Equal(2, step);
+            Assert.False(s.finishSuccess);
+            Assert.Null(s.User);
+        }
     }
 }
