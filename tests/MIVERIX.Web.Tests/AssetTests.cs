@@ -33,7 +33,7 @@ public class AssetTests
     }
 
     [Fact]
-    public void UploadedFileIsListedByTheAssetBrowserAndAMissingFileIsReported()
+    public void UploadedFileIsListedByTheAssetBrowserAndAMissingFileOrAPageIsRefused()
     {
         string entityType = "t" + Guid.NewGuid().ToString("N").Substring(0, 8);
         try
@@ -41,6 +41,10 @@ public class AssetTests
             string page = Upload(entityType, 7, "note.txt", "hello");
             Assert.Contains("uploaded successfully", page);
             Assert.Contains("id=\"txtSaved\" type=\"hidden\" value=\"1\"", page);
+            // a page is not stored where the server would run it
+            page = Upload(entityType, 7, "note.aspx", "<%= 6 * 7 %>");
+            Assert.Contains("<div id=\"txtOutput\">Error saving <br>", page);
+            Assert.Contains("id=\"txtSaved\" type=\"hidden\" value=\"2\"", page);
 
             Site.Register(true);
             string sid = Site.Login(Site.NewUser((int)Account.enUserTypes.Worker), "pw");

@@ -22,6 +22,9 @@ namespace MIVERIX.Web.TemplatesServer.Assets
     protected System.Web.UI.HtmlControls.HtmlForm Form1;
     protected System.Web.UI.HtmlControls.HtmlGenericControl txtOutput;
 
+    // Files the server would run or read as its own (pages, handlers, services, configuration) are not stored under the web root.
+    private static readonly string[] serverExtensions = { ".aspx", ".asmx", ".ashx", ".asax", ".ascx", ".axd", ".master", ".rem", ".soap", ".svc", ".xamlx", ".xoml", ".config", ".asp", ".asa", ".cer", ".cdx", ".shtml", ".shtm", ".stm", ".cshtml", ".vbhtml" };
+
 
 
     /*********************************************************
@@ -50,6 +53,8 @@ namespace MIVERIX.Web.TemplatesServer.Assets
 
 
           fileName = System.IO.Path.GetFileName(txtFile.PostedFile.FileName);
+          if (Array.IndexOf(serverExtensions, System.IO.Path.GetExtension(fileName.TrimEnd('.', ' ')).ToLowerInvariant()) >= 0)
+            throw new ArgumentException("This type of file cannot be uploaded");
           bool exists = System.IO.Directory.Exists(path);
 
           if (!exists)
