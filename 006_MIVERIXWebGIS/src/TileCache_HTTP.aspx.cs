@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Net;
+using System.Configuration;
 
 namespace MIVERIX.Web.GIS
 {
@@ -78,9 +79,10 @@ namespace MIVERIX.Web.GIS
                     {
                         Directory.CreateDirectory(directory_fld);
                     }
-                    WebClient webClient = new WebClient();
-
-                    webClient.DownloadFile(url_value, file_virtual_path);
+                    using (WebClient webClient = new WebClient())
+                    {
+                        webClient.DownloadFile(url_value, file_virtual_path);
+                    }
 
                     Server.Transfer(url_path + file_path);
                 }
@@ -88,6 +90,9 @@ namespace MIVERIX.Web.GIS
             catch(Exception ex)
             {
                 String msg = ex.Message;
+                // a tile that could not be fetched or written is answered with an error status, not an empty image
+                if (!(ex is System.Threading.ThreadAbortException))
+                    Response.StatusCode = 500;
             }
         }
 
@@ -107,9 +112,10 @@ namespace MIVERIX.Web.GIS
             {
                 string address = "203.0.113.21";
                 string port = "8080";
-                string user_name = "proxyuser";
-                string user_pwd = "<proxy-password>";
-                string user_domain = "DOMAIN";
+                // the proxy account is web.config's (appSettings ProxyUserName, ProxyPassword, ProxyDomain)
+                string user_name = ConfigurationManager.AppSettings["ProxyUserName"];
+                string user_pwd = ConfigurationManager.AppSettings["ProxyPassword"];
+                string user_domain = ConfigurationManager.AppSettings["ProxyDomain"];
 
                 WebProxy proxy = new WebProxy(address, Int32.Parse(port));
                 NetworkCredential credential = new NetworkCredential(user_name, user_pwd, user_domain);
