@@ -12,7 +12,7 @@ public partial class HTTP_Proxy : System.Web.UI.Page
         WebResponse xResponse = null;
         string sBaseURL = ConfigurationManager.AppSettings["BaseURL"];
         string sAction = Request.QueryString["Action"];
-        string sURL = sBaseURL + "?Action=" + sAction;
+        string sURL = sBaseURL + "?Action=" + System.Web.HttpUtility.UrlEncode(sAction);
         try {
             string sSID = handleCyrefenLogin(sBaseURL);
             if (sSID != null && sSID != String.Empty) {
@@ -20,15 +20,17 @@ public partial class HTTP_Proxy : System.Web.UI.Page
             }
         }
         catch (Exception eCyrefen) {
-            //do nothing
+            // without the proxy's session no call can be forwarded: the login's error is the answer
+            MIVERIX.Web.Misc.ShowErrorAsXml(Response, eCyrefen, null);
+            return;
         }
         string sUID = Request.QueryString["UID"];
         if (sUID != null && sUID != String.Empty) {
-            sURL += "&UID=" + sUID;
+            sURL += "&UID=" + System.Web.HttpUtility.UrlEncode(sUID);
         }
         string sCKEY = Request.QueryString["CKEY"];
         if (sCKEY != null && sCKEY != String.Empty) {
-            sURL += "&CKEY=" + sCKEY;
+            sURL += "&CKEY=" + System.Web.HttpUtility.UrlEncode(sCKEY);
         }
         xRequest = System.Net.WebRequest.Create( sURL );
         xRequest.ContentType = "text/xml";
@@ -90,6 +92,8 @@ public partial class HTTP_Proxy : System.Web.UI.Page
             XmlDocument doc = new XmlDocument();
             doc.Load( xResponse.GetResponseStream() );
             sSID = doc.DocumentElement.GetAttribute("SID");
+            if (sSID == String.Empty)
+                throw new Exception(doc.DocumentElement.GetAttribute("Description"));
 
             DateTime dNow = System.DateTime.Now;
             Cache.Add ("CyrefenLoginSid", sSID, null, dNow.AddDays(1), System.Web.Caching.Cache.NoSlidingExpiration, System.Web.Caching.CacheItemPriority.Normal, null);

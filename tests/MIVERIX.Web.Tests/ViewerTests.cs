@@ -233,6 +233,8 @@ public class ViewerTests
         {
             string nav = Site.Text(Site.Get("HTTP_Proxy.aspx?Action=GetNavigationData"));
             Assert.Contains("<Navigation UserCaption=\"" + Site.Sql("select usercaption from users where username = 'admin'") + "\" IE=\"1\"", nav);
+            // a separator in a value stays in the value: the site gets no action of that name, and no second parameter
+            Assert.Equal("", Site.Text(Site.Get("HTTP_Proxy.aspx?Action=" + Uri.EscapeDataString("GetNavigationData&UID=1"))));
             string rows = Site.Text(Site.Get("HTTP_Proxy.aspx?Action=ExecSQL", null, "POST", "<Q DataSource=\"" + ds + "\" Source=\"select region from " + table + " order by region\"/>", "text/xml"));
             Assert.Contains("<Rows><Row region=\"North\" /><Row region=\"South\" /></Rows>", rows);
         }
