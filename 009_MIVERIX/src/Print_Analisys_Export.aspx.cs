@@ -410,7 +410,7 @@ namespace MIVERIX {
 			
 			string fld, val;
 			int iRow = 0, iCol = 0;
-			int rowHeight = 3000/rowFields.Count;
+			int rowHeight = 3000/System.Math.Max(rowFields.Count,1);
 			rowHeight = System.Math.Min(rowHeight,20);
 			tbl.SetRowHeight(0,rowHeight);
 			foreach(XmlElement colNode in colFields) {
@@ -642,7 +642,7 @@ namespace MIVERIX {
 			int iRow = 0;
 			int iCol = iMaxColSpan;
 			int span;
-			int rowHeight = 3000/rowValues.Count;
+			int rowHeight = 3000/System.Math.Max(rowValues.Count,1);
 			rowHeight = System.Math.Min(rowHeight,20);
 			string sPath = "";
 			for (int i = 0 ; i < iMaxRowSpan; i++) {

@@ -56,6 +56,7 @@ namespace MIVERIX.SYVELIN.Entities.User
             
 
                     XmlDocument xmlDocument = new XmlDocument();
+                    xmlDocument.XmlResolver = null;
                     xmlDocument.Load(in_Stream);
 
                     int status = Convert.ToInt32(((XmlElement)(xmlDocument.DocumentElement)).GetAttribute("Status"));
@@ -80,6 +81,7 @@ namespace MIVERIX.SYVELIN.Entities.User
 
 
             XmlDocument xmlDocument = new XmlDocument();
+            xmlDocument.XmlResolver = null;
             xmlDocument.Load(in_Stream);
 
             int status = Convert.ToInt32(((XmlElement)(xmlDocument.DocumentElement)).GetAttribute("Status"));
