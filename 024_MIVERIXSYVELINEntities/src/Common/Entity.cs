@@ -207,6 +207,7 @@ namespace MIVERIX.SYVELIN.Entities.Common
             }
 
             XmlDocument xmlRequest = new XmlDocument();
+            xmlRequest.XmlResolver = null;
             xmlRequest.Load(stream);
             XmlElement rootNodeRequest = xmlRequest.DocumentElement;
 
@@ -277,6 +278,7 @@ namespace MIVERIX.SYVELIN.Entities.Common
         public virtual object save(Stream stream)
         {
             XmlDocument xmlRequest = new XmlDocument();
+            xmlRequest.XmlResolver = null;
             xmlRequest.Load(stream);
             return save(xmlRequest);
         }
@@ -489,6 +491,7 @@ namespace MIVERIX.SYVELIN.Entities.Common
            }
 
             XmlDocument xmlRequest = new XmlDocument();
+            xmlRequest.XmlResolver = null;
             xmlRequest.Load(stream);
             XmlElement rootNodeRequest = xmlRequest.DocumentElement;
 
@@ -556,6 +559,7 @@ namespace MIVERIX.SYVELIN.Entities.Common
         protected SqlParameter[] procParams(Stream stream)
         {
             XmlDocument xInDoc = new XmlDocument();
+            xInDoc.XmlResolver = null;
             xInDoc.Load(stream);
 
             XmlElement aElement = (XmlElement)xInDoc.DocumentElement;

@@ -38,6 +38,7 @@ namespace MIVERIX.SYVELIN.Entities.PrivateReport
         public override object save(Stream stream)
         {
             XmlDocument doc = new XmlDocument();
+            doc.XmlResolver = null;
             doc.Load(stream);
             return this.save(doc);
         }

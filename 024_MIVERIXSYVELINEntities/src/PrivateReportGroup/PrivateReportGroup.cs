@@ -34,6 +34,7 @@ namespace MIVERIX.SYVELIN.Entities.PrivateReportGroup
         public override object save(Stream stream)
         {
             XmlDocument xmlDoc = new XmlDocument();
+            xmlDoc.XmlResolver = null;
             xmlDoc.Load(stream);            
             XmlElement elem = (XmlElement)xmlDoc.DocumentElement.FirstChild;
             // The saved element is the root's first child, as in the base save.

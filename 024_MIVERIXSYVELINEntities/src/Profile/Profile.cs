@@ -41,6 +41,7 @@ namespace MIVERIX.SYVELIN.Entities.Profile
         public object importFromAD(Stream in_Stream)
         {
             XmlDocument doc = new XmlDocument();
+            doc.XmlResolver = null;
             doc.Load(in_Stream);
 
             int status = Convert.ToInt32(doc.DocumentElement.GetAttribute("Status"));

@@ -36,6 +36,7 @@ namespace MIVERIX.SYVELIN.Entities.PublicReport
         public override object save(Stream stream)
         {
             XmlDocument xmlDoc = new XmlDocument();
+            xmlDoc.XmlResolver = null;
             xmlDoc.Load(stream);
 
             return save(xmlDoc);

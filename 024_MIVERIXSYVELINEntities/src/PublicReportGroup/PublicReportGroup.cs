@@ -39,6 +39,7 @@ namespace MIVERIX.SYVELIN.Entities.PublicReportGroup
         public override object save(Stream stream)
         {
             XmlDocument xmlDoc = new XmlDocument();
+            xmlDoc.XmlResolver = null;
             xmlDoc.Load(stream);
             XmlElement elem = (XmlElement)xmlDoc.DocumentElement.FirstChild;
             // The same first-child rule as the base save applies.
