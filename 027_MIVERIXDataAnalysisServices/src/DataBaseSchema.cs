@@ -102,9 +102,7 @@ namespace MIVERIX.Data.AnalysisServices
 
                 if (ncurrlevel >= level)
                 {
-                    if (ncurrlevel > level)
-                        level = ncurrlevel;
-                    appendChild((XmlElement)parent.AppendChild(node), list, level + 1);
+                    appendChild((XmlElement)parent.AppendChild(node), list, ncurrlevel + 1);
                     node = (XmlElement)list.FirstChild;
                 }
                 else
@@ -150,11 +148,11 @@ namespace MIVERIX.Data.AnalysisServices
                 dim.SetAttribute("Id", dimValid.GetAttribute("Id"));
 
                 int valid = Convert.ToInt32(dimValid.GetAttribute("STATUS"));
-                // A denied status throws before the removal branch below, so denied dimensions
-                // never reach that branch.
+                // A denied dimension throws unless it lies under the slicers, where the branch below
+                // removes it as it removes a dimension with KPIs-only access.
                 if(valid!=(int)Status.SBSS_NONE)
                 {
-                    if(valid==(int)Status.SBSS_DENIED)
+                    if(valid==(int)Status.SBSS_DENIED && getNodeAncesstorType(dim.ParentNode)!=XMDXLNodeType.xmdxlSlicer)
                     {
                         throw(new Exception("User is not authorised to access the dimension " + dim.GetAttribute("UniqueName")));
                     }

@@ -124,14 +124,10 @@ namespace MIVERIX.Data.AnalysisServices
 				
 				if (ncurrlevel >= level)
 				{
-					// A deeper level than expected, such as a gap from 0 to 2, becomes the level
-					// here, so the nodes that follow nest under this node instead of stopping the
-					// walk.
-					if (ncurrlevel > level)
-						level = ncurrlevel;
-					// Children must sit at least one level deeper than this node. A sibling at the
-					// same level ends the recursion and is taken by the caller's loop.
-					appendChild((XmlElement)parent.AppendChild(node), list, level+1);
+					// Children must sit at least one level deeper than this node's own level, also
+					// after a gap such as from 0 to 2. A node no deeper than this one ends the
+					// recursion and is taken by the caller's loop.
+					appendChild((XmlElement)parent.AppendChild(node), list, ncurrlevel+1);
 					node = (XmlElement)list.FirstChild;
 				}
 				else

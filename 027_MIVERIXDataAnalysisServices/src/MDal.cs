@@ -673,7 +673,7 @@ namespace MIVERIX.Data.AnalysisServices {
                             dimensionHierarchies.Add(new List<Member>());
                         }
                         Member cm = p.Members[j];
-                        if (dimensionHierarchies[j].Count < j + 1 || dimensionHierarchies[j][dimensionHierarchies[j].Count - 1].LevelDepth < cm.LevelDepth) {
+                        if (dimensionHierarchies[j].Count == 0 || dimensionHierarchies[j][dimensionHierarchies[j].Count - 1].LevelDepth < cm.LevelDepth) {
                             dimensionHierarchies[j].Add(cm);
                         }
                     }
@@ -771,7 +771,7 @@ namespace MIVERIX.Data.AnalysisServices {
 
                 cAxis = xmlDoc.CreateElement(ROWS_TAGNAME);
                 currentEl = (XmlElement)cellSet.AppendChild(cAxis);
-                axis = cs.Axes[1];
+                axis = cs.Axes.Count > 1 ? cs.Axes[1] : fAxis;
                 int rowCt = axis.Positions.Count;
                 for (int i = 0; i < rowCt; i++) {
                     Microsoft.AnalysisServices.AdomdClient.Position p = axis.Positions[i];
@@ -780,7 +780,7 @@ namespace MIVERIX.Data.AnalysisServices {
                             dimensionHierarchies.Add(new List<Member>());
                         }
                         Member cm = (Member)p.Members[j];
-                        if (dimensionHierarchies[j].Count < j + 1 || dimensionHierarchies[j][dimensionHierarchies[j].Count - 1].LevelDepth < cm.LevelDepth) {
+                        if (dimensionHierarchies[j].Count == 0 || dimensionHierarchies[j][dimensionHierarchies[j].Count - 1].LevelDepth < cm.LevelDepth) {
                             dimensionHierarchies[j].Add(cm);
                         }
                     }
@@ -1037,7 +1037,7 @@ namespace MIVERIX.Data.AnalysisServices {
         /// <param name="ver8">if server is 8</param>
         /// <returns></returns>
         private static void fixAxis(XmlElement axis, Boolean ver8) {
-            XmlElement startEl = (XmlElement)axis.SelectSingleNode("Set");
+            XmlElement startEl = (XmlElement)axis.SelectSingleNode("Set[Set]");
             if (startEl == null) {
                 return;
             }
@@ -1260,7 +1260,7 @@ namespace MIVERIX.Data.AnalysisServices {
                 if (xAxis.HasChildNodes) {
                     mdxSelect += generateMDXAxis(xAxis, ref mdxCalcMem, ver8);
                 }
-                mdxSelect += ON_COLUMNS;
+                mdxSelect += xmdxlEl.SelectSingleNode("yAxis") == null ? " on columns " : ON_COLUMNS;
             }
 
             XmlElement yAxis = (XmlElement)xmdxlEl.SelectSingleNode("yAxis");
@@ -1977,17 +1977,11 @@ namespace MIVERIX.Data.AnalysisServices {
                     }
                     mdxExcept += eltMDXName;
                 }
-                if (theSum) {
-                    if (needComma) {
-                        calc += COMMA;
-                    }
-                    calc += mdxExcept;
-                }
                 needComma = true;
             }
             if (theSum) {
                 formulaMDX = " {" + (totalAtEnd ? formulaMDX + COMMA + aggName : aggName + COMMA + formulaMDX) + "} ";
-                calc += "})'";
+                calc += mdxExcept + "})'";
                 if (mdxCalcMem == "") {
                     mdxCalcMem += WITH;
                 }
@@ -2012,7 +2006,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     return true;
                 }
                 else if (cmp.Contains(unq)) {
-                    mdxExcept.Replace(cmp, search);
+                    mdxExcept = mdxExcept.Replace(cmp.Substring(cmp.LastIndexOf('>') + 1), search);
                     memberList[i] = unq;
                     return true;
                 }
@@ -2218,18 +2212,18 @@ namespace MIVERIX.Data.AnalysisServices {
                 }
                 string elementMDX = "";
                 if (elementType == MEMBER_TAGNAME) {
-                    tupleMDX += createMemberMDX(element);
+                    elementMDX = createMemberMDX(element);
                 }
                 else if (elementType == "Formula") {
-                    tupleMDX += createFormulaMDX(element, ref mdxCalcMem, ver8);
+                    elementMDX = createFormulaMDX(element, ref mdxCalcMem, ver8);
                 }
                 else if (elementType == FUNCTION_ATTR) {
-                    tupleMDX += createFunctionMDX(element, ref mdxCalcMem, ver8);
+                    elementMDX = createFunctionMDX(element, ref mdxCalcMem, ver8);
                 }
                 else if (elementType == "timeMember" || elementType == "timeSet") {
                     elementMDX = createTimeMDX((XmlElement)element, ref mdxCalcMem);
-                    tupleMDX += elementMDX;
                 }
+                tupleMDX += elementMDX;
                 if (theSum) {
                     if (needComma) {
                         calc += COMMA;
@@ -2250,7 +2244,7 @@ namespace MIVERIX.Data.AnalysisServices {
                 tupleMDX = " (" + tupleMDX + ") ";
             }
             if (setcall > 0) {
-                tupleMDX = tupleMDX + " * " + createSetMDX((XmlElement)tupleXml.ChildNodes[setcall], ref mdxCalcMem, false, true, ver8) + ")";
+                tupleMDX = tupleMDX + " * " + createSetMDX((XmlElement)tupleXml.ChildNodes[setcall], ref mdxCalcMem, false, true, ver8);
             }
             return tupleMDX;
         }

@@ -13,7 +13,7 @@ using Xunit;
 public class OlapTests
 {
     const string Bikes = "[Product].[Products].[Category].&amp;[1]", Clothing = "[Product].[Products].[Category].&amp;[2]";
-    const string Y2023 = "[Time].[Calendar].[Year].&amp;[2023]", Y2024 = "[Time].[Calendar].[Year].&amp;[2024]";
+    const string Y2023 = "[Time].[Calendar].[Year].&amp;[2023]", Y2024 = "[Time].[Calendar].[Year].&amp;[2024]", Amount = "[Measures].[Amount]";
 
     static string NewDataSource()
     {
@@ -43,10 +43,16 @@ public class OlapTests
     }
 
     static string Criteria(string ds, string columns, string rows, string slicer = "[Measures].[Amount]") =>
-        "<Criteria DataSource='" + ds + "' Cube='Sales'><xAxis><Set>" + columns + "</Set></xAxis><yAxis><Set>" + rows + "</Set></yAxis>"
+        Axes(ds, "<Set>" + columns + "</Set>", rows == null ? null : "<Set>" + rows + "</Set>", slicer);
+
+    // a criteria of the given xAxis and yAxis content (no yAxis when null)
+    static string Axes(string ds, string xAxis, string yAxis, string slicer = "[Measures].[Amount]") =>
+        "<Criteria DataSource='" + ds + "' Cube='Sales'><xAxis>" + xAxis + "</xAxis>" + (yAxis == null ? "" : "<yAxis>" + yAxis + "</yAxis>")
         + (slicer == null ? "" : "<Slicers><Slicer>" + M(slicer) + "</Slicer></Slicers>") + "</Criteria>";
 
     static string M(string uniqueName) => "<Member UniqueName='" + uniqueName + "'/>";
+
+    static string Mdx(string uniqueName) => uniqueName.Replace("&amp;", "&");
 
     static string[] Cells(XmlElement cellset) =>
         cellset.SelectNodes("//Cell").Cast<XmlElement>().Select(c => c.GetAttribute("Value")).ToArray();
@@ -102,6 +108,52 @@ public class OlapTests
         XmlElement cellset = Post("HTTP_Interfaces.aspx", "ExecCriteria", Login(), Criteria(ds, M(Y2023) + M(Y2024), M(Bikes) + M(Clothing)));
         Assert.Equal(new[] { "Bikes", "Clothing" }, cellset.SelectNodes("yAxis/Set/Member/@Name").Cast<XmlNode>().Select(a => a.Value));
         Assert.Equal(new[] { "450", "250", "30", "62.5" }, Cells(cellset));
+    }
+
+    [Fact]
+    public void NestedSetsOfAnAxisAreCrossJoinedWithEachLevelNamedOnce()
+    {
+        string ds = NewDataSource(), sid = Login();
+        XmlElement rows = Post("HTTP_Interfaces.aspx", "ExecCriteria", sid, Criteria(ds, M(Amount), M(Bikes) + M(Clothing) + "<Set>" + M(Y2023) + M(Y2024) + "</Set>", null));
+        Assert.Equal(new[] { "Category", "Year" }, rows.SelectNodes("yAxis/Levels/Dimension/Level/@Name").Cast<XmlNode>().Select(a => a.Value));
+        Assert.Equal(new[] { "450", "250", "30", "62.5" }, Cells(rows));
+        XmlElement columns = Post("HTTP_Interfaces.aspx", "ExecCriteria", sid, Criteria(ds, M(Y2023) + M(Y2024) + "<Set>" + M(Amount) + "</Set>", M(Bikes), null));
+        Assert.Equal(new[] { "Year", "MeasuresLevel" }, columns.SelectNodes("xAxis/Levels/Dimension/Level/@Name").Cast<XmlNode>().Select(a => a.Value));
+        Assert.Equal(new[] { "450", "250" }, Cells(columns));
+    }
+
+    [Fact]
+    public void ANestedSetAfterAFlatSetAndTheSetOfATupleAreCrossJoined()
+    {
+        string ds = NewDataSource(), sid = Login();
+        XmlElement union = Post("HTTP_Interfaces.aspx", "ExecCriteria", sid, Axes(ds, "<Set>" + M(Amount) + "</Set>", "<Set><Tuple>" + M(Bikes) + M(Y2023)
+            + "</Tuple></Set><Operand Value=' + '/><Set>" + M(Clothing) + "<Set>" + M(Y2024) + "</Set></Set>", null));
+        Assert.Equal(new[] { "450", "62.5" }, Cells(union));
+        XmlElement tuple = Post("HTTP_Interfaces.aspx", "ExecCriteria", sid, Axes(ds, "<Set>" + M(Amount) + "</Set>", "<Tuple>" + M(Bikes) + "<Set>" + M(Y2023) + M(Y2024) + "</Set></Tuple>", null));
+        Assert.Equal(new[] { "450", "250" }, Cells(tuple));
+    }
+
+    [Fact]
+    public void SumsOfASetAndOfATupleAreDefinedOverEachOfTheirMembersOnce()
+    {
+        string ds = NewDataSource(), sid = Login();
+        XmlElement set = Post("HTTP_Interfaces.aspx", "ExecCriteria", sid, Axes(ds, "<Set>" + M(Y2023) + "</Set>",
+            "<Set Sum='1' Dimension='[Product].[Products]' Name='Total'>" + M(Bikes) + M(Clothing) + "</Set>"));
+        Assert.Equal(new[] { "480", "450", "30" }, Cells(set));
+        Assert.Contains("'aggregate({" + Mdx(Bikes) + "," + Mdx(Clothing) + "})'", set.SelectSingleNode("MDX").InnerText);
+        XmlElement tuple = Post("HTTP_Interfaces.aspx", "ExecCriteria", sid, Axes(ds, "<Set>" + M(Amount) + "</Set>",
+            "<Tuple Sum='1' Dimension='[Time].[Calendar]' Name='All years'>" + M(Bikes) + "</Tuple>", null));
+        Assert.Contains("'sum({" + Mdx(Bikes) + "})'", tuple.SelectSingleNode("MDX").InnerText);
+    }
+
+    [Fact]
+    public void AGridOfOnlyAColumnAxisReturnsItsCells()
+    {
+        string ds = NewDataSource(), sid = Login();
+        Assert.Equal(new[] { "480", "312.5" }, Cells(Post("HTTP_Interfaces.aspx", "ExecCriteria", sid, Criteria(ds, M(Y2023) + M(Y2024), null))));
+        XmlElement cell = Post("HTTP_Interfaces.aspx", "ExecMDXRetScalar", sid, "<M DataSource='" + ds
+            + "' Source='select {" + Bikes + ", " + Clothing + "} on columns from [Sales]'/>");
+        Assert.Equal("792.5", cell.GetAttribute("Value"));
     }
 
     [Fact]
