@@ -230,7 +230,6 @@ Public Class cCom
                 End If
                 pgb.Value = 20
                 pgb.Refresh()
-                gStartIndStatus = 0
                 For i1 = 0 To 2
                     If gaPresentPlan(i1) Then
                         lstForms.Add(New frmSql(i1))
@@ -485,6 +484,7 @@ Public Class cCom
                                                             ' Applies the same "Database" to "Initial Catalog"
                                                             ' rewrite as CorrectWebConfig.
                                                             xn1.InnerText = tString.Replace("Database", "Initial Catalog")
+                                                            IsWrite = True
                                                         End If
                                                     Next
                                                 End If

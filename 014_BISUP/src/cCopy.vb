@@ -345,7 +345,7 @@ Public Class cCopy
                 End If
             Next
 
-            Return True
+            Return bRes
 
         Catch ex As Exception
             clsInstall.ErrMsg &= "CopyDir_B : " & ex.Message & vbCr
@@ -502,8 +502,8 @@ Public Class cCopy
 
 
     ''' <summary>
-    ''' True means regsvr32 exited within the wait: 300 polls of 50 ms, about 15 s. If it is still
-    ''' running, it is killed and False is returned.
+    ''' True means regsvr32 exited with code 0 within the wait: 300 polls of 50 ms, about 15 s. If it
+    ''' is still running, it is killed and False is returned.
     ''' </summary>
     Private Function RegDll(ByVal pathDll As String) As Boolean
         ' Runtime Method
@@ -527,7 +527,7 @@ Public Class cCopy
             Next
 
             If myProcess.HasExited Then
-                Return True
+                Return myProcess.ExitCode = 0
             Else
                 myProcess.Kill()
                 ' Kill does not wait, so this waits for the process to end before returning.

@@ -1,7 +1,8 @@
 Public Class cETL
     ''' <summary>
-    ''' Bit 0 is set once the install folder has been backed up and deleted, bit 1 once the fresh
-    ''' copy has finished. Rollback does nothing unless bit 0 is set.
+    ''' Bit 0 is set once the install folder has been backed up and deleted (or, when deploying to
+    ''' PathChanged, once that folder has been cleared), bit 1 once the fresh copy has finished.
+    ''' Rollback does nothing unless bit 0 is set.
     ''' </summary>
     Dim m_bitStage As New BitArray(2, False)
     
@@ -175,6 +176,7 @@ Public Class cETL
             sErr = "Delete " & sPathChanged
             cCom.clsLog.Write(sErr)
         End If
+        m_bitStage(0) = True
 
         If (cCom.gCancelStart) Then Return Nothing
 

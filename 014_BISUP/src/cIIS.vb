@@ -442,6 +442,10 @@ Public Class cIIS
             Next
         Catch ex As Exception
             CurPath = ex.Message
+        Finally
+            If Not clsIIS Is Nothing Then
+                clsIIS.Dispose()
+            End If
         End Try
         Return ret
     End Function
@@ -466,6 +470,10 @@ Public Class cIIS
             Next
         Catch ex As Exception
             CurPath = ex.Message
+        Finally
+            If Not clsIIS Is Nothing Then
+                clsIIS.Dispose()
+            End If
         End Try
         Return ret
     End Function
@@ -493,6 +501,10 @@ Public Class cIIS
             Next
         Catch ex As Exception
             CurPath = ex.Message
+        Finally
+            If Not clsIIS Is Nothing Then
+                clsIIS.Dispose()
+            End If
         End Try
         Return ret
     End Function

@@ -276,6 +276,7 @@ Public Class cIIS7
                         Exit For
                     End If
                 Next
+                mng.CommitChanges()
             Else
                 exist = False
                 For Each site In mng.Sites
@@ -490,6 +491,10 @@ Public Class cIIS7
         Catch ex As Exception
             Dim str = ex.Message()
             ErrDesc = "WebSites() : " & ex.Message
+        Finally
+            If Not mng Is Nothing Then
+                mng.Dispose()
+            End If
         End Try
         Return sitesList
     End Function
@@ -617,6 +622,7 @@ Public Class cIIS7
                         Exit For
                     End If
                 Next
+                mng.CommitChanges()
             Else                                                            ' Create Web Site
                 ' On a fresh install an existing site with the same name is dropped first, so the
                 ' new site replaces it instead of colliding by name. Exit For right after Remove

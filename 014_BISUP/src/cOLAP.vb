@@ -8,8 +8,9 @@ Public Class cOLAP
     Private _ConnStrOLAP As String
     Private _DatabaseOLAP As String
     ''' <summary>
-    ''' Bit 0 means Create ran a backup and bit 1 means it ran a restore. Both are set whether or
-    ''' not the step succeeded. Rollback reads them to choose what to undo.
+    ''' Bit 0 means Create took a backup and bit 1 means it ran a restore. Bit 0 is set only when
+    ''' the backup succeeded (a failed backup ends Create before the restore); bit 1 is set whether
+    ''' or not the restore succeeded. Rollback reads them to choose what to undo.
     ''' </summary>
     Private m_bitStage As BitArray = New BitArray(3, False)
     Private Sub CreateConnStringOLAP()
@@ -36,6 +37,9 @@ Public Class cOLAP
             End If
             sDBBackUpName = DBBackupPath & "\" & Database & ".abf"
             bStatus = Backup(clsInstall, Database, sDBBackUpName)
+            If Not bStatus Then
+                Return False
+            End If
 
             m_bitStage(0) = True
             ' If the user cancels after the backup, bit 0 is already set, so Rollback can still
@@ -48,8 +52,7 @@ Public Class cOLAP
         End If
         Dim sDBFileNameSource As String
         sDBFileNameSource = DBSourcePath & "\" & Database & ".abf"
-        ' The backup result does not gate the restore, because bStatus is overwritten here. Only
-        ' the restore result decides whether the connection string is rewritten.
+        ' Only the restore result decides whether the connection string is rewritten.
         bStatus = Restore(clsInstall, Database, sDBFileNameSource)
         ' This is set even when Restore returned False, so Rollback will still drop the database.
         m_bitStage(1) = True
@@ -78,9 +81,9 @@ Public Class cOLAP
             Try
                 If System.IO.File.Exists(sDBBackUpName) Then
                     bStatus = Restore(clsInstall, Database, sDBBackUpName)
-                    ' The backup file is deleted even when Restore returned False, because Restore
-                    ' reports failure by return value rather than by throwing.
-                    System.IO.File.Delete(sDBBackUpName)
+                    ' The backup file is deleted only when Restore succeeded, so a failed restore
+                    ' leaves the saved copy in place.
+                    If bStatus Then System.IO.File.Delete(sDBBackUpName)
                 End If
             Catch ex As Exception
                 clsLog.Write("Rollback : " & ex.Message)
@@ -429,6 +432,7 @@ Public Class cOLAP
             Dim sTmp As String
             sTmp = "Cannot backup OLAP Database:" & databaseName & " to abf file:" & backupFilename & " Exception:" & ex.Message
             clsLog.Write(sTmp)
+            clsInstall.ErrMsg = sTmp
             Return False
         Finally
             If oServer.GetConnectionState(True) = ConnectionState.Open Then

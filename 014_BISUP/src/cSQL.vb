@@ -271,6 +271,8 @@ Public Class cSQL
             End If
 
             clsInstall.SetMsg("CompareDB started", 0)
+            ' A result file left by an earlier run must not be read as this run's result.
+            If File.Exists(sRes) Then File.Delete(sRes)
 
             oProcess.StartInfo.FileName = sScript
             oProcess.StartInfo.Arguments = sPar
@@ -1543,6 +1545,7 @@ Public Class cSQL
                         sbackupName = DBBackupPath & "\" & Database & ".bak"
 
                         bIsOK = Backup(clsInstall, Database, sbackupName)
+                        If Not bIsOK Then Return False
 
                         m_bitStage.Item(0) = True 'Mark for backup
                         If cCom.gCancelStart Then Return False
@@ -1597,7 +1600,7 @@ Public Class cSQL
             Return bIsOK
         Catch ex As Exception
             cCom.clsLog.Write("error Create : " & ex.Message)
-            m_clsInstall.ErrMsg = "error Create : " & ex.Message
+            clsInstall.ErrMsg = "error Create : " & ex.Message
             Return False
         End Try
     End Function
@@ -1622,7 +1625,7 @@ Public Class cSQL
             Try
                 If File.Exists(sbackupName) Then
                     bIsOK = Restore(clsInstall, Database, sbackupName, True)
-                    File.Delete(sbackupName)
+                    If bIsOK Then File.Delete(sbackupName)
                 End If
             Catch ex As Exception
                 cCom.clsLog.Write("Rollback : " & ex.Message)

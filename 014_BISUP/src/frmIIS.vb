@@ -152,9 +152,9 @@ Public Class frmIIS
                     MessageBox.Show("Web Site Name " + strMand)
                     Return False
                 End If
-                ' A new site's name must not already exist. List.IndexOf compares exactly and is
-                ' case-sensitive, so "ibrowse" passes when "IBrowse" exists.
-                If clsIIS.WebSites().IndexOf(nameWS) >= 0 Then
+                ' A new site's name must not already exist. Names are compared ignoring case, as
+                ' the server does, so "ibrowse" is refused when "IBrowse" exists.
+                If clsIIS.WebSites().Exists(Function(s) s.ToLower = nameWS.ToLower) Then
                     MessageBox.Show("Web Site " + nameWS + " is quite exist ")
                     Return False
                 End If

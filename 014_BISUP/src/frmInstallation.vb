@@ -195,7 +195,11 @@ Public Class frmInstallation
             sql.DBSourcePath &= "\DWH_ENGLISH"
 
 
-            WriteScriptSqlDWH()
+            If Not WriteScriptSqlDWH() Then
+                clsInstall.ErrMsg += "Error Write First.sql" & vbCrLf
+                Call clsLog.Write("Install Job DWH Errors")
+                Return False
+            End If
             If Not sql.Create(clsInstall) Then
                 Call clsLog.Write("Install DataBase DWH Errors")
                 Return False

@@ -114,9 +114,9 @@ Public Class frmOlap
         If (cmbServerName.Text.Trim = "") Then cmbServerName.Text = My.Computer.Name
 
         Try
-            ' The saved value is the string "0" or "1". A non-numeric or out-of-range value
-            ' throws, and the catch falls back to Windows authentication.
-            cmbAuthentication.SelectedIndex = CInt(cCom.clsSQL.Authentication)
+            ' The value saved for this step is the string "0" or "1". A missing, non-numeric or
+            ' out-of-range value throws, and the catch falls back to Windows authentication.
+            cmbAuthentication.SelectedIndex = Integer.Parse(clsSQL.Authentication)
         Catch ex As Exception
             cmbAuthentication.SelectedIndex = 1
         End Try
@@ -237,7 +237,7 @@ Public Class frmOlap
     Private Sub cmbServerName_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbServerName.Click
 
     End Sub
-    Private Sub cmbServerName_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbServerName.SelectedIndexChanged
+    Private Sub cmbServerName_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbServerName.SelectedIndexChanged, cmbServerName.TextChanged
         _isServerNameChanged = True
         cmbDatabase.DataSource = Nothing
         cmbDatabase.Items.Clear()
@@ -283,8 +283,9 @@ Public Class frmOlap
 
         If gaInstallPlan(3) Then
 
-            ' A prefix match, so a named instance such as "PC1\SQL2" on machine "PC1" is accepted.
-            If Not cmbServerName.Text.ToLower.StartsWith(My.Computer.Name.ToLower) Then
+            ' The machine name alone or with an instance, so "PC1\SQL2" on machine "PC1" is accepted
+            ' and "PC10" is not.
+            If Not (cmbServerName.Text.ToLower = My.Computer.Name.ToLower OrElse cmbServerName.Text.ToLower.StartsWith(My.Computer.Name.ToLower & "\")) Then
                 MessageBox.Show("Database must be on the installation computer", gTitle)
                 Exit Sub
             End If

@@ -211,9 +211,10 @@ Public Class frmSql
     End Sub
     Private Sub cmbServerName_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbServerName.Click
     End Sub
-    Private Sub cmbServerName_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbServerName.SelectedIndexChanged
+    Private Sub cmbServerName_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbServerName.SelectedIndexChanged, cmbServerName.TextChanged
         _isServerNameChanged = True
-        ' A different server invalidates the loaded database list and forces a new listing.
+        ' A different server, picked from the list or typed, invalidates the loaded database list
+        ' and forces a new listing.
         cmbDatabase.DataSource = Nothing : cmbDatabase.Items.Clear()
     End Sub
     Private Function testSQL() As Boolean
@@ -253,18 +254,19 @@ Public Class frmSql
                 MessageBox.Show("Select Data Path", gTitle)
                 Exit Sub
             End If
-            ' A prefix match on the computer name, so "MYPC\SQLEXPRESS" passes on MYPC, while "."
-            ' or "localhost" is rejected.
-            If cmbServerName.Text.ToLower.StartsWith(My.Computer.Name.ToLower()) = False Then
+            ' The computer name alone or with an instance, so "MYPC\SQLEXPRESS" passes on MYPC, while
+            ' "MYPC2", "." or "localhost" is rejected.
+            If Not (cmbServerName.Text.ToLower = My.Computer.Name.ToLower() OrElse cmbServerName.Text.ToLower.StartsWith(My.Computer.Name.ToLower() & "\")) Then
                 MessageBox.Show("Database must be on the installation computer", gTitle)
                 Exit Sub
             End If
         End If
         If gIsNewInstall = False Then
             ' Compares the untrimmed text, so extra spaces alone count as a change and set
-            ' gaChange(1).
+            ' gaChange(1). The authentication is compared as text, so an empty or non-numeric saved
+            ' value counts as a change.
             If cmbServerName.Text <> clsSQL.ServerName OrElse _
-            cmbAuthentication.SelectedIndex <> CInt(clsSQL.Authentication) OrElse _
+            CStr(cmbAuthentication.SelectedIndex) <> clsSQL.Authentication OrElse _
             txtUser.Text <> clsSQL.UserName OrElse _
             txtPassword.Text <> clsSQL.Password OrElse _
             cmbDatabase.Text <> clsSQL.Database _

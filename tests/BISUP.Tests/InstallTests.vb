@@ -69,6 +69,79 @@ Public Class InstallTests
     End Sub
 
     <SqlServerFact>
+    Public Sub AMissingScriptFolderIsReportedAndRolledBack()
+        Using t As New Install()
+            t.MissingTkScripts = True
+            t.Run("100000")
+            Assert.True(t.Boxes.Any(Function(s) s.Contains("error Create")), String.Join(" | ", t.Boxes) & t.Log())
+            Assert.False(File.Exists(Path.Combine(t.InstallDir, gIniName)))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A second installation over the first, where the backup of the installed DWH or OLAP database
+    ''' fails (a folder stands where its backup file goes; as a copy onto a folder goes into it, the
+    ''' OLAP one holds a folder of the catalog file's name): the installation stops and rolls back,
+    ''' and the installed database keeps its data.
+    ''' </summary>
+    <SqlServerFact>
+    Public Sub AFailedBackupStopsTheInstallationBeforeTheDatabaseIsReplaced()
+        For Each part As String In {"DWH", "OLAP"}
+            Using t As New Install()
+                t.Run("111111")
+                Assert.Empty(t.Boxes)
+                Dim catalog As String = Path.Combine(t.Catalogs, t.OLAP & ".xml")
+                Dim cube As New XmlDocument()
+                If part = "DWH" Then
+                    Psql(t.DWH, "CREATE TABLE kept (x int)")
+                    Directory.CreateDirectory(Path.Combine(t.Target, "BACKUP", "DWH", t.DWH & ".bak"))
+                Else
+                    cube.Load(catalog)
+                    cube.DocumentElement.SetAttribute("Kept", "yes")
+                    cube.Save(catalog)
+                    Directory.CreateDirectory(Path.Combine(t.Target, "BACKUP", "OLAP", t.OLAP & ".abf", t.OLAP & ".xml"))
+                End If
+                t.Run("111111")
+                If part = "DWH" Then
+                    Assert.Equal("kept", Psql(t.DWH, "SELECT tablename FROM pg_tables WHERE tablename = 'kept'"))
+                Else
+                    cube.Load(catalog)
+                    Assert.Equal("yes", cube.DocumentElement.GetAttribute("Kept"))
+                End If
+                Assert.True(t.Boxes.Any(Function(s) s.ToLower.Contains("backup")), part & ": " & String.Join(" | ", t.Boxes) & t.Log())
+            End Using
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' IIS 7: a new installation whose virtual directory (mode 0) or web site (mode 1) is already
+    ''' there points it at the installed web files.
+    ''' </summary>
+    <SqlServerFact>
+    Public Sub AnIis7InstallationPointsTheExistingApplicationOrSiteAtTheWebFiles()
+        For Each mode As Integer In {0, 1}
+            Using t As New Install()
+                t.IisMajorVersion = 7
+                t.IisMode = mode
+                File.WriteAllText(t.IisConfig,
+                    "<configuration><system.applicationHost><applicationPools><add name=""DefaultAppPool"" /></applicationPools><sites>" &
+                    "<site name=""Default Web Site"" id=""1""><application path=""/"" applicationPool=""DefaultAppPool""><virtualDirectory path=""/"" physicalPath=""/var/www/html"" /></application>" &
+                    "<application path=""/" & gCyrefen_WebName & """ applicationPool=""DefaultAppPool""><virtualDirectory path=""/"" physicalPath=""/srv/old"" /></application></site>" &
+                    "<site name=""" & gCyrefen_WebName & """ id=""2"" physicalPath=""/srv/old""><application path=""/"" applicationPool=""DefaultAppPool""><virtualDirectory path=""/"" physicalPath=""/srv/old"" /></application></site>" &
+                    "</sites></system.applicationHost></configuration>")
+                t.Run("111111")
+                Assert.Empty(t.Boxes)
+                Dim iis As New XmlDocument()
+                iis.Load(t.IisConfig)
+                Dim pointed As String = If(mode = 0,
+                    "//site[@name='Default Web Site']/application[@path='/" & gCyrefen_WebName & "']/virtualDirectory[@path='/']/@physicalPath",
+                    "//site[@name='" & gCyrefen_WebName & "']/@physicalPath")
+                Assert.Equal(t.Target & "\" & gCyrefen_SDir, iis.SelectSingleNode(pointed).Value)
+            End Using
+        Next
+    End Sub
+
+    <SqlServerFact>
     Public Sub AModifyRunReadsSuppBi()
         Using t As New Install()
             t.Run("000010")
@@ -85,6 +158,44 @@ Public Class InstallTests
                            Assert.Equal(t.TK, lstSQL(0).Database)
                            Assert.Equal("sa", lstSQL(0).UserName)
                            Assert.Equal(t.Target, gInstall_TDir)
+                       End Sub)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' An upgrade whose Supp_BI.xml has no authentication for TK and SQL Server authentication for
+    ''' OLAP: the OLAP page shows its own saved login, and the TK page goes on with the one chosen.
+    ''' </summary>
+    <SqlServerFact>
+    Public Sub AnUpgradeTakesTheSavedLoginOfEachPage()
+        Using t As New Install()
+            Dim server As String = "<ServerName>" & Environment.MachineName & "</ServerName><UserName>sa</UserName>"
+            File.WriteAllText(Path.Combine(t.InstallDir, gIniName),
+                "<ini><Plan><Version>IBrowse 8.08 01/01/2009</Version><InstallPlan>000100</InstallPlan><PresentPlan>110100</PresentPlan></Plan>" &
+                "<BI><Path>" & t.Target & "</Path></BI>" &
+                "<TK><Authentication /><Database>" & t.TK & "</Database>" & server & "</TK>" &
+                "<DWH><Authentication>0</Authentication><Database>" & t.TK & "</Database>" & server & "</DWH>" &
+                "<OLAP><Authentication>0</Authentication><Database>" & t.OLAP & "</Database>" & server & "</OLAP></ini>")
+            OnUiThread(Sub()
+                           clsETL = New cETL()
+                           clsIni = New cIni()
+                           Start("3", "000000", t.InstallDir & "\")
+                           Dim olap As Form = lstForms.OfType(Of frmOlap)().Single()
+                           gcurInd = lstForms.IndexOf(olap)
+                           olap.Show()
+                           Application.DoEvents()
+                           Assert.Equal(0, DirectCast(olap.Controls.Find("cmbAuthentication", True)(0), ComboBox).SelectedIndex)
+                           Assert.Equal("sa", olap.Controls.Find("txtUser", True)(0).Text)
+                           olap.Hide()
+
+                           Dim tk As Form = lstForms.OfType(Of frmSql)().First()
+                           gcurInd = lstForms.IndexOf(tk)
+                           tk.Show()
+                           Application.DoEvents()
+                           DirectCast(tk.Controls.Find("cmbAuthentication", True)(0), ComboBox).SelectedIndex = 0
+                           tk.Controls.Find("txtUser", True)(0).Text = "sa"
+                           Click(tk, "btnNext")
+                           Assert.Equal(lstForms.IndexOf(tk) + 1, gcurInd)
                        End Sub)
         End Using
     End Sub
@@ -137,6 +248,9 @@ Public Class InstallTests
         Public ReadOnly Catalogs As String = NewDir()
         Public ReadOnly IisConfig As String = Path.Combine(NewDir(), "applicationHost.config")
         Public FailingDwhScript As Boolean
+        Public MissingTkScripts As Boolean
+        Public IisMajorVersion As Integer = 6
+        Public IisMode As Integer = 0
         Public Boxes As New List(Of String)
         Private ReadOnly saved As New Dictionary(Of String, String)
         Private savedIis As Object
@@ -159,7 +273,6 @@ Public Class InstallTests
                 "</sites></system.applicationHost></configuration>")
             Using k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\Microsoft\InetStp")
                 savedIis = k.GetValue("MajorVersion")
-                k.SetValue("MajorVersion", 6)
             End Using
             Psql("postgres", "CREATE DATABASE " & TK.ToLower())
         End Sub
@@ -167,8 +280,12 @@ Public Class InstallTests
         ''' <summary>A run of the mode (a first installation unless told) with the plan, page by page, until the installer ends.</summary>
         Public Sub Run(ByVal plan As String, Optional ByVal mode As String = "1")
             If mode = "1" Then InstallMedia.Build(InstallDir, Me)
+            Using k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\Microsoft\InetStp")
+                k.SetValue("MajorVersion", IisMajorVersion)
+            End Using
             OnUiThread(Sub()
-                           ' what a fresh BISUP process starts with (cCom's shared settings objects)
+                           ' what a fresh BISUP process starts with (cCom's shared settings objects, no pooled connections)
+                           System.Data.SqlClient.SqlConnection.ClearAllPools()
                            clsETL = New cETL()
                            clsIni = New cIni()
                            gDWH_DBName = DWH
@@ -196,6 +313,7 @@ Public Class InstallTests
                     page.Controls.Find("txtUser", True)(0).Text = "sa"
                     If gcurInd = lstForms.FindIndex(Function(f) TypeOf f Is frmSql) Then page.Controls.Find("cmbDatabase", True)(0).Text = TK
                 End If
+                If TypeOf page Is frmIIS Then DirectCast(page.Controls.Find("cmbModeIIS", True)(0), ComboBox).SelectedIndex = IisMode
                 Click(page, "btnNext")
                 Assert.True(page IsNot CurrentPage(), page.Name & " did not go on: " & String.Join(" | ", Boxes))
                 page = CurrentPage()
@@ -213,12 +331,20 @@ Public Class InstallTests
             Return String.Join(vbLf, Directory.GetFiles(Path.Combine(InstallDir, gLog_SDir)).Select(Function(f) File.ReadAllText(f)))
         End Function
 
-        ''' <summary>Answers every message box with No (OK when it has no No), keeping its text.</summary>
+        ''' <summary>
+        ''' Answers every message box with No (OK when it has no No), keeping its text; the question
+        ''' whether to install over a database that exists is answered Yes, as for a reinstallation.
+        ''' </summary>
         Private Sub AnswerBoxes()
             For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
                 If f.GetType().Name = "MessageBoxForm" AndAlso f.Visible Then
                     Dim text = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                    Boxes.Add(If(text Is Nothing, f.Text, CStr(text.GetValue(f))))
+                    Dim shown As String = If(text Is Nothing, f.Text, CStr(text.GetValue(f)))
+                    If shown.Contains("quite exists") Then
+                        f.DialogResult = DialogResult.Yes
+                        Continue For
+                    End If
+                    Boxes.Add(shown)
                     f.DialogResult = If(f.Controls.OfType(Of Button)().Any(Function(b) b.DialogResult = DialogResult.No), DialogResult.No, DialogResult.OK)
                 End If
             Next
@@ -253,17 +379,20 @@ Public Class InstallTests
             Dim root As String = RepoRoot()
             Dim media As String = Path.Combine(root, "tests", "BISUP.Tests", "Media")
             CopyDir(Path.Combine(media, "Scripts"), Path.Combine(dir, "Scripts"))
+            If t.MissingTkScripts Then Directory.Delete(Path.Combine(dir, "Scripts", "Installation", "TK_Scripts"), True)
             If t.FailingDwhScript Then
                 File.WriteAllText(Path.Combine(dir, "Scripts", "Installation", "DWH_Scripts", "Zz_Broken.sql"), "SELECT no_such_column FROM no_such_table" & vbLf & "GO" & vbLf)
             End If
             ' Cyrefen: a small database dumped as its .bak
             Dim cyr As String = t.Id & "_media_cyr"
+            Psql("postgres", "DROP DATABASE IF EXISTS " & cyr)
             Psql("postgres", "CREATE DATABASE " & cyr)
             Psql(cyr, "CREATE TABLE media_made (made text); INSERT INTO media_made VALUES ('media')")
             Directory.CreateDirectory(Path.Combine(dir, gCyrefen_SDir))
             Pg("pg_dump", "-Fc -f """ & Path.Combine(dir, gCyrefen_SDir, t.Cyrefen & ".bak") & """ " & cyr)
             ' DWH: the repository's DWH database with the jobs' procedures
             Dim dwh As String = t.Id & "_media_dwh"
+            Psql("postgres", "DROP DATABASE IF EXISTS " & dwh)
             Psql("postgres", "CREATE DATABASE " & dwh)
             Pg("psql", "-q -v ON_ERROR_STOP=1 -d " & dwh & " -f """ & Path.Combine(root, "Database", "dwh", "dwh.sql") & """ -f """ & Path.Combine(media, "DWH_Jobs.sql") & """")
             Directory.CreateDirectory(Path.Combine(dir, "DWH", "DWH_ENGLISH"))

@@ -41,6 +41,18 @@ Public Class WizardTests
     End Sub
 
     <Fact>
+    Public Sub FinishGoesToTheStatusPage()
+        OnUiThread(Sub()
+                       ' an upgrade of the ETL part: the main and ETL folder pages, the TK database page, status, install
+                       Start("3", "000010", NewInstallDir())
+                       Click(CurrentPage(), "btnFinish")
+                       Assert.IsType(Of frmStatus)(CurrentPage())
+                       Assert.True(CurrentPage().Visible)
+                       Assert.False(lstForms(0).Visible)
+                   End Sub)
+    End Sub
+
+    <Fact>
     Public Sub CancelAsksAndExits()
         OnUiThread(Sub()
                        Start("1", "000000", NewInstallDir())
@@ -128,6 +140,31 @@ Public Class WizardTests
                        Assert.Empty(boxes)
                        Dim listed = cmb.Items.Cast(Of DataRowView)().Select(Function(r) CStr(r("Name"))).ToList()
                        Assert.Equal(SqlServerFact.UserDatabases(), listed)
+                   End Sub)
+    End Sub
+
+    <SqlServerFact>
+    Public Sub SqlPageListsTheDatabasesAgainForATypedServer()
+        OnUiThread(Sub()
+                       Start("1", "000010", NewInstallDir())
+                       Dim page As Form = lstForms.OfType(Of frmSql)().First()
+                       gcurInd = lstForms.IndexOf(page)
+                       page.Show()
+                       Application.DoEvents()
+                       page.Controls.Find("cmbServerName", True)(0).Text = "127.0.0.1"
+                       DirectCast(page.Controls.Find("cmbAuthentication", True)(0), ComboBox).SelectedIndex = 0
+                       page.Controls.Find("txtUser", True)(0).Text = SqlServerFact.User
+                       page.Controls.Find("txtPassword", True)(0).Text = SqlServerFact.Password
+                       Dim cmb = DirectCast(page.Controls.Find("cmbDatabase", True)(0), ComboBox)
+                       Dim onClick = GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                       onClick.Invoke(cmb, {EventArgs.Empty})
+                       Assert.NotEmpty(cmb.Items)
+                       ' then a server typed by hand, where no SQL Server answers
+                       page.Controls.Find("cmbServerName", True)(0).Text = "127.0.0.1,1"
+                       Dim boxes = AnswerMessageBox(DialogResult.OK)
+                       onClick.Invoke(cmb, {EventArgs.Empty})
+                       Assert.Contains("Can not connect to SQL Server", boxes)
+                       Assert.Empty(cmb.Items)
                    End Sub)
     End Sub
 End Class
