@@ -626,7 +626,7 @@ namespace MIVERIX.Web
 								}
 							}
 
-							_finalCache = _finalCache.Replace(_paramTag, _value);
+							_finalCache = MIVERIX.SYVELIN.Analysis.Dashboard.replaceQueryParameter(_finalCache, _paramTag, _value);
 						}
 					}
 				}

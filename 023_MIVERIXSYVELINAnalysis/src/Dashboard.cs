@@ -3,6 +3,8 @@ using System.Data.SqlClient;
 using System.Data.OleDb;
 using System.Xml;
 using System.Configuration;
+using System.Globalization;
+using System.Text.RegularExpressions;
 
 using MIVERIX.Data;
 using MIVERIX.Data.Sources;
@@ -247,12 +249,29 @@ namespace MIVERIX.SYVELIN.Analysis
                 foreach (XmlElement parameter in parameters)
                 {
                     pPattern = String.Format("<%={0}%>", parameter.GetAttribute("UniqueId"));
-                    while (query.IndexOf(pPattern) != -1)
+                    if (query.IndexOf(pPattern) != -1)
                     {
-                        query = query.Replace(pPattern, parameter.GetAttribute("Value"));
+                        query = replaceQueryParameter(query, pPattern, parameter.GetAttribute("Value"));
                     }
                 }
             }
+        }
+
+        /// <summary>
+        /// The SQL or MDX query with each tag replaced by the value as data, never as query text: inside the query's
+        /// quotes or brackets the value has their closing character doubled; elsewhere a number stands as it is and
+        /// any other value as a quoted string. Tags in comments are left.
+        /// </summary>
+        public static string replaceQueryParameter(string query, string tag, string value)
+        {
+            decimal number;
+            return Regex.Replace(query, @"'(?:[^']|'')*'|""(?:[^""]|"""")*""|\[(?:[^\]]|\]\])*\]|(?:--|//).*|/\*[\s\S]*?\*/|" + Regex.Escape(tag), delegate(Match m)
+            {
+                if (m.Value == tag)
+                    return decimal.TryParse(value, NumberStyles.AllowDecimalPoint, CultureInfo.InvariantCulture, out number) ? value : "'" + value.Replace("'", "''") + "'";
+                string close = m.Value.StartsWith("[") ? "]" : m.Value.Substring(0, 1);
+                return close == "-" || close == "/" ? m.Value : m.Value.Replace(tag, value.Replace(close, close + close));
+            });
         }
         public void fixOlapCriteriaFilters(XmlNode xnCriteria, String ds, String sCube)
         {

@@ -1,6 +1,7 @@
 using System;
 using System.Net;
 using System.Text.RegularExpressions;
+using System.Xml;
 using MIVERIX.Operational.Authorisation;
 using Xunit;
 
@@ -157,8 +158,70 @@ public class ViewerTests
         Assert.NotEqual("", key);
 
         Assert.Contains("Direct SQL access violation!", Call("ExecSQL", sid, "<Q DataSource=\"" + ds + "\" Source=\"select 1\"/>"));
+        Assert.Contains("Direct SQL access violation!", Call("execSQLRetScalar", sid, "<Q DataSource=\"" + ds + "\" Source=\"select 1\"/>"));
         xml = Call("ExecSQL", sid, "<Q DataSource=\"" + ds + "\" KEY=\"" + key + "\" R=\"" + id + "\" D=\"7\"><Parameters><P U=\"Reg\" V=\"No'r th\"/></Parameters></Q>");
         Assert.Contains("<Rows><Row amount=\"10.5\" /></Rows>", xml);
+    }
+
+    [Fact]
+    public void RestrictedUsersParameterValueIsTakenAsAValueWhereverItsTagStands()
+    {
+        string sid = Login(Account.enUserTypes.Worker);
+        int ds;
+        string table = Table(101, out ds);
+        Site.Sql("insert into " + table + " values ('O''Brien', 3)");
+        int id = Report("Board", "<Dashboard Version=\"1\"><Filters><Filter Id=\"1\" FilterType=\"Parameters\"><Parameters><Parameter Id=\"1\" UniqueId=\"Reg\" DataType=\"String\" SV_RE=\"1\"/>"
+            + "<Parameter Id=\"2\" UniqueId=\"Min\" DataType=\"String\"/></Parameters></Filter></Filters><DashboardDataSources><DashboardDataSource Id=\"7\" DataSourceId=\"" + ds + "\" DataSourceType=\"SQL\">"
+            + "<Query>select amount from " + table + " where (region = '&lt;%=Reg%&gt;' or region = &lt;%=Reg%&gt;) and amount &gt; &lt;%=Min%&gt; -- the region's rows</Query></DashboardDataSource></DashboardDataSources></Dashboard>");
+        string key = Regex.Match(Call("GetDashboardMetaData&mode=public&UID=" + id, sid), "<Query KEY=\"(\\d+)\"").Groups[1].Value;
+
+        Func<string, string, string> rows = (region, min) => Call("ExecSQL", sid, "<Q DataSource=\"" + ds + "\" KEY=\"" + key + "\" R=\"" + id + "\" D=\"7\"><Parameters><P U=\"Reg\" V=\"" + region + "\"/><P U=\"Min\" V=\"" + min + "\"/></Parameters></Q>");
+        Assert.Contains("<Rows><Row amount=\"3\" /></Rows>", rows("O'Brien", "2.5"));
+        Assert.Contains("<Rows><Row amount=\"10.5\" /></Rows>", rows("North", "1"));
+        Assert.Contains("<Rows />", rows("North", "11"));
+    }
+
+    [Fact]
+    public void RestrictedUserRunsAndSavesTheDashboardsQueriesThatAreNoLongerCached()
+    {
+        // a dashboard that no one opened since the site started: its queries are not in the site's cache
+        string sid = Login(Account.enUserTypes.Worker);
+        object owner = Site.Sql("select userid from sessions where sessionkey = @p0", Guid.Parse(sid));
+        int ds;
+        string table = Table(101, out ds);
+        Func<int> board = () => Convert.ToInt32(Site.Sql("insert into reports (name, definition, kind, userid) values ('Board', @p0, '', @p1) returning id",
+            "<Dashboard Version=\"1\"><Filters><Filter Id=\"1\" FilterType=\"Parameters\"><Parameters><Parameter Id=\"1\" UniqueId=\"Reg\" DataType=\"QuerySQL\"><Query>select region from " + table + " order by region</Query></Parameter></Parameters></Filter></Filters>"
+            + "<DashboardDataSources><DashboardDataSource Id=\"7\" DataSourceId=\"" + ds + "\" DataSourceType=\"SQL\"><Query>select amount from " + table + " where region = '&lt;%=Reg%&gt;'</Query></DashboardDataSource></DashboardDataSources></Dashboard>", owner));
+
+        int id = board();
+        Assert.Contains("<Rows><Row amount=\"10.5\" /></Rows>", Call("ExecSQL", sid, "<Q DataSource=\"" + ds + "\" KEY=\"1\" R=\"" + id + "\" D=\"7\"><Parameters><P U=\"Reg\" V=\"North\"/></Parameters></Q>"));
+        id = board();
+        Assert.Contains("<Rows><Row region=\"North\" /><Row region=\"South\" /></Rows>", Call("ExecSQL", sid, "<Q DataSource=\"" + ds + "\" KEY=\"1\" R=\"" + id + "\" PI=\"1\"/>"));
+
+        // the viewer posts the dashboard with the tags of its queries in place of their SQL
+        id = board();
+        Call("SaveReport&mode=public&UID=" + id, sid, "<Dashboard Version=\"1\" Title=\"Saved\"><DashboardDataSources><DashboardDataSource Id=\"7\" DataSourceId=\"" + ds
+            + "\" DataSourceType=\"SQL\"><Query KEY=\"1\" R=\"" + id + "\" D=\"7\">&lt;%=Reg%&gt;</Query></DashboardDataSource></DashboardDataSources></Dashboard>");
+        string saved = (string)Site.Sql("select definition from reports where id = @p0", id);
+        Assert.Contains("Title=\"Saved\"", saved);
+        Assert.Contains("<Query>select amount from " + table + " where region = '&lt;%=Reg%&gt;'</Query>", saved);
+    }
+
+    [Fact]
+    public void ServerDashboardsSqlValueTakesTheParametersValueAsAValue()
+    {
+        Guid session = Guid.Parse(Login(Account.enUserTypes.Administrator));
+        int ds;
+        string table = Table(101, out ds);
+        Site.Sql("insert into " + table + " values ('O''Brien', 3)");
+        XmlDocument filters = new XmlDocument();
+        filters.LoadXml("<Filters><Filter FilterType=\"Parameters\"><Parameters><Parameter UniqueId=\"Reg\" Value=\"O'Brien\"/></Parameters></Filter></Filters>");
+        XmlElement value = filters.CreateElement("Value");
+        value.SetAttribute("DataSource", ds.ToString());
+        value.SetAttribute("Value", "select amount from " + table + " where region = '<%=Reg%>'");
+        new MIVERIX.SYVELIN.Analysis.Dashboard(session, 0, filters.DocumentElement).GenerateDashboardValue(value);
+        Assert.Equal("", value.GetAttribute("ErrorDescription"));
+        Assert.Equal("3", value.GetAttribute("ParsedValue"));
     }
 
     [Fact]

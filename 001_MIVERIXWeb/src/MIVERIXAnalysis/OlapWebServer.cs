@@ -290,6 +290,9 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 			string CID = dData.GetAttribute("D");
 			string PreparedId = dData.GetAttribute("PI");
 			string strSQL;
+			CheckDashboardCache(DSId, PreparedId != string.Empty ? "DParams_" + DSId : "DQuery_" + DSId + "_" + CID);
+			if(dData.SelectSingleNode("Parameters/*") != null)
+				CheckDashboardCache(DSId, "DParams_" + DSId);
 			if(PreparedId != string.Empty)
 				strSQL = DashboardMetaData.DashboardCaching.GetPreparedFilterSQLQuery(DSId, PreparedId);
 			else
@@ -299,6 +302,15 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 			return analysisServer.ExecSQLretRSString(strSQL, sDataSource);
 
 		}
+
+		// A dashboard's queries stay cached a day at most, and none outlive a restart: a missing entry is
+		// cached again from the report, as opening the dashboard caches it.
+		private void CheckDashboardCache(string reportId, string cacheKey)
+		{
+			if(HttpRuntime.Cache.Get(cacheKey) == null)
+				DashboardMetaData.DashboardCaching.CheckDashboardCache(Int32.Parse(reportId), GetReport(reportId, true));
+		}
+
 		public string SetQueryServerParams(string sSQL)
 		{
 			string paramConfigFilepath = HttpRuntime.AppDomainAppPath + @"\Configuration\QueryServerParams.xml";
@@ -367,6 +379,8 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 
 		public string execSQLRetScalar(Stream stream)
 		{
+			if(userInfo.UserType > 1 && useEnhancedSecurity)
+				throw new Exception("Direct SQL access violation!");
 			return analysisServer.ExecSQLretScalarasDom(stream).InnerXml;
 		}
 
@@ -609,7 +623,11 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 			this.GetPresentationForSave(xmlPostData.DocumentElement);
 			
 			if (!isAdmin && this.useEnhancedSecurity)
+			{
+				foreach (XmlElement xQuery in xmlPostData.SelectNodes("*/DashboardDataSources/*[@DataSourceType = 'SQL']/Query[@R]"))
+					CheckDashboardCache(xQuery.GetAttribute("R"), "DQuery_" + xQuery.GetAttribute("R") + "_" + xQuery.GetAttribute("D"));
 				DashboardMetaData.DashboardCaching.RestoreDashboardFromCache(xmlPostData);
+			}
 
 			xmlData.DocumentElement.InnerText = xmlPostData.InnerXml;
 
@@ -751,7 +769,7 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 			else //complexe wig (its childs holds data)
 			{
 				//loop for each child and check type
-				XmlNodeList children = inputDoc.ChildNodes;
+				XmlNodeList children = inputDoc.DocumentElement.SelectNodes("*");
 				foreach (XmlElement child in children)
 				{
 					dayta.DocumentElement.AppendChild(getDashboardDataSourceData(dayta, child));
