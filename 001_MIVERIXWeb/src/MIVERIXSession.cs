@@ -47,7 +47,7 @@ namespace MIVERIX.Web
                 sessionKey = Guid.Empty;
                 return;
             }
-            sessionKey = Guid.Parse(sessionKeyStr);
+            Guid.TryParse(sessionKeyStr, out sessionKey);
         }
 
         public MIVERIXSession(Guid _sessionKey, int _userType, UserInfo userInfo)
@@ -86,6 +86,11 @@ namespace MIVERIX.Web
                 {
                     MIVERIXSession re = doLogin(Response, request, username, password);
                     if (re != null) return re;
+                    doLoginFail(request, Response);
+                    return null;
+                }
+                if (!isAuth)
+                {
                     doLoginFail(request, Response);
                     return null;
                 }

@@ -76,6 +76,16 @@ public class SiteTests
     }
 
     [Fact]
+    public void RequestWithoutSessionGetsTheSessionEndPage()
+    {
+        string page = Site.Text(Site.Get("TemplatesServer/ScreenEntity/Cache_HTTP.aspx?Action=Board", null, "POST", "<P/>", "text/xml"));
+        Assert.Contains("HandleSessionEnd();", page);
+        Assert.DoesNotContain("Key=", page);
+        Assert.Contains("HandleSessionEnd();", Site.Text(Site.Get("HTTP_ExternalInterfaces.aspx?Action=GetNavigationData")));
+        Assert.Contains("<form method=\"post\" action=\"LoginEntry.aspx\">", Site.Text(Site.Get("Authorisation/Login/LoginEntry.aspx")));
+    }
+
+    [Fact]
     public void ImpersonationSwitchesTheUserUntilItIsStopped()
     {
         string admin, worker = Site.NewUser((int)Account.enUserTypes.Worker);

@@ -25,14 +25,16 @@ namespace IxviFen._1
 		{
             try
             {
-                HttpContext context = HttpContext.Current;
-                string name = context.User.Identity.Name;
-                String[] names = name.Split('\\');
-                String username = names[1];
+                // The Windows user logs in to the account linked to its Windows name, with that account's password.
+                string username = null;
+                string password = null;
+                string winAuth = System.Configuration.ConfigurationSettings.AppSettings["WindowsAuthentication"];
+                if (winAuth == null || !Convert.ToBoolean(winAuth) || !Account.integratedWindowsLogin(ref username, ref password))
+                    return;
                 Account user = new Account();
                 Guid sessionID;
                 MIVERIX.Operational.Authorisation.UserInfo userInfo;
-                Account.enLoginStatus loginStatus = user.login(username, "123", out sessionID, out userInfo);
+                Account.enLoginStatus loginStatus = user.login(username, password, out sessionID, out userInfo);
 
                 if (loginStatus == Account.enLoginStatus.loginSuccessfuly)
                 {
