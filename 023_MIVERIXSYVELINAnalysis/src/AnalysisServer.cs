@@ -330,6 +330,8 @@ namespace MIVERIX.SYVELIN.Analysis
 		public string ExecCriteriaretScalar(XmlDocument doc, bool allowNull)
 		{
 			XmlElement ele = (XmlElement)doc.SelectSingleNode("//Cell");
+			if (ele == null)
+				return allowNull ? "0" : string.Empty;
 			return ele.GetAttribute("Value");
 		}
 
@@ -600,7 +602,7 @@ namespace MIVERIX.SYVELIN.Analysis
 			docTemplate.XmlResolver = null;
 			docTemplate.Load(strm);
 			DatabasePermissions.save(sessionKey, ipr, ids, docTemplate.OuterXml);
-			return string.Format("<Action Saved Successfully/>");
+			return string.Format("<Message Description='Saved Successfully' Number='1'/>");
 		}
 
 	}

@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 using System.Xml;
 using Xunit;
 
@@ -117,6 +118,30 @@ public class MaintenanceTests
         string answer = Site.Text(Site.Get(Folder + "Cache_HTTP.aspx?Action=Grid&Time=5", sid, "POST", "<Rows><Row A=\"1\"/></Rows>"));
         Assert.Equal("Grid_" + sid, Xml(answer).DocumentElement.GetAttribute("Key"));
         Assert.Contains("<Error ", Site.Text(Site.Get(Folder + "Cache_HTTP.aspx?Action=Grid", sid, "POST", "not xml")));
+    }
+
+    [Fact]
+    public void RuleAppliesOnlyWhenAllItsConditionsHold()
+    {
+        XmlDocument screen = Xml("<Screen><Legend><A/><B/></Legend><Data><User Name=\"x\"/></Data><Rules><!-- two rules -->"
+            + "<Rule><if Xpath=\"User\" Field=\"Name\" Value=\"x\"/><Then Xpath=\"Legend/A\" Action=\"RemoveNode\"/></Rule>"
+            + "<Rule><if Xpath=\"User\" Field=\"Name\" Value=\"x\"/><if Xpath=\"Profile\" Field=\"Name\" Value=\"x\"/><Then Xpath=\"Legend/B\" Action=\"RemoveNode\"/></Rule></Rules></Screen>");
+        new MIVERIX.Web.TemplatesServer.AccessabilityParser(null, screen).Parse();
+        Assert.Equal("<Legend><B /></Legend>", screen.SelectSingleNode("Screen/Legend").OuterXml);
+    }
+
+    [Fact]
+    public void RecordLoadedForEditKeepsItsIdAndName()
+    {
+        string sid = Admin(), profile = NewName();
+        int profileId = NewProfile(profile);
+        Guid key = Guid.Parse(sid);
+        MIVERIX.Web.MIVERIXSession session = new MIVERIX.Web.MIVERIXSession(key, 0, MIVERIX.Operational.Authorisation.Account.getUserInfo(key));
+        MIVERIX.Web.TemplatesServer.ScreenEntity entity = new MIVERIX.Web.TemplatesServer.ScreenEntity("Profile", "Single", session,
+            Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../Web/"));
+        XmlElement record = (XmlElement)entity.getLegendSingleExtended(profileId, false).SelectSingleNode("*/Data/Profile");
+        Assert.Equal(profileId.ToString(), record.GetAttribute("Id"));
+        Assert.Equal(profile, record.GetAttribute("Name"));
     }
 
     [Fact]

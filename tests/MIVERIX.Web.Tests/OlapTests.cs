@@ -186,6 +186,16 @@ public class OlapTests
     }
 
     [Fact]
+    public void CriteriaScalarOfACellsetWithoutCellsIsZeroWhenNullIsAllowed()
+    {
+        XmlDocument cellset = new XmlDocument();
+        cellset.LoadXml("<Cellset><xAxis/><yAxis/></Cellset>");
+        MIVERIX.SYVELIN.Analysis.AnalysisServer server = new MIVERIX.SYVELIN.Analysis.AnalysisServer(Guid.Empty);
+        Assert.Equal("0", server.ExecCriteriaretScalar(cellset, true));
+        Assert.Equal("", server.ExecCriteriaretScalar(cellset, false));
+    }
+
+    [Fact]
     public void CellActionsAreTheCubesUrlAndDrillthroughWhoseRunGivesTheCellsFacts()
     {
         string ds = NewDataSource(), sid = Login();

@@ -106,7 +106,7 @@ namespace MIVERIX.Web.TemplatesServer
         {
             // Rules run in document order. A later rule sees attributes and removals made by
             // earlier ones.
-            foreach (XmlElement xmlRule in xmlRules.ChildNodes)
+            foreach (XmlElement xmlRule in xmlRules.SelectNodes("*"))
             {
                 XmlNodeList xmlIfList = xmlRule.SelectNodes("if");
                 XmlNodeList xmlThenList = xmlRule.SelectNodes("Then");
@@ -190,6 +190,11 @@ namespace MIVERIX.Web.TemplatesServer
                             break;
                         }
                     }
+                    else
+                    {
+                        bVerified = false;
+                        break;
+                    }
                 }
             }
             return bVerified;
@@ -251,7 +256,7 @@ namespace MIVERIX.Web.TemplatesServer
                 {
                     case "SetAttribute":
                         string sField = xmlThen.GetAttribute("Field");
-                        if (sField == null)
+                        if (sField == "")
                         {
                             throw(new Exception(string.Format("Error in Then statment , no target field for SetAttribute: {0}", xmlThen.OuterXml)));
                         }

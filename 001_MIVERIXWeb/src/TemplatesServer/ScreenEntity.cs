@@ -236,8 +236,8 @@ namespace MIVERIX.Web.TemplatesServer
         }
 
         /// <summary>
-        /// Prepares a legend for copying a record. Id and Code are removed so a save creates a new
-        /// record, and the name gets a "Copy of " prefix.
+        /// Prepares a legend for copying a record when isCopy is set: Id and Code are removed so a save
+        /// creates a new record, and the name gets a "Copy of " prefix. Otherwise the record is as loaded.
         /// </summary>
         public XmlDocument getLegendSingleExtended(int entityId, bool isCopy)
         {
@@ -246,7 +246,7 @@ namespace MIVERIX.Web.TemplatesServer
             // are left as they are.
             XmlElement dataElement = (XmlElement)docData.SelectSingleNode("*/Data/*");
 
-            if (dataElement != null)
+            if (dataElement != null && isCopy)
             {
                 if (dataElement.GetAttribute("Id") != string.Empty)
                     dataElement.RemoveAttribute("Id");
