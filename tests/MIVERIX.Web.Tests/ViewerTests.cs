@@ -225,6 +225,15 @@ public class ViewerTests
     }
 
     [Fact]
+    public void DataOfADashboardsSourcesHasAnEntryForEachSource()
+    {
+        MIVERIX.Web.MIVERIXAnalysis.OlapWebServer server = new MIVERIX.Web.MIVERIXAnalysis.OlapWebServer(Guid.Empty, null, new UserInfo(), false);
+        XmlDocument data = server.getDashboardDataSourcesData(new System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(
+            "<?xml version=\"1.0\"?><DashboardDataSources><DashboardDataSource Id=\"1\" DataSourceType=\"SQL\"/><DashboardDataSource Id=\"2\" DataSourceType=\"MDX\"/></DashboardDataSources>")));
+        Assert.Equal("<DataCache><DashData Id=\"1\" /><DashData Id=\"2\" /></DataCache>", data.OuterXml);
+    }
+
+    [Fact]
     public void ScalarSqlCombinesItsQueriesWithTheDollarOperators()
     {
         string sid = Login(Account.enUserTypes.Administrator);
