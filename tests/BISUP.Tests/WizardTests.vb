@@ -123,7 +123,7 @@ Public Class WizardTests
     End Sub
 
     <SqlServerFact>
-    Public Sub SqlPageListsTheDatabasesOfTheServer()
+    Public Sub SqlPageListsTheDatabasesOfTheServerAndAgainForATypedOne()
         OnUiThread(Sub()
                        Start("1", "000010", NewInstallDir())
                        Dim page As Form = lstForms.OfType(Of frmSql)().First()
@@ -136,33 +136,14 @@ Public Class WizardTests
                        page.Controls.Find("txtPassword", True)(0).Text = SqlServerFact.Password
                        Dim cmb = DirectCast(page.Controls.Find("cmbDatabase", True)(0), ComboBox)
                        Dim boxes = AnswerMessageBox(DialogResult.OK)
-                       GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(cmb, {EventArgs.Empty})
+                       Dim onClick = GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                       onClick.Invoke(cmb, {EventArgs.Empty})
                        Assert.Empty(boxes)
                        Dim listed = cmb.Items.Cast(Of DataRowView)().Select(Function(r) CStr(r("Name"))).ToList()
                        Assert.Equal(SqlServerFact.UserDatabases(), listed)
-                   End Sub)
-    End Sub
-
-    <SqlServerFact>
-    Public Sub SqlPageListsTheDatabasesAgainForATypedServer()
-        OnUiThread(Sub()
-                       Start("1", "000010", NewInstallDir())
-                       Dim page As Form = lstForms.OfType(Of frmSql)().First()
-                       gcurInd = lstForms.IndexOf(page)
-                       page.Show()
-                       Application.DoEvents()
-                       page.Controls.Find("cmbServerName", True)(0).Text = "127.0.0.1"
-                       DirectCast(page.Controls.Find("cmbAuthentication", True)(0), ComboBox).SelectedIndex = 0
-                       page.Controls.Find("txtUser", True)(0).Text = SqlServerFact.User
-                       page.Controls.Find("txtPassword", True)(0).Text = SqlServerFact.Password
-                       Dim cmb = DirectCast(page.Controls.Find("cmbDatabase", True)(0), ComboBox)
-                       Dim onClick = GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                       onClick.Invoke(cmb, {EventArgs.Empty})
-                       Assert.NotEmpty(cmb.Items)
-                       ' then a server typed by hand, where no SQL Server answers
+                       ' then a server typed by hand, where no SQL Server answers: the old list goes and a new listing is tried
                        page.Controls.Find("cmbServerName", True)(0).Text = "127.0.0.1,1"
-                       Dim boxes = AnswerMessageBox(DialogResult.OK)
-                       onClick.Invoke(cmb, {EventArgs.Empty})
+                       onClick.Invoke(cmb, {EventArgs.Empty})   ' the box is answered by the timer still waiting from the first listing
                        Assert.Contains("Can not connect to SQL Server", boxes)
                        Assert.Empty(cmb.Items)
                    End Sub)
