@@ -12,7 +12,7 @@ ROOT="$(cd "$(dirname "$0")/.." && pwd)"
 DIR="${1:?usage: make-install-media.sh <folder> [TK database]}"
 TK="$(echo "${2:-TKSQL}" | tr '[:upper:]' '[:lower:]')"
 export PGOPTIONS="${PGOPTIONS:---client-min-messages=warning}" PGHOST="${PGHOST:-127.0.0.1}" PGPORT="${PGPORT:-5432}" PGUSER="${PGUSER:-postgres}" PGPASSWORD="${PGPASSWORD:-postgres}"
-APP="$ROOT/017_TimeKeeperApp/src/bin/Debug/net48"
+APP="$ROOT/TimeKeeperApp/bin/Debug/net48"
 [ -f "$APP/TimeKeeperApp.exe" ] || { echo "build TimeKeeperApp first (dotnet build MIVERIX.slnx)"; exit 1; }
 
 mkdir -p "$DIR"

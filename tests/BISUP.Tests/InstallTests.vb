@@ -405,7 +405,7 @@ Public Class InstallTests
             cube.Save(Path.Combine(dir, "OLAP", "OLAP_2005", t.OLAP & ".abf"))
             ' ETL: TimeKeeperApp, named as the installer looks for its configuration
             Dim etl As String = Path.Combine(dir, "ETL", "ETL_2008", "ETL", "Debug")
-            Dim app As String = Path.Combine(root, "017_TimeKeeperApp", "src", "bin", "Debug", "net48")
+            Dim app As String = Path.Combine(root, "TimeKeeperApp", "bin", "Debug", "net48")
             Directory.CreateDirectory(etl)
             For Each f As String In Directory.GetFiles(app)
                 File.Copy(f, Path.Combine(etl, Path.GetFileName(f).Replace("TimeKeeperApp", "TimekeeperApp")))

@@ -138,9 +138,9 @@ namespace TimeKeeperApp.Tests
             foreach (string file in new[] { "TimeKeeperApp.exe", "Microsoft.AnalysisServices.dll" })
                 File.Copy(Path.Combine(bin, file), Path.Combine(folder, file));
             string root = bin;
-            while (!File.Exists(Path.Combine(root, "017_TimeKeeperApp/src/App.config"))) root = Path.GetDirectoryName(root);
+            while (!File.Exists(Path.Combine(root, "TimeKeeperApp/App.config"))) root = Path.GetDirectoryName(root);
             File.WriteAllText(Path.Combine(folder, "TimeKeeperApp.exe.config"),
-                File.ReadAllText(Path.Combine(root, "017_TimeKeeperApp/src/App.config")).Replace("127.0.0.1,1433", "127.0.0.1," + port));
+                File.ReadAllText(Path.Combine(root, "TimeKeeperApp/App.config")).Replace("127.0.0.1,1433", "127.0.0.1," + port));
 
             Process p = Process.Start(new ProcessStartInfo("mono", "TimeKeeperApp.exe") { UseShellExecute = false, WorkingDirectory = folder, RedirectStandardError = true });
             string error = p.StandardError.ReadToEnd();
