@@ -58,13 +58,13 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 
 			xrw.WriteStartElement("DataSources");
 
-			string cubesSourceID, cubesno;
+			string cubesSourceID, cubesXml;
 			foreach (XmlElement cubessource in cubessources)
 			{
 				cubesSourceID = cubessource.GetAttribute("Id");
 				try
 				{
-					cubesno = analysisServer.getCubesString(cubesSourceID);
+					cubesXml = analysisServer.getCubesString(cubesSourceID);
 				}
 				catch (Exception)
 				{
@@ -79,7 +79,7 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 				}
 
 				xrw.WriteAttributeString("Name", cubessource.GetAttribute("Name"));
-				xrw.WriteRaw(cubesno);
+				xrw.WriteRaw(cubesXml);
 				xrw.WriteEndElement();
 			}
 
@@ -696,31 +696,31 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 				xmlData.Load(report.getEntityExtended(Int32.Parse(UID)));
 			}
 
-			XmlDocument junkDomDocument = new XmlDocument();
-			junkDomDocument.LoadXml(xmlData.DocumentElement.InnerText);
+			XmlDocument reportDoc = new XmlDocument();
+			reportDoc.LoadXml(xmlData.DocumentElement.InnerText);
 
 			string RMD = xmlData.DocumentElement.Name == "PublicReport"?"public":"private";
-			junkDomDocument.DocumentElement.SetAttribute("RMD", RMD);
+			reportDoc.DocumentElement.SetAttribute("RMD", RMD);
 			
 			/*
 			 * Cube Access Security 
 			 */
 			if (userType != 0)									// not the admin
 			{
-				string reportType = junkDomDocument.DocumentElement.GetAttribute("ReportType");
+				string reportType = reportDoc.DocumentElement.GetAttribute("ReportType");
 				if (reportType == "0")							// is a report not a dashboard
 				{
-					string cubeId = junkDomDocument.DocumentElement.GetAttribute("CubeId");
+					string cubeId = reportDoc.DocumentElement.GetAttribute("CubeId");
 					if (cubeId != null && cubeId != String.Empty)
 					{
-						analysisServer.ValidateReport(junkDomDocument);
+						analysisServer.ValidateReport(reportDoc);
 					}
 				}
 			}
 
-			junkDomDocument.DocumentElement.SetAttribute("ReportName", xmlData.DocumentElement.GetAttribute("Name"));
+			reportDoc.DocumentElement.SetAttribute("ReportName", xmlData.DocumentElement.GetAttribute("Name"));
 
-			return junkDomDocument;
+			return reportDoc;
 		}
 
 		public XmlDocument GetPrivateReport(string UID)
@@ -759,12 +759,12 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 			inputDoc.Load(stream);
 			
 			//create the empty output document
-			XmlDocument dayta = new XmlDocument();
-			dayta.AppendChild(dayta.CreateElement("DataCache"));
+			XmlDocument outputDoc = new XmlDocument();
+			outputDoc.AppendChild(outputDoc.CreateElement("DataCache"));
 
 			if (inputDoc.DocumentElement.Name == "DashboardDataSource") //single wig (we need to record its data regardless of its data sources)
 			{ 
-				dayta.DocumentElement.AppendChild(getDashboardDataSourceData(dayta, inputDoc.DocumentElement));
+				outputDoc.DocumentElement.AppendChild(getDashboardDataSourceData(outputDoc, inputDoc.DocumentElement));
 			}
 			else //complexe wig (its childs holds data)
 			{
@@ -772,12 +772,12 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 				XmlNodeList children = inputDoc.DocumentElement.SelectNodes("*");
 				foreach (XmlElement child in children)
 				{
-					dayta.DocumentElement.AppendChild(getDashboardDataSourceData(dayta, child));
+					outputDoc.DocumentElement.AppendChild(getDashboardDataSourceData(outputDoc, child));
 				}
 			}
 
 			//return the output document that hold all the datasources data
-			return dayta;
+			return outputDoc;
 		}
 
 		/// <summary>
