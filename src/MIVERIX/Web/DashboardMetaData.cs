@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Web;
 using System.Xml;
+using MIVERIX.Operational.Authorisation;
 using MIVERIX.Operational.Data;
 using MIVERIX.SYVELIN.Analysis;
 using MIVERIX.SYVELIN.Entities.Common;
@@ -14,7 +15,7 @@ namespace MIVERIX.Web
 	{
 		public static XmlDocument GetMetaData(ReportParams reportParams) 
 		{
-			bool isT1User = ( reportParams.UserType < 2 ? true : false );
+			bool isT1User = ( reportParams.UserType < (int)Account.enUserTypes.LocationManager );
 			string rootPath = AppDomain.CurrentDomain.BaseDirectory;
 			int reportId = reportParams.ReportId;
 			string mode = reportParams.ReportMode;
@@ -74,7 +75,7 @@ namespace MIVERIX.Web
 			if ( reportId == 0 )
 			{
 				// BLANK DASHBOARD - new report
-				if ( reportParams.UserType > 1 )
+				if ( reportParams.UserType > (int)Account.enUserTypes.DistrictManager )
 				{
 					throw new Exception("Missing Report Id");
 				}

@@ -1,5 +1,6 @@
 using System;
 using System.Xml;
+using MIVERIX.Operational.Authorisation;
 using MIVERIX.Operational.Data;
 using MIVERIX.Web.MIVERIXAnalysis;
 
@@ -46,7 +47,7 @@ namespace MIVERIX.Web
 
 			legend.DocumentElement.SetAttribute("Title", title);
 			legend.DocumentElement.SetAttribute("UT", reportParams.UserType.ToString());
-            if (reportParams.UserType < 2)
+            if (reportParams.UserType < (int)Account.enUserTypes.LocationManager)
             {
                 legend.DocumentElement.SetAttribute("IA", "1");
             }

@@ -268,7 +268,7 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 			if(sKey != null && sKey != String.Empty)
 				return ExecCSQL(dData);
 
-			if(userInfo.UserType > 1 && useEnhancedSecurity)
+			if(userInfo.UserType > (int)Account.enUserTypes.DistrictManager && useEnhancedSecurity)
 				throw new Exception("Direct SQL access violation!");
 
 			string sDataSource = dData.GetAttribute("DataSource");
@@ -379,7 +379,7 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 
 		public string execSQLRetScalar(Stream stream)
 		{
-			if(userInfo.UserType > 1 && useEnhancedSecurity)
+			if(userInfo.UserType > (int)Account.enUserTypes.DistrictManager && useEnhancedSecurity)
 				throw new Exception("Direct SQL access violation!");
 			return analysisServer.ExecSQLretScalarasDom(stream).InnerXml;
 		}
@@ -705,7 +705,7 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 			/*
 			 * Cube Access Security 
 			 */
-			if (userType != 0)									// not the admin
+			if (userType != (int)Account.enUserTypes.Administrator)									// not the admin
 			{
 				string reportType = reportDoc.DocumentElement.GetAttribute("ReportType");
 				if (reportType == "0")							// is a report not a dashboard
@@ -914,7 +914,7 @@ namespace MIVERIX.Web.MIVERIXAnalysis
 				xReturnDoc.DocumentElement.AppendChild(xReturnDoc.ImportNode(xRoleSpecificNav.DocumentElement, true));
 			}
 
-			if (userInfo.UserType < 2)
+			if (userInfo.UserType < (int)Account.enUserTypes.LocationManager)
 				xReturnDoc.DocumentElement.SetAttribute("IA", "1");
 
 			xReturnDoc.DocumentElement.SetAttribute("UIDir", userInfo.UIDirection);
