@@ -22,8 +22,8 @@ namespace MIVERIX.Web
 			XmlElement legend = (XmlElement)docData.SelectSingleNode("*/Legend");
 			XmlElement dataRoot = (XmlElement)docData.SelectSingleNode("*/Data");
 			XmlDocument xDoc = new XmlDocument();
-			XmlDocument oaosDoc = MIVERIXDictionary.GetULanguage(reportParams.UILang, reportParams.SessionKey);
-			MIVERIXDictionary.LocalizeLegend(docData, oaosDoc);
+			XmlDocument uLanguage = MIVERIXDictionary.GetULanguage(reportParams.UILang, reportParams.SessionKey);
+			MIVERIXDictionary.LocalizeLegend(docData, uLanguage);
 			MIVERIX.SYVELIN.Entities.DataSource.DataSource ds = new MIVERIX.SYVELIN.Entities.DataSource.DataSource(reportParams.SessionKey);
 			xDoc.Load(ds.getEntity(reportParams.SessionKey));
 			legend.AppendChild(docData.ImportNode(xDoc.DocumentElement, true));
@@ -36,7 +36,7 @@ namespace MIVERIX.Web
 			if (id == 0)
 			{
 				xDoc.Load(path + @"Olap\XML\Blank_Criteria_Data.xml");
-				xDoc.DocumentElement.SetAttribute("Version", ((int)UIVersions.OlapVersion).ToString());
+				xDoc.DocumentElement.SetAttribute("Version", UIVersions.OlapVersion.ToString());
 			}
 			else
 			{
@@ -45,7 +45,7 @@ namespace MIVERIX.Web
 				xDoc = olapService.GetReport(id.ToString(), mode == "public");
 				OlapValidator.Validate(xDoc);
 				if (reportParams.DocParams != null) generateCacheParameters(xDoc.DocumentElement, reportParams.DocParams);
-				TranslatePresentation(xDoc.DocumentElement, oaosDoc, false);
+				TranslatePresentation(xDoc.DocumentElement, uLanguage, false);
 				name = xDoc.DocumentElement.GetAttribute("ReportName");
 				mode = xDoc.DocumentElement.GetAttribute("RMD");
 			}
