@@ -428,7 +428,7 @@ namespace MIVERIX.Web
 				}
 			}
 
-			XmlNode xNewItems = (XmlNode)doc.CreateElement("DashboardItems");
+			XmlNode xNewItems = doc.CreateElement("DashboardItems");
 
 			XmlNodeList xItems2 = xDashboardItems.SelectNodes("Container/*");
 			foreach ( XmlElement xItem in xItems2 )

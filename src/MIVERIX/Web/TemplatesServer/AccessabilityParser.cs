@@ -57,19 +57,19 @@ namespace MIVERIX.Web.TemplatesServer
                         sDebug = xmlRule.GetAttribute("Debug");
                         if (sDebug != "")
                         {
-                            m_debug = sDebug == "1"?true:false;
+                            m_debug = sDebug == "1";
                         }
                         if (m_debug)
                         {
                             sDebug = xmlRule.GetAttribute("PreviousPath");
                             if (sDebug != "")
                             {
-                                m_sPreviousPath = sDebug.ToString();
+                                m_sPreviousPath = sDebug;
                             }
                             sDebug = xmlRule.GetAttribute("AfterPath");
                             if (sDebug != "")
                             {
-                                m_sAfterPath = sDebug.ToString();
+                                m_sAfterPath = sDebug;
                             }
                         }
                         // This path is relative to the document node, so it matches only when the

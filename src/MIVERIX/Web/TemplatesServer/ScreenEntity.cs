@@ -312,8 +312,7 @@ namespace MIVERIX.Web.TemplatesServer
         public string CheckUniqueAttribute(Stream stream)
         {
             GeneralEntity entity = new GeneralEntity(ep);
-            bool b = entity.CheckUniqueAttribute(stream);
-            if (b == true)
+            if (entity.CheckUniqueAttribute(stream))
             {
                 // Number 4 means the value is free and 5 means it is already taken; the client
                 // reads these codes.
