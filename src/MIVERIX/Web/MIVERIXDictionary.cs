@@ -97,12 +97,12 @@ namespace MIVERIX.Web
 			XmlNode node;
 			if(isSave)
 			{
-				//574349 need to find @ID from Name
+				// need to find @ID from Name
 				node = nodeDic.SelectSingleNode(string.Format("*[@Name = \"{0}\"]/@Id", sLabel));
 			}
 			else
 			{
-				//574349 need to find @Name from ID
+				// need to find @Name from ID
 				node = nodeDic.SelectSingleNode(string.Format("*[@Id = \"{0}\"]/@Name", sLabel));
 			}
 
