@@ -38,10 +38,10 @@ namespace MIVERIX.Web.TemplatesServer
 					throw new System.Exception("Error: Misssing Template Type!");
 				}
 				Int32 ws_UID = 0;
-				string ws_LeakUID = "";
+				string ws_SiteProductionUID = "";
 				if(ws_ET=="SiteProduction")
 				{
-					ws_LeakUID = Request.QueryString["UID"];
+					ws_SiteProductionUID = Request.QueryString["UID"];
 				}
 				else
 				{
@@ -66,7 +66,7 @@ namespace MIVERIX.Web.TemplatesServer
                         {
                        
                             bool blReadOnly = Misc.GetBoolValueFromWebconfig("EnhancedSecurity", "true");
-                            if (blReadOnly == true && ws_userInfo.UserType > 1)
+                            if (blReadOnly && ws_userInfo.UserType > (int)MIVERIX.Operational.Authorisation.Account.enUserTypes.DistrictManager)
                             {
                                 string strRet = MyEntity.saveEntity(Request.InputStream);
                        
@@ -86,7 +86,7 @@ namespace MIVERIX.Web.TemplatesServer
                         break;
                     case "GetExtended":
                         if(ws_ET== "SiteProduction")
-                            Response.Write(MyEntity.getEntityExtended(ws_LeakUID).InnerXml);
+                            Response.Write(MyEntity.getEntityExtended(ws_SiteProductionUID).InnerXml);
                         else
                             Response.Write(MyEntity.getEntityExtended(ws_UID).InnerXml);
                         break;

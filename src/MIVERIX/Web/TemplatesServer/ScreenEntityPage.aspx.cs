@@ -64,7 +64,7 @@ namespace MIVERIX.Web.TemplatesServer
 						{
 							case (int)MIVERIX.Web.ScreenEntity.AvailableWorkMode.EntitySingle_EditMode:
                                 int iLevelDif = (int)MyEntity.EntityParams.EntityLevel - userInfo.UserType;
-                                if(iLevelDif != 0 && userInfo.UserType != 2)
+                                if(iLevelDif != 0 && userInfo.UserType != (int)Account.enUserTypes.LocationManager)
                                     WC_ScreenEntity1.MissingAccessibility = true;
                                 else
 								    layoutXML = MyEntity.getLegendSingle();
@@ -83,9 +83,9 @@ namespace MIVERIX.Web.TemplatesServer
 						layoutXML = MyEntity.getLegendMulti();
 						break;
 				}
-				AccessabilityParser Parizer;
-                Parizer = new AccessabilityParser(WC_ScreenEntity1, layoutXML);
-				layoutXML = Parizer.Parse();
+				AccessabilityParser parser;
+                parser = new AccessabilityParser(WC_ScreenEntity1, layoutXML);
+				layoutXML = parser.Parse();
 				WC_ScreenEntity1.DocData = layoutXML;
 			}
 			catch(System.Exception errMsg)
