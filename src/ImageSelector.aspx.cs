@@ -14,7 +14,6 @@ public partial class TemplatesServer_Assets_ImageSelector : System.Web.UI.Page
   {
     string sFolderURL = "..\\..\\Assets\\UtilImages\\";
     string FileRoot = Server.MapPath(sFolderURL);
-    bool exists = System.IO.Directory.Exists(FileRoot);
     string[] arrFiles = System.IO.Directory.GetFiles(FileRoot);
     StringWriter output = null;
     XmlTextWriter xw = null;

@@ -45,11 +45,11 @@ namespace MIVERIX.Web.TemplatesServer.Assets
           int entityId = int.Parse(txtEntityId.Value);
 
 
-          string query;
+          string resourcesPath;
           
-          query = MIVERIX.Operational.ScreenEntity.AssetBrowser.getResourcesPath(entityType, entityId);
+          resourcesPath = MIVERIX.Operational.ScreenEntity.AssetBrowser.getResourcesPath(entityType, entityId);
 
-          path = Server.MapPath("..\\..\\" + query);
+          path = Server.MapPath("..\\..\\" + resourcesPath);
 
 
           fileName = System.IO.Path.GetFileName(txtFile.PostedFile.FileName);
