@@ -35,16 +35,16 @@ public partial class MIVERIXAnalysis_Dashboard_Dashboard : System.Web.UI.Page
     public string STitle { get { return DocMetadata.DocumentElement.GetAttribute("Title"); } }
     public string ScriptBehind { get { 
         // Takes the first Params element under any child of Data.
-        XmlElement e =(XmlElement)DocMetadata.SelectSingleNode("/*/Data/*/Params");
-        string s="";
-        if(e!=null) 
-            s=e.GetAttribute("ScriptBehind");
+        XmlElement paramsElement =(XmlElement)DocMetadata.SelectSingleNode("/*/Data/*/Params");
+        string scriptBehind="";
+        if(paramsElement!=null) 
+            scriptBehind=paramsElement.GetAttribute("ScriptBehind");
             // A missing element or attribute leaves an empty string, so no script tag is written.
-            if (s==null || s == string.Empty)
+            if (scriptBehind==null || scriptBehind == string.Empty)
                 return "";
             else
             {
-                return string.Format("<script language=javascript src={0}></script>", s);
+                return string.Format("<script language=javascript src={0}></script>", scriptBehind);
             }
         } }
     /// <summary>
@@ -60,6 +60,6 @@ public partial class MIVERIXAnalysis_Dashboard_Dashboard : System.Web.UI.Page
     /// <summary>
     /// User types below 2 count as admin, returned as text for the page.
     /// </summary>
-    public string IsAdmin { get { return  userInfo.UserType < 2?"true":"false"; } }
+    public string IsAdmin { get { return  userInfo.UserType < (int)Account.enUserTypes.LocationManager?"true":"false"; } }
     public string DisplayMethod { get { return DocMetadata.DocumentElement.GetAttribute("DM"); } }
 }

@@ -19,13 +19,13 @@ namespace MIVERIX.Web.MIVERIXAnalysis
             XmlNodeList rows=doc.SelectNodes("*/Rows/Row");
             int j=0;
 
-            foreach (XmlElement e1 in rows)
+            foreach (XmlElement row in rows)
             {
                 // j rises once per attribute, giving every value its own seed.
-                e1.SetAttribute("Sales2000", getRandomNumber(++j, 0,100).ToString());
-                e1.SetAttribute("Sales2001", getRandomNumber(++j, 0, 100).ToString());
-                e1.SetAttribute("Sales2002", getRandomNumber(++j, 0, 100).ToString());
-                e1.SetAttribute("Status", getRandomNumber(++j,1,5).ToString());
+                row.SetAttribute("Sales2000", getRandomNumber(++j, 0,100).ToString());
+                row.SetAttribute("Sales2001", getRandomNumber(++j, 0, 100).ToString());
+                row.SetAttribute("Sales2002", getRandomNumber(++j, 0, 100).ToString());
+                row.SetAttribute("Status", getRandomNumber(++j,1,5).ToString());
             }
             Response.Write(doc.InnerXml);
         }
