@@ -32,27 +32,27 @@ namespace MIVERIX.Web.GIS
             url_fld, url_file, params_g);
 
             String url_path = "../../../Resources/TileCache";
-            String url_virtual_path = Server.MapPath(url_path);
+            String cache_physical_path = Server.MapPath(url_path);
 
-            if (!Directory.Exists(url_virtual_path))
+            if (!Directory.Exists(cache_physical_path))
             {
                 //Указанный каталог кэширования плитки не найден
-                Directory.CreateDirectory(url_virtual_path);
+                Directory.CreateDirectory(cache_physical_path);
             }
 
             String file_path = string.Format("\\{0}\\{1}", url_fld, url_file);
-            String file_virtual_path = url_virtual_path + file_path;
+            String file_physical_path = cache_physical_path + file_path;
 
             Response.ContentType = "image/jpeg";
 
             try
             {
-                String directory_fld = url_virtual_path + string.Format("\\{0}", url_fld);
+                String directory_fld = cache_physical_path + string.Format("\\{0}", url_fld);
 
                 // Folder and file names come from the query, so names with ".." or separators that
                 // resolve outside the cache end the request with an empty response.
-                if (!IsInsideFolder(url_virtual_path, directory_fld) ||
-                    !IsInsideFolder(directory_fld, file_virtual_path))
+                if (!IsInsideFolder(cache_physical_path, directory_fld) ||
+                    !IsInsideFolder(directory_fld, file_physical_path))
                 {
                     return;
                 }
@@ -68,7 +68,7 @@ namespace MIVERIX.Web.GIS
 
                 // Server.Transfer ends the request with ThreadAbortException, which the catch
                 // below sees and the runtime rethrows.
-                if (File.Exists(file_virtual_path))
+                if (File.Exists(file_physical_path))
                 {
                     //Файл уже есть
                     Server.Transfer(url_path + file_path);
@@ -81,7 +81,7 @@ namespace MIVERIX.Web.GIS
                     }
                     using (WebClient webClient = new WebClient())
                     {
-                        webClient.DownloadFile(url_value, file_virtual_path);
+                        webClient.DownloadFile(url_value, file_physical_path);
                     }
 
                     Server.Transfer(url_path + file_path);
@@ -89,7 +89,6 @@ namespace MIVERIX.Web.GIS
             }
             catch(Exception ex)
             {
-                String msg = ex.Message;
                 // a tile that could not be fetched or written is answered with an error status, not an empty image
                 if (!(ex is System.Threading.ThreadAbortException))
                     Response.StatusCode = 500;
