@@ -732,8 +732,7 @@ namespace MIVERIX {
 
 		private Bitmap GenerateDatasetChartretBmp(XmlNode Cols, XmlNode Rows, XmlElement xChartParams, float width, float height) {
 			MemoryStream ms = this.GenerateDatasetChart(Cols, Rows, xChartParams,width,height);
-			System.Drawing.Bitmap bmp = new System.Drawing.Bitmap(ms);
-			return 	bmp;
+			return new System.Drawing.Bitmap(ms);
 		}
 
 		/// <summary>
@@ -877,8 +876,7 @@ namespace MIVERIX {
 
 		private Bitmap GenerateOlapChartretBmp(XmlNode xCellSet, XmlElement xChartParams, float width, float height) {
 			MemoryStream ms = this.GenerateOlapChart(xCellSet, xChartParams,width,height);
-			System.Drawing.Bitmap bmp = new System.Drawing.Bitmap(ms);
-			return 	bmp;
+			return new System.Drawing.Bitmap(ms);
 		}
 
 		/// <summary>
@@ -1203,7 +1201,7 @@ namespace MIVERIX {
 		public void GeneratePowerPointChartSlide(Presentation pres, int id, string sName, Bitmap bmp) {
 			Slide sl = pres.AddEmptySlide();
 			this.generatePowerPointSlideTitle(sl,sName);
-			Aspose.Slides.Picture pic = new Picture(pres,(Bitmap)bmp);
+			Aspose.Slides.Picture pic = new Picture(pres,bmp);
 			int iPic = pres.Pictures.Add(pic);
 			PictureFrame pf = sl.Shapes.AddPictureFrame(1,600,400,4700,3600);
 			pf.PictureId = iPic;
@@ -1237,8 +1235,7 @@ namespace MIVERIX {
 				doc.CreateNavigator(), 
 				xslArgs, 
 			    xsw );
-			string s = xsw.ToString();
-			return s;
+			return xsw.ToString();
 		}
 		#endregion
 
