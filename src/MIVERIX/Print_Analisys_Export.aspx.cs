@@ -175,9 +175,9 @@ namespace MIVERIX {
 						break;
 				}
 			}
-			catch(Exception o) {
+			catch(Exception ex) {
 				Response.ContentType = "text/xml";
-				Misc.ShowErrorAsXml(Response,o,_MySession);
+				Misc.ShowErrorAsXml(Response,ex,_MySession);
 			}
 			finally {
 				Cache.Remove(cacheKey);
