@@ -132,7 +132,7 @@ public partial class HTTP_ExternalInterfaces : System.Web.UI.Page
                     break;
 
                 case "SaveReport":
-                    OWS.SaveReport(sUID, sMode == "public", Request.InputStream,(userInfo.UserType < 2));
+                    OWS.SaveReport(sUID, sMode == "public", Request.InputStream,(userInfo.UserType < (int)Account.enUserTypes.LocationManager));
                     break;
 
                 case "GetReport":
