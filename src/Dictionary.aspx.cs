@@ -28,7 +28,7 @@ public partial class Enterprise_Dictionary_Dictionary : System.Web.UI.Page
 
         try
         {
-            string xsl = Server.MapPath(".");
+            string languageFolder = Server.MapPath(".");
 
             XmlDocument doc = new XmlDocument();
             doc.Load(Server.MapPath("XML/Legend_Dictionary.xml"));
@@ -45,16 +45,16 @@ public partial class Enterprise_Dictionary_Dictionary : System.Web.UI.Page
             MIVERIX.Web.Misc.LocalizeLegend(doc, userInfo.Language, _MySession.SessionKey);
             
             // Read list of XML files from directory
-            xsl = Request.MapPath("../../Localization/Language");
+            languageFolder = Request.MapPath("../../Localization/Language");
 
-            string[] fileList = System.IO.Directory.GetFiles(xsl);
+            string[] fileList = System.IO.Directory.GetFiles(languageFolder);
             // One XmlDocument is reused; each Load replaces its content, and ImportNode with
             // deep=true copies the root into doc before the next file overwrites it.
             foreach (string file in fileList)
             {
-                string s1 = System.IO.Path.GetFileName(file);
+                string fileName = System.IO.Path.GetFileName(file);
 
-                localXML.Load(xsl + "\\" + s1);
+                localXML.Load(languageFolder + "\\" + fileName);
                 elem.AppendChild(doc.ImportNode(localXML.DocumentElement, true));
             }
             Response.Write(doc.InnerXml);
