@@ -69,7 +69,7 @@ public partial class Enterprise_Dictionary_Dictionary : System.Web.UI.Page
     {
         // Only a UserType of zero counts as an administrator; the page receives the string "true"
         // or "false".
-        get { if (userInfo.UserType == 0) return "true"; else return "false"; }
+        get { if (userInfo.UserType == (int)Account.enUserTypes.Administrator) return "true"; else return "false"; }
     }
     public string UITheme
     {
