@@ -29,28 +29,28 @@ namespace MIVERIX.Web.UserSettings {
                 // Validation runs first; if it throws, _MySession is still null when the catch
                 // hands it to ShowErrorAsXml.
                 _MySession = MIVERIXSession.ValidateUser(Response, Request);
-                XmlDocument X = new XmlDocument();
-                XmlElement E = X.CreateElement("Save");
+                XmlDocument settingsDoc = new XmlDocument();
+                XmlElement saveElem = settingsDoc.CreateElement("Save");
 
-                String Temp = Request.QueryString["UITheme"];
-                if (Temp != null && Temp != String.Empty) {
-                    E.SetAttribute("UITheme", Temp);
+                String value = Request.QueryString["UITheme"];
+                if (value != null && value != String.Empty) {
+                    saveElem.SetAttribute("UITheme", value);
                 }
 
-                Temp = Request.QueryString["Language"];
-                if (Temp != null && Temp != String.Empty) {
-                    E.SetAttribute("Language", Temp);
+                value = Request.QueryString["Language"];
+                if (value != null && value != String.Empty) {
+                    saveElem.SetAttribute("Language", value);
                 }
 
-                Temp = Request.QueryString["UIDirection"];
-                if (Temp != null && Temp != String.Empty) {
-                    E.SetAttribute("UIDirection", Temp);
+                value = Request.QueryString["UIDirection"];
+                if (value != null && value != String.Empty) {
+                    saveElem.SetAttribute("UIDirection", value);
                 }
 
-                // Absent or empty query values add no attribute, so E carries only the settings
-                // this request supplies, and with none it goes out with no attributes. E is never
-                // appended to X.
-                Account.saveUserInfo(_MySession.SessionKey, E);
+                // Absent or empty query values add no attribute, so saveElem carries only the settings
+                // this request supplies, and with none it goes out with no attributes. saveElem is never
+                // appended to settingsDoc.
+                Account.saveUserInfo(_MySession.SessionKey, saveElem);
             }catch(Exception ex){Misc.ShowErrorAsXml(Response, ex, _MySession);}
         }
 
