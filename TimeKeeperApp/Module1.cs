@@ -226,7 +226,7 @@ namespace TimeKeeperApp
                     DataRow Row = Data.Tables[0].Rows[0];
                     // An existing translation for this language is reused, so repeated runs
                     // overwrite its caption instead of adding duplicates.
-                    AttributeTranslation Translate = (AttributeTranslation)oDimAtt.Translations.FindByLanguage(Convert.ToInt32(Row["LangID"]));
+                    AttributeTranslation Translate = oDimAtt.Translations.FindByLanguage(Convert.ToInt32(Row["LangID"]));
 
                     if (Translate == null)
                     {
@@ -267,7 +267,7 @@ namespace TimeKeeperApp
                     DataRow Row = Data.Tables[0].Rows.Count > 0 ? Data.Tables[0].Rows[0] : null;
                     DataRow Row2 = Data2.Tables[0].Rows[0];
 
-                    AttributeTranslation Translate2 = (AttributeTranslation)oDimAtt.Translations.FindByLanguage(Convert.ToInt32(Row2["LangID"]));
+                    AttributeTranslation Translate2 = oDimAtt.Translations.FindByLanguage(Convert.ToInt32(Row2["LangID"]));
 
                     if (Translate2 == null)
                     {
