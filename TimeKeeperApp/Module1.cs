@@ -202,15 +202,15 @@ namespace TimeKeeperApp
             Adapter.SelectCommand.Parameters.AddWithValue("@DimensionName", oDim.Name.ToString());
             Adapter.SelectCommand.Parameters.AddWithValue("@AttributeName", oDimAtt.Name.ToString());
             Adapter.Fill(Attribute_DS);
-            DataRow Row6;
+            DataRow Attribute_Row;
             if (Attribute_DS.Tables[0].Rows.Count > 0)
             {
-                Row6 = Attribute_DS.Tables[0].Rows[0];
+                Attribute_Row = Attribute_DS.Tables[0].Rows[0];
                 // Only the first data source view of the database is searched. If Olap_Table or
                 // Main_Name is not in its schema, the indexers yield null and the failure shows up
                 // inside the try below as log entry 7 or 8.
-                var oTable1 = OlapDB.DataSourceViews[0].Schema.Tables[Row6["Olap_Table"].ToString()];
-                var oColumn1 = oTable1?.Columns[Row6["Main_Name"].ToString()];
+                var oTable1 = OlapDB.DataSourceViews[0].Schema.Tables[Attribute_Row["Olap_Table"].ToString()];
+                var oColumn1 = oTable1?.Columns[Attribute_Row["Main_Name"].ToString()];
                 // The trailing literal picks the first language slot, and slot 2 is requested
                 // further down. The LangID each slot maps to comes from the returned row, not from
                 // this number.
@@ -235,11 +235,11 @@ namespace TimeKeeperApp
                     DataItem oDataItem;
                     try
                     {
-                        oDataItem = new DataItem(Row6["Olap_table"].ToString(), Row6["Main_name"].ToString(), OleDbTypeConverter.GetRestrictedOleDbType(oColumn1.DataType));
+                        oDataItem = new DataItem(Attribute_Row["Olap_table"].ToString(), Attribute_Row["Main_name"].ToString(), OleDbTypeConverter.GetRestrictedOleDbType(oColumn1.DataType));
                         Translate.Caption = Row["trans"].ToString();
                         // A caption column is bound only when the main and secondary column names
                         // differ. When they are equal, only the fixed Caption text is applied.
-                        if (Row6["Main_name"].ToString() != Row6["Sec_name"].ToString()) Translate.CaptionColumn = oDataItem;
+                        if (Attribute_Row["Main_name"].ToString() != Attribute_Row["Sec_name"].ToString()) Translate.CaptionColumn = oDataItem;
                     }
                     catch (Exception)
                     {
@@ -247,7 +247,7 @@ namespace TimeKeeperApp
                         // The message is passed as a parameter because table and column names come
                         // from stored data and may contain quotes.
                         Command.CommandText = "Insert Into dbo.Admin_TimeKeeperApp_log (ID,Message)Values (7,@Message)";
-                        Command.Parameters.AddWithValue("@Message", "Could not found Object In DSV. table:" + Row6["Olap_table"].ToString() + ", Column:" + Row6["Main_name"].ToString());
+                        Command.Parameters.AddWithValue("@Message", "Could not found Object In DSV. table:" + Attribute_Row["Olap_table"].ToString() + ", Column:" + Attribute_Row["Main_name"].ToString());
                         Command.ExecuteNonQuery();
                     }
                 }
@@ -276,15 +276,15 @@ namespace TimeKeeperApp
                     DataItem oDataItem;
                     try
                     {
-                        oDataItem = new DataItem(Row6["olap_table"].ToString(), Row6["sec_name"].ToString(), OleDbTypeConverter.GetRestrictedOleDbType(oColumn1.DataType));
+                        oDataItem = new DataItem(Attribute_Row["olap_table"].ToString(), Attribute_Row["sec_name"].ToString(), OleDbTypeConverter.GetRestrictedOleDbType(oColumn1.DataType));
                         Translate2.Caption = Row2["trans"].ToString();
-                        if (Row6["Main_name"].ToString() != Row6["Sec_name"].ToString() && (Row == null || Row["LangID"].ToString() != Row2["LangID"].ToString())) Translate2.CaptionColumn = oDataItem;
+                        if (Attribute_Row["Main_name"].ToString() != Attribute_Row["Sec_name"].ToString() && (Row == null || Row["LangID"].ToString() != Row2["LangID"].ToString())) Translate2.CaptionColumn = oDataItem;
                     }
                     catch (Exception)
                     {
                         SqlCommand Command = Con.CreateCommand();
                         Command.CommandText = "Insert Into dbo.Admin_TimeKeeperApp_log (ID,Message)Values (8,@Message)";
-                        Command.Parameters.AddWithValue("@Message", "Could not found Object In DSV. table:" + Row6["Olap_table"].ToString() + ", Column:" + Row6["sec_name"].ToString());
+                        Command.Parameters.AddWithValue("@Message", "Could not found Object In DSV. table:" + Attribute_Row["Olap_table"].ToString() + ", Column:" + Attribute_Row["sec_name"].ToString());
                         Command.ExecuteNonQuery();
                     }
                 }
