@@ -170,12 +170,12 @@ namespace TimeKeeperApp
                     }
 
                     string sSQL2 = "Exec Sp_Get_Hierarchy_Levels @DimensionName, @HierarchyName";
-                    DataSet Hierarchy_Items = new DataSet();
+                    DataSet Level_Items = new DataSet();
                     SqlDataAdapter Adapter2 = new SqlDataAdapter(sSQL2, Con);
                     Adapter2.SelectCommand.Parameters.AddWithValue("@DimensionName", oDim.Name.ToString());
                     Adapter2.SelectCommand.Parameters.AddWithValue("@HierarchyName", oHierarchy.Name.ToString());
-                    Adapter2.Fill(Hierarchy_Items);
-                    foreach (DataRow Row2 in Hierarchy_Items.Tables[0].Rows)
+                    Adapter2.Fill(Level_Items);
+                    foreach (DataRow Row2 in Level_Items.Tables[0].Rows)
                     {
                         // Levels are added in the order the procedure returns its rows, and that
                         // order becomes the top-to-bottom level order. Each Source_Attribute must
