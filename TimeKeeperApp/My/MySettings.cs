@@ -4,7 +4,7 @@ namespace TimeKeeperApp.My {
     
     // Mono gives a user-scoped setting its default value unless a user.config holds it, and does not
     // read the exe.config's userSettings section, where the installer writes Rep_ConnectionString
-    // (014 cCom.vb CorrectETLConfig): the values of that section are taken here.
+    // (BISUP/cCom.vb CorrectETLConfig): the values of that section are taken here.
     internal sealed partial class MySettings {
         
         protected override void OnSettingsLoaded(object sender, SettingsLoadedEventArgs e) {
