@@ -75,9 +75,9 @@ namespace MachineUsers
             try
             {
                 ManagementObjectSearcher searcher1 = new ManagementObjectSearcher(query1);
-                foreach (ManagementObject string_obj1 in searcher1.Get())
+                foreach (ManagementObject groupObject in searcher1.Get())
                 {
-                    name = Convert.ToString(string_obj1["Name"]);
+                    name = Convert.ToString(groupObject["Name"]);
                     // Builds the WQL text GroupComponent="Win32_Group.Domain='D',Name='G'"
                     // matching the reference form of the group object. DomainName and name are
                     // appended unescaped here, unlike the outer query.
@@ -99,11 +99,11 @@ namespace MachineUsers
                     try
                     {
                         ManagementObjectSearcher searcher = new ManagementObjectSearcher(query);
-                        foreach (ManagementObject string_obj in searcher.Get())
+                        foreach (ManagementObject groupUserObject in searcher.Get())
                         {
                             // PartComponent is an object path; only user accounts are kept, so
                             // nested groups and system accounts are skipped.
-                            ManagementPath mpath = new ManagementPath(string_obj["PartComponent"].ToString());
+                            ManagementPath mpath = new ManagementPath(groupUserObject["PartComponent"].ToString());
                             if (mpath.ClassName == "Win32_UserAccount")
                             {
                                 add = true;
