@@ -20,8 +20,8 @@ namespace MachineUsers
             string domain = cmbDomain.SelectedItem.ToString();
             lsvGroups.Items.Clear();
             WMIClass wc = new WMIClass();
-            List<UserData> alo = wc.GetUsers(domain,txtFindUser.Text);
-            foreach (UserData ud in alo)
+            List<UserData> users = wc.GetUsers(domain,txtFindUser.Text);
+            foreach (UserData ud in users)
             {
                 string[] Values = new string[2] { ud.User, ud.Group };
                 ListViewItem v = new ListViewItem(Values);
