@@ -67,7 +67,7 @@ namespace MachineUsers
         {
             String name, user;
             bool add;
-            List<UserData> ud = new List<UserData>();
+            List<UserData> result = new List<UserData>();
             // Kept on the instance although the result does not depend on it.
             m_CurrentDomain = DomainName;
 
@@ -131,11 +131,11 @@ namespace MachineUsers
                                             } else {
                                                 user = DomainName + "\\" + user;
                                             }
-                                            foreach (UserData ud2 in ud)
+                                            foreach (UserData listed in result)
                                             {
-                                                if (ud2.User == user)
+                                                if (listed.User == user)
                                                 {
-                                                    ud2.Group = ud2.Group + ", " + name;
+                                                    listed.Group = listed.Group + ", " + name;
                                                     add = false;
                                                 }
                                             }
@@ -150,7 +150,7 @@ namespace MachineUsers
                                 {
                                     thisUser.User = user;
                                     thisUser.Group = name;
-                                    ud.Add(thisUser);
+                                    result.Add(thisUser);
                                 }
                             }
                         }
@@ -162,18 +162,18 @@ namespace MachineUsers
                 }
                 // Merges repeats by account name: bob in Users and Admins becomes one entry with
                 // Group "Users, Admins". The key comparison is case sensitive.
-                SortedList<string, UserData> lud = new SortedList<string, UserData>();
-                foreach (UserData ud3 in ud)
+                SortedList<string, UserData> byUser = new SortedList<string, UserData>();
+                foreach (UserData entry in result)
                 {
-                    if (lud.ContainsKey(ud3.User))
-                        lud[ud3.User].Group = lud[ud3.User].Group + ", " + ud3.Group;
+                    if (byUser.ContainsKey(entry.User))
+                        byUser[entry.User].Group = byUser[entry.User].Group + ", " + entry.Group;
                     else
-                        lud.Add(ud3.User, ud3);
+                        byUser.Add(entry.User, entry);
                 }
-                ud.Clear();
-                foreach (UserData kpud in lud.Values)
+                result.Clear();
+                foreach (UserData merged in byUser.Values)
                 {
-                    ud.Add(kpud);
+                    result.Add(merged);
                 }
             }
             catch (Exception ex)
@@ -181,7 +181,7 @@ namespace MachineUsers
                 throw ex;
             }
 
-            return ud;
+            return result;
         }
 
     }
