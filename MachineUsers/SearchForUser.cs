@@ -127,7 +127,7 @@ namespace MachineUsers
                                         {
                                             add = true;
                                             if (Environment.MachineName == DomainName) {
-                                                user = user;
+                                                // A local account keeps its bare name.
                                             } else {
                                                 user = DomainName + "\\" + user;
                                             }
