@@ -340,10 +340,10 @@ namespace MIVERIX.SYVELIN.Analysis
 			XmlDocument doc = new XmlDocument();
 			doc.XmlResolver = null;
 			doc.Load(stream);
-			string sql = doc.DocumentElement.GetAttribute("DataSource");
-			if (sql == null)
-				sql = string.Empty;
-			return ExecMDX(doc.DocumentElement.GetAttribute("Source"), sql);
+			string ds = doc.DocumentElement.GetAttribute("DataSource");
+			if (ds == null)
+				ds = string.Empty;
+			return ExecMDX(doc.DocumentElement.GetAttribute("Source"), ds);
 		}
 
 		public string ExecMDX(string sMDX, string dataSource)
@@ -415,10 +415,10 @@ namespace MIVERIX.SYVELIN.Analysis
 			XmlDocument doc = new XmlDocument();
 			doc.XmlResolver = null;
 			doc.Load(stream);
-			string sql = doc.DocumentElement.GetAttribute("DataSource");
-			if (sql == null)
-				sql = string.Empty;
-			return ExecSQLretRSDom(doc.DocumentElement.GetAttribute("Source"), sql);
+			string ds = doc.DocumentElement.GetAttribute("DataSource");
+			if (ds == null)
+				ds = string.Empty;
+			return ExecSQLretRSDom(doc.DocumentElement.GetAttribute("Source"), ds);
 		}
 
 		public XmlDocument ExecSQLretRSDom(string sql, string dataSource)
@@ -433,10 +433,10 @@ namespace MIVERIX.SYVELIN.Analysis
 			XmlDocument doc = new XmlDocument();
 			doc.XmlResolver = null;
 			doc.Load(stream);
-			string sql = doc.DocumentElement.GetAttribute("DataSource");
-			if (sql == null)
-				sql = string.Empty;
-			return ExecSQLretRSString(doc.DocumentElement.GetAttribute("Source"), sql);
+			string ds = doc.DocumentElement.GetAttribute("DataSource");
+			if (ds == null)
+				ds = string.Empty;
+			return ExecSQLretRSString(doc.DocumentElement.GetAttribute("Source"), ds);
 		}
 
 		public string ExecSQLretRSString(string sql, string dataSource)
@@ -459,10 +459,10 @@ namespace MIVERIX.SYVELIN.Analysis
 
 		public double ExecSQLretScalar(XmlDocument doc, bool allowNull)
 		{
-			string sql = doc.DocumentElement.GetAttribute("DataSource");
-			if (sql == null)
-				sql = string.Empty;
-			return ExecSQLretScalar(doc.DocumentElement.GetAttribute("Source"), sql, true);
+			string ds = doc.DocumentElement.GetAttribute("DataSource");
+			if (ds == null)
+				ds = string.Empty;
+			return ExecSQLretScalar(doc.DocumentElement.GetAttribute("Source"), ds, true);
 		}
 
 		public double ExecSQLretScalar(string sql, string dataSource, bool allowNull)
