@@ -238,10 +238,10 @@ namespace MIVERIX.SYVELIN.Analysis
 			switch (atyp) 
 			{
 				case "Member":
-					type = 4;
+					type = MDal.actionCoordinateMember;
 					break;
 				default:
-					type = 6;
+					type = MDal.actionCoordinateCell;
 					break;
 			}
 			return MDal.getActions(sessionKey, int.Parse(ds), sCube, MDal.getTupleFromXmdxl(ele), type, 0);
