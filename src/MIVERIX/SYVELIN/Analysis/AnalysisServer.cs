@@ -219,8 +219,7 @@ namespace MIVERIX.SYVELIN.Analysis
 		public string GetMatrixActions(string xMDX, string dataSource)
 		{
 			XmlDocument doc = new XmlDocument();
-			string ret = MDal.getActions(sessionKey, int.Parse(dataSource), xMDX);
-			return ret;
+			return MDal.getActions(sessionKey, int.Parse(dataSource), xMDX);
 		}
 		
 		public string GetMatrixActions(Stream stream)
@@ -571,8 +570,7 @@ namespace MIVERIX.SYVELIN.Analysis
 		{
 			if(!hasAccessibility)
 				return true;
-			bool valid = DataBaseSchema.validate(sessionKey, docReport);
-			return valid;
+			return DataBaseSchema.validate(sessionKey, docReport);
 		} 
 
 		public XmlDocument getDataSourceAccess(int ids, int ipr)
