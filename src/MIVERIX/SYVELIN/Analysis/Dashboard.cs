@@ -286,7 +286,7 @@ namespace MIVERIX.SYVELIN.Analysis
             string dimensionName;
             XmlNode xnDimension;
             XmlElement xeMemember;
-            bool isCalcMember;
+            bool isNotCalcMember;
             XmlElement xeDimension;
             XmlNodeList xnlMembers;
             XmlNode xnSlicers;
@@ -300,7 +300,7 @@ namespace MIVERIX.SYVELIN.Analysis
                 xnDimension = xnCriteria.SelectSingleNode("*//*[@Dimension = '" + dimensionName + "']");
                 if (xnDimension != null)
                 {
-                    isCalcMember = (xnDimension.Name != "CalcMem");
+                    isNotCalcMember = (xnDimension.Name != "CalcMem");
                     while (xnDimension.SelectSingleNode("Member") != null)
                     {
                         xnDimension.RemoveChild(xnDimension.SelectSingleNode("Member"));
@@ -308,7 +308,7 @@ namespace MIVERIX.SYVELIN.Analysis
                     foreach (XmlElement xeMember in xnlMembers)
                     {
                         xeMemember = (XmlElement)xnDimension.AppendChild(xeMember.CloneNode(true));
-                        if (isCalcMember && xeMemember.GetAttribute("Status") == "4")
+                        if (isNotCalcMember && xeMemember.GetAttribute("Status") == "4")
                         {
                             xeMemember.SetAttribute("UniqueName", xeMemember.GetAttribute("UniqueName") + ".children");
                         }
