@@ -454,7 +454,7 @@ namespace MIVERIX.SYVELIN.Analysis
                             {
                                 first = true;
                             }
-                            sqlSegment += Convert.ToString(xeitem.GetAttribute("Value"));
+                            sqlSegment += xeitem.GetAttribute("Value");
                         }
                         sqlSegment += ")";
                     }
