@@ -434,7 +434,7 @@ namespace MIVERIX.SYVELIN.Analysis
             String sqlSegment = "";
             if (xeFiters != null)
             {
-                bool first;
+                bool notFirst;
                 XmlNodeList filterselections;
                 if (xeFiters.SelectNodes("/*/*/Member[@Id=0]").Count == 0)
                 {
@@ -443,16 +443,16 @@ namespace MIVERIX.SYVELIN.Analysis
                     if (filterselections.Count > 0)
                     {
                         sqlSegment += @" and TC_CYCLE_ID  in (";
-                        first = false;
+                        notFirst = false;
                         foreach (XmlElement xeitem in filterselections)
                         {
-                            if (first)
+                            if (notFirst)
                             {
                                 sqlSegment += ","; ;
                             }
                             else
                             {
-                                first = true;
+                                notFirst = true;
                             }
                             sqlSegment += xeitem.GetAttribute("Value");
                         }
