@@ -336,7 +336,7 @@ namespace MIVERIX.SYVELIN.Analysis
 
         void prepareFilters()
         {
-            string qSql, startDS, qValue, qText, DS, defaultValue, rowValue, rowText;
+            string qSql, rowsXml, qValue, qText, DS, defaultValue, rowValue, rowText;
             XmlDocument xmlFilterList;
             XmlNodeList filterRows;
             XmlElement paramOption;
@@ -362,10 +362,10 @@ namespace MIVERIX.SYVELIN.Analysis
                         qSql = parameter.SelectSingleNode("QueryStr").InnerText;
                         DS = parameter.GetAttribute("DataSource");
 
-                        startDS = DataSource.execSQLRetRecsAsXml( Int32.Parse(DS), qSql);
+                        rowsXml = DataSource.execSQLRetRecsAsXml( Int32.Parse(DS), qSql);
 
                         xmlFilterList = new XmlDocument();
-                        xmlFilterList.LoadXml(startDS);
+                        xmlFilterList.LoadXml(rowsXml);
 
 
 
