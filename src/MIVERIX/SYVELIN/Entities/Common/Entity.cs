@@ -307,7 +307,7 @@ namespace MIVERIX.SYVELIN.Entities.Common
             string xmlString = String.Format("<{0} Id=\"{1}\" Status=\"8\"/>", entityName, UID);
             xmlDoc.LoadXml(xmlString);
 
-            XmlElement elem = (XmlElement)xmlDoc.DocumentElement;
+            XmlElement elem = xmlDoc.DocumentElement;
 
             return SQLDal.execSPRetScalar(stp_saveEntity,
                                           SQLDal.makeParam("@sessionKey", SqlDbType.UniqueIdentifier, m_ep.SessionKey),
@@ -562,7 +562,7 @@ namespace MIVERIX.SYVELIN.Entities.Common
             xInDoc.XmlResolver = null;
             xInDoc.Load(stream);
 
-            XmlElement aElement = (XmlElement)xInDoc.DocumentElement;
+            XmlElement aElement = xInDoc.DocumentElement;
 
             XmlElement fElement = (XmlElement)aElement.SelectSingleNode("Filter");
             XmlElement gElement = (XmlElement)aElement.SelectSingleNode("Grid");

@@ -59,7 +59,7 @@ namespace MIVERIX.SYVELIN.Entities.User
                     xmlDocument.XmlResolver = null;
                     xmlDocument.Load(in_Stream);
 
-                    int status = Convert.ToInt32(((XmlElement)(xmlDocument.DocumentElement)).GetAttribute("Status"));
+                    int status = Convert.ToInt32(xmlDocument.DocumentElement.GetAttribute("Status"));
                     
                     XmlElement elem = (XmlElement)xmlDocument.DocumentElement.FirstChild;
 
@@ -84,7 +84,7 @@ namespace MIVERIX.SYVELIN.Entities.User
             xmlDocument.XmlResolver = null;
             xmlDocument.Load(in_Stream);
 
-            int status = Convert.ToInt32(((XmlElement)(xmlDocument.DocumentElement)).GetAttribute("Status"));
+            int status = Convert.ToInt32(xmlDocument.DocumentElement.GetAttribute("Status"));
 
             XmlElement elem = (XmlElement)xmlDocument.DocumentElement.FirstChild;
 
