@@ -93,7 +93,7 @@ namespace MIVERIX.SYVELIN.Entities
 
             // A null or simulated entity falls back to the sample stream, so list pages still
             // render without a database.
-            if (m_entity != null && m_entity.Simulated == false)
+            if (m_entity != null && !m_entity.Simulated)
             {
                 doc.Load(m_entity.getEntity(stream));
             }
@@ -107,7 +107,7 @@ namespace MIVERIX.SYVELIN.Entities
         public XmlDocument getEntityExtended(int entityId)
         {
             XmlDocument doc = new XmlDocument();
-            if (m_entity != null && m_entity.Simulated == false)
+            if (m_entity != null && !m_entity.Simulated)
             {
                 doc.Load(m_entity.getEntityExtended(entityId));
             }
@@ -121,7 +121,7 @@ namespace MIVERIX.SYVELIN.Entities
         public XmlDocument getEntityExtended(string sEntityId)
         {
             XmlDocument doc = new XmlDocument();
-            if (m_entity != null && m_entity.Simulated == false)
+            if (m_entity != null && !m_entity.Simulated)
             {
                 // Throws FormatException when the id is not a whole number, before any database
                 // call.

@@ -600,7 +600,7 @@ namespace MIVERIX.SYVELIN.Entities.Common
         protected Stream getSingleActionResult(bool Rc)
         {
             XmlDocument doc = new XmlDocument();
-            if (Rc == true)
+            if (Rc)
                 doc.LoadXml("<Message Description='Successful' Number='0'/>");
             else
                 doc.LoadXml("<Message Description='Failed' Number='-1'/>");
