@@ -59,9 +59,7 @@ namespace MIVERIX.SYVELIN.Entities.PrivateReport
             spParams[1] = SQLDal.makeParam("@userId", System.Data.SqlDbType.Int, 0);
             spParams[2] = SQLDal.makeParam("@xml", System.Data.SqlDbType.NText, xReportEntity.OuterXml);
 
-            object Rc = SQLDal.execSPRetScalar(spName, spParams);
-
-            return Rc;
+            return SQLDal.execSPRetScalar(spName, spParams);
         }
     }
 }

@@ -112,8 +112,7 @@ namespace MIVERIX.SYVELIN.Entities.User
 
         public override XmlDocument getLegendSingle()
         {
-            XmlDocument legendSingleDoc=base.getLegendSingle();
-            return legendSingleDoc;
+            return base.getLegendSingle();
 
         }
         /// <summary>
