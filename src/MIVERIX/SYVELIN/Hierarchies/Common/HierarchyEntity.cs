@@ -110,10 +110,9 @@ namespace MIVERIX.SYVELIN.Hierarchies.Common {
 			XmlDoc.Load(stream);
 			// The re-serialized document is passed whole as NText. The procedure's scalar result
 			// is returned as is.
-			object rv = SQLDal.execSPRetScalar(stp_saveHierarchy, new SqlParameter[] {
+			return SQLDal.execSPRetScalar(stp_saveHierarchy, new SqlParameter[] {
 				SQLDal.makeParam("@sessionKey", SqlDbType.UniqueIdentifier, hierarchyParams.SessionKey),
 				SQLDal.makeParam("@xml", SqlDbType.NText, XmlDoc.OuterXml)});
-			return rv;
 		}
 
 		//Needed when getting node products
@@ -122,11 +121,10 @@ namespace MIVERIX.SYVELIN.Hierarchies.Common {
 			XmlDocument XmlDoc = new XmlDocument();
 			XmlDoc.XmlResolver = null;
 			XmlDoc.Load(stream);
-			Stream rv = SQLDal.execSPRetStream(stp_getLinkedItems,
+			return SQLDal.execSPRetStream(stp_getLinkedItems,
 				new SqlParameter[] {
 					SQLDal.makeParam("@sessionKey", SqlDbType.UniqueIdentifier, hierarchyParams.SessionKey),
 					SQLDal.makeParam("@xml", SqlDbType.NText, XmlDoc.OuterXml)});
-			return rv;
 		}
 
 		//Used when modif form menu re mneu link products 
