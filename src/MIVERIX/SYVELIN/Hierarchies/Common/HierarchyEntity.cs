@@ -32,7 +32,6 @@ namespace MIVERIX.SYVELIN.Hierarchies.Common {
 		/// </summary>
 		private static void appendChild(XmlElement parent, XmlElement list, int level) {
 
-			XmlNodeList childNodeList = list.ChildNodes;
 			XmlElement XmlchildNode = (XmlElement) list.ChildNodes[0];
 
 			while (XmlchildNode != null) {
