@@ -218,7 +218,6 @@ namespace MIVERIX.SYVELIN.Analysis
 
 		public string GetMatrixActions(string xMDX, string dataSource)
 		{
-			XmlDocument doc = new XmlDocument();
 			return MDal.getActions(sessionKey, int.Parse(dataSource), xMDX);
 		}
 		
