@@ -218,9 +218,7 @@ namespace MIVERIX.SYVELIN.Analysis
 
 		public string GetMatrixActions(string xMDX, string dataSource)
 		{
-			XmlDocument doc = new XmlDocument();
-			string ret = MDal.getActions(sessionKey, int.Parse(dataSource), xMDX);
-			return ret;
+			return MDal.getActions(sessionKey, int.Parse(dataSource), xMDX);
 		}
 		
 		public string GetMatrixActions(Stream stream)
@@ -238,10 +236,10 @@ namespace MIVERIX.SYVELIN.Analysis
 			switch (atyp) 
 			{
 				case "Member":
-					type = 4;
+					type = MDal.actionCoordinateMember;
 					break;
 				default:
-					type = 6;
+					type = MDal.actionCoordinateCell;
 					break;
 			}
 			return MDal.getActions(sessionKey, int.Parse(ds), sCube, MDal.getTupleFromXmdxl(ele), type, 0);
@@ -340,10 +338,10 @@ namespace MIVERIX.SYVELIN.Analysis
 			XmlDocument doc = new XmlDocument();
 			doc.XmlResolver = null;
 			doc.Load(stream);
-			string sql = doc.DocumentElement.GetAttribute("DataSource");
-			if (sql == null)
-				sql = string.Empty;
-			return ExecMDX(doc.DocumentElement.GetAttribute("Source"), sql);
+			string ds = doc.DocumentElement.GetAttribute("DataSource");
+			if (ds == null)
+				ds = string.Empty;
+			return ExecMDX(doc.DocumentElement.GetAttribute("Source"), ds);
 		}
 
 		public string ExecMDX(string sMDX, string dataSource)
@@ -415,10 +413,10 @@ namespace MIVERIX.SYVELIN.Analysis
 			XmlDocument doc = new XmlDocument();
 			doc.XmlResolver = null;
 			doc.Load(stream);
-			string sql = doc.DocumentElement.GetAttribute("DataSource");
-			if (sql == null)
-				sql = string.Empty;
-			return ExecSQLretRSDom(doc.DocumentElement.GetAttribute("Source"), sql);
+			string ds = doc.DocumentElement.GetAttribute("DataSource");
+			if (ds == null)
+				ds = string.Empty;
+			return ExecSQLretRSDom(doc.DocumentElement.GetAttribute("Source"), ds);
 		}
 
 		public XmlDocument ExecSQLretRSDom(string sql, string dataSource)
@@ -433,10 +431,10 @@ namespace MIVERIX.SYVELIN.Analysis
 			XmlDocument doc = new XmlDocument();
 			doc.XmlResolver = null;
 			doc.Load(stream);
-			string sql = doc.DocumentElement.GetAttribute("DataSource");
-			if (sql == null)
-				sql = string.Empty;
-			return ExecSQLretRSString(doc.DocumentElement.GetAttribute("Source"), sql);
+			string ds = doc.DocumentElement.GetAttribute("DataSource");
+			if (ds == null)
+				ds = string.Empty;
+			return ExecSQLretRSString(doc.DocumentElement.GetAttribute("Source"), ds);
 		}
 
 		public string ExecSQLretRSString(string sql, string dataSource)
@@ -459,10 +457,10 @@ namespace MIVERIX.SYVELIN.Analysis
 
 		public double ExecSQLretScalar(XmlDocument doc, bool allowNull)
 		{
-			string sql = doc.DocumentElement.GetAttribute("DataSource");
-			if (sql == null)
-				sql = string.Empty;
-			return ExecSQLretScalar(doc.DocumentElement.GetAttribute("Source"), sql, true);
+			string ds = doc.DocumentElement.GetAttribute("DataSource");
+			if (ds == null)
+				ds = string.Empty;
+			return ExecSQLretScalar(doc.DocumentElement.GetAttribute("Source"), ds, true);
 		}
 
 		public double ExecSQLretScalar(string sql, string dataSource, bool allowNull)
@@ -571,8 +569,7 @@ namespace MIVERIX.SYVELIN.Analysis
 		{
 			if(!hasAccessibility)
 				return true;
-			bool valid = DataBaseSchema.validate(sessionKey, docReport);
-			return valid;
+			return DataBaseSchema.validate(sessionKey, docReport);
 		} 
 
 		public XmlDocument getDataSourceAccess(int ids, int ipr)

@@ -286,7 +286,7 @@ namespace MIVERIX.SYVELIN.Analysis
             string dimensionName;
             XmlNode xnDimension;
             XmlElement xeMemember;
-            bool isCalcMember;
+            bool isNotCalcMember;
             XmlElement xeDimension;
             XmlNodeList xnlMembers;
             XmlNode xnSlicers;
@@ -300,7 +300,7 @@ namespace MIVERIX.SYVELIN.Analysis
                 xnDimension = xnCriteria.SelectSingleNode("*//*[@Dimension = '" + dimensionName + "']");
                 if (xnDimension != null)
                 {
-                    isCalcMember = (xnDimension.Name != "CalcMem");
+                    isNotCalcMember = (xnDimension.Name != "CalcMem");
                     while (xnDimension.SelectSingleNode("Member") != null)
                     {
                         xnDimension.RemoveChild(xnDimension.SelectSingleNode("Member"));
@@ -308,7 +308,7 @@ namespace MIVERIX.SYVELIN.Analysis
                     foreach (XmlElement xeMember in xnlMembers)
                     {
                         xeMemember = (XmlElement)xnDimension.AppendChild(xeMember.CloneNode(true));
-                        if (isCalcMember && xeMemember.GetAttribute("Status") == "4")
+                        if (isNotCalcMember && xeMemember.GetAttribute("Status") == "4")
                         {
                             xeMemember.SetAttribute("UniqueName", xeMemember.GetAttribute("UniqueName") + ".children");
                         }
@@ -336,7 +336,7 @@ namespace MIVERIX.SYVELIN.Analysis
 
         void prepareFilters()
         {
-            string qSql, startDS, qValue, qText, DS, defaultValue, rowValue, rowText;
+            string qSql, rowsXml, qValue, qText, DS, defaultValue, rowValue, rowText;
             XmlDocument xmlFilterList;
             XmlNodeList filterRows;
             XmlElement paramOption;
@@ -362,10 +362,10 @@ namespace MIVERIX.SYVELIN.Analysis
                         qSql = parameter.SelectSingleNode("QueryStr").InnerText;
                         DS = parameter.GetAttribute("DataSource");
 
-                        startDS = DataSource.execSQLRetRecsAsXml( Int32.Parse(DS), qSql);
+                        rowsXml = DataSource.execSQLRetRecsAsXml( Int32.Parse(DS), qSql);
 
                         xmlFilterList = new XmlDocument();
-                        xmlFilterList.LoadXml(startDS);
+                        xmlFilterList.LoadXml(rowsXml);
 
 
 
@@ -434,7 +434,7 @@ namespace MIVERIX.SYVELIN.Analysis
             String sqlSegment = "";
             if (xeFiters != null)
             {
-                bool first;
+                bool notFirst;
                 XmlNodeList filterselections;
                 if (xeFiters.SelectNodes("/*/*/Member[@Id=0]").Count == 0)
                 {
@@ -443,18 +443,18 @@ namespace MIVERIX.SYVELIN.Analysis
                     if (filterselections.Count > 0)
                     {
                         sqlSegment += @" and TC_CYCLE_ID  in (";
-                        first = false;
+                        notFirst = false;
                         foreach (XmlElement xeitem in filterselections)
                         {
-                            if (first)
+                            if (notFirst)
                             {
                                 sqlSegment += ","; ;
                             }
                             else
                             {
-                                first = true;
+                                notFirst = true;
                             }
-                            sqlSegment += Convert.ToString(xeitem.GetAttribute("Value"));
+                            sqlSegment += xeitem.GetAttribute("Value");
                         }
                         sqlSegment += ")";
                     }
