@@ -52,13 +52,13 @@ namespace MIVERIX.Data.Sources {
 
             // Parse Query
             string[] tokens = fsql.Split('$');
-            bool bSQL = false;
+            bool isOperator = false;
             string op = "";
             double result = 0;
             int i = 0;
             foreach (string token in tokens) {
                 double value = 0;
-                if (!bSQL) {
+                if (!isOperator) {
                     string sql = token;
                     if (filter!=null)
                         sql = token.Replace("{1}",filter);
@@ -90,7 +90,7 @@ namespace MIVERIX.Data.Sources {
                     op = token;
 
                 i++;
-                bSQL = !bSQL;
+                isOperator = !isOperator;
             }
             return result;
         }
