@@ -97,22 +97,22 @@ namespace MIVERIX.Data.Sources {
 
 
         private static string  getConnectionString(int dataSourceId) {
-            string sql = "[_stp_getConnectionString]";
+            string spName = "[_stp_getConnectionString]";
             SqlParameter[] parameters = new SqlParameter[1];
             parameters[0] = SQLDal.makeParam("@id", SqlDbType.Int, dataSourceId);
 
-            return (string)SQLDal.execSPRetScalar(sql, parameters);
+            return (string)SQLDal.execSPRetScalar(spName, parameters);
         }
 
         
 
         private static string getConnectionString(int dataSourceId,ref int provider) {
             string cs = null;
-            string sql = "[_stp_getConnectionString]";
+            string spName = "[_stp_getConnectionString]";
             SqlParameter[] parameters = new SqlParameter[1];
             parameters[0] = SQLDal.makeParam("@id", SqlDbType.Int, dataSourceId);
 
-            using (SqlDataReader dr = SQLDal.execSPRetDR(sql, parameters)) {
+            using (SqlDataReader dr = SQLDal.execSPRetDR(spName, parameters)) {
                 dr.Read();
                 cs = Convert.ToString(dr[0]);
                 provider = Convert.ToInt32(dr[1]);
