@@ -23,8 +23,7 @@ namespace MIVERIX.Data.AnalysisServices
             param[0] = SQLDal.makeParam("@sessionKey", SqlDbType.UniqueIdentifier, sessionKey);
             param[1] = SQLDal.makeParam("@dataSourceId", SqlDbType.Int, dataSourceId);
 
-            Stream s = SQLDal.execSPRetStream(procName, param);
-            return s;
+            return SQLDal.execSPRetStream(procName, param);
         }
 
         public static Stream getCubeSchema(Guid sessionKey, int dataSourceId, int cubeId)
@@ -35,8 +34,7 @@ namespace MIVERIX.Data.AnalysisServices
             param[1] = SQLDal.makeParam("@dataSourceId", SqlDbType.Int, dataSourceId);
             param[2] = SQLDal.makeParam("@cubeId", SqlDbType.Int, cubeId);
 
-            Stream s = SQLDal.execSPRetStream(procName, param);
-            return s;
+            return SQLDal.execSPRetStream(procName, param);
         }
 
         public static Stream getCubeSchema(Guid sessionKey, int dataSourceId)
@@ -53,8 +51,7 @@ namespace MIVERIX.Data.AnalysisServices
             param[2] = SQLDal.makeParam("@level", SqlDbType.Int, level);
             param[3] = SQLDal.makeParam("@searcedString", SqlDbType.NVarChar, searcedString);
 
-            Stream s = SQLDal.execSPRetStream(procName, param);
-            return s;
+            return SQLDal.execSPRetStream(procName, param);
         }
 
         public static XmlElement getBranch(Guid sessionKey, int memberId, int depth)
@@ -80,8 +77,7 @@ namespace MIVERIX.Data.AnalysisServices
             param[0] = SQLDal.makeParam("@sessionKey", SqlDbType.UniqueIdentifier, sessionKey);
             param[1] = SQLDal.makeParam("@memberId", SqlDbType.Int, memberId);
 
-            Stream s = SQLDal.execSPRetStream(procName, param);
-            return s;
+            return SQLDal.execSPRetStream(procName, param);
         }
 
         public static XmlElement getMemberChildren(Guid sessionKey, int memberId)

@@ -21,8 +21,7 @@ namespace MIVERIX.Data.AnalysisServices
 			param[1] = SQLDal.makeParam("@profileId", SqlDbType.Int, profileId);
 			param[2] = SQLDal.makeParam("@dataSourceId", SqlDbType.Int, dataSourceId);
 
-			Stream s = SQLDal.execSPRetStream(procName,param);
-			return s;
+			return SQLDal.execSPRetStream(procName,param);
 		}
 		public static Stream getCubeSchema(Guid sessionKey, int profileId, int dataSourceId, int cubeId)
 		{
@@ -33,8 +32,7 @@ namespace MIVERIX.Data.AnalysisServices
 			param[2] = SQLDal.makeParam("@dataSourceId", SqlDbType.Int, dataSourceId);
 			param[3] = SQLDal.makeParam("@cubeId", SqlDbType.Int, cubeId);
 
-			Stream s = SQLDal.execSPRetStream(procName,param);
-			return  s;
+			return SQLDal.execSPRetStream(procName,param);
 		}
 		public static Stream getCubeSchema(Guid sessionKey, int profileId, int dataSourceId)
 		{
@@ -50,8 +48,7 @@ namespace MIVERIX.Data.AnalysisServices
 			param[2] = SQLDal.makeParam("@dataSourceId", SqlDbType.Int, dataSourceId);
 			param[3] = SQLDal.makeParam("@cubeId", SqlDbType.Int, cubeId);
 
-			Stream s = SQLDal.execSPRetStream(procName,param);
-			return  s;
+			return SQLDal.execSPRetStream(procName,param);
 		}
 		public static Stream getCubeSchema2(Guid sessionKey, int profileId, int dataSourceId)
 		{
@@ -89,8 +86,7 @@ namespace MIVERIX.Data.AnalysisServices
 			param[1] = SQLDal.makeParam("@profileId", SqlDbType.Int, profileId);
 			param[2] = SQLDal.makeParam("@memberId", SqlDbType.Int, memberId);
 
-			Stream s = SQLDal.execSPRetStream(procName,param);
-			return s;
+			return SQLDal.execSPRetStream(procName,param);
 		}
 
 		public static void save(Guid sessionKey, int profileId, int dataSourceId, string xml)
