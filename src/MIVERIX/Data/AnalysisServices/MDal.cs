@@ -736,12 +736,12 @@ namespace MIVERIX.Data.AnalysisServices {
 
                         int intSameLvlCt = 0;
                         for (intSameLvlCt = 0; intSameLvlCt < intSameLvl; intSameLvlCt++) {
-                            preMember = (Member)position.Members[intSameLvlCt];
+                            preMember = position.Members[intSameLvlCt];
                             if (needMeasure && preMember.UniqueName.Contains("[Measures]")) {
                                 measures[i] = preMember.UniqueName;
                                 needMeasure = false;
                             }
-                            currentMember = (Member)oldPosition.Members[intSameLvlCt];
+                            currentMember = oldPosition.Members[intSameLvlCt];
                             if (preMember.UniqueName != currentMember.UniqueName) {
                                 break;
                             }
@@ -779,7 +779,7 @@ namespace MIVERIX.Data.AnalysisServices {
                         if (dimensionHierarchies.Count < j + 1) {
                             dimensionHierarchies.Add(new List<Member>());
                         }
-                        Member cm = (Member)p.Members[j];
+                        Member cm = p.Members[j];
                         if (dimensionHierarchies[j].Count == 0 || dimensionHierarchies[j][dimensionHierarchies[j].Count - 1].LevelDepth < cm.LevelDepth) {
                             dimensionHierarchies[j].Add(cm);
                         }
@@ -838,8 +838,8 @@ namespace MIVERIX.Data.AnalysisServices {
                         currentMember = null;
                         int intSameLvlCt = 0;
                         for (intSameLvlCt = 0; intSameLvlCt < intSameLvl; intSameLvlCt++) {
-                            preMember = (Member)position.Members[intSameLvlCt];
-                            currentMember = (Member)oldPosition.Members[intSameLvlCt];
+                            preMember = position.Members[intSameLvlCt];
+                            currentMember = oldPosition.Members[intSameLvlCt];
                             if (preMember.UniqueName != currentMember.UniqueName) {
                                 break;
                             }
@@ -868,7 +868,7 @@ namespace MIVERIX.Data.AnalysisServices {
                         Cell cell = cs[cellOrdinal];
                         XmlElement xmlCell = xmlDoc.CreateElement("Cell");
                         try {
-                            String tt = ((Object)cell.Value).GetType().Name;
+                            String tt = cell.Value.GetType().Name;
                             String sv;
 
                             if (tt == "Double") {
@@ -900,7 +900,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     }
                 }
                 conn.Close();
-                return (XmlElement)xmlDoc.DocumentElement;
+                return xmlDoc.DocumentElement;
             }
         }
 
@@ -955,7 +955,7 @@ namespace MIVERIX.Data.AnalysisServices {
                             Cell c = cs[j - closestBoundRows, i - closestBoundCols];
                             xmlWriter.WriteStartElement("Cell");
                             try {
-                                string st = ((Object)c.Value).GetType().Name;
+                                string st = c.Value.GetType().Name;
                                 string sv;
 
                                 if (st == "Double") {
@@ -1957,7 +1957,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     
                 }
                 else if (elementType == "timeMember" || elementType == "timeSet") {
-                    eltMDX += createTimeMDX((XmlElement)formula, ref mdxCalcMem);
+                    eltMDX += createTimeMDX(formula, ref mdxCalcMem);
                 }
                 formulaMDX += eltMDX;
                 if (theSum || except) {
@@ -2106,7 +2106,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     axisMDX += member.GetAttribute("Value");
                 }
                 else if (elementType == "timeMember" || elementType == "timeSet") {
-                    axisMDX += createTimeMDX((XmlElement)member);
+                    axisMDX += createTimeMDX(member);
                 }
                 else {
                     axisMDX += createMemberMDX(member);
@@ -2221,7 +2221,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     elementMDX = createFunctionMDX(element, ref mdxCalcMem, ver8);
                 }
                 else if (elementType == "timeMember" || elementType == "timeSet") {
-                    elementMDX = createTimeMDX((XmlElement)element, ref mdxCalcMem);
+                    elementMDX = createTimeMDX(element, ref mdxCalcMem);
                 }
                 tupleMDX += elementMDX;
                 if (theSum) {
