@@ -2071,14 +2071,14 @@ namespace MIVERIX.Data.AnalysisServices {
         /// <returns></returns>
         private string createAxisMDX(XmlNodeList nodeList, ref string mdxCalcMem, bool nonEmpty, bool ver8, bool except, ref String mdxExcept) {
             string axisMDX = " ";
-            Boolean ncflag = false;
+            Boolean needComma = false;
             Boolean topAnd = true;
             foreach (XmlElement member in nodeList) {
                 if (!except) {
                     mdxExcept = "";
                 }
                 string elementType = member.Name;
-                if (ncflag && elementType != "Operand") {
+                if (needComma && elementType != "Operand") {
                     axisMDX += COMMA;
                 }
                 if (elementType == MEMBER_TAGNAME) {
@@ -2112,7 +2112,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     axisMDX += createMemberMDX(member);
                 }
 
-                ncflag = elementType != "Operand";
+                needComma = elementType != "Operand";
             }
 
             return axisMDX;
