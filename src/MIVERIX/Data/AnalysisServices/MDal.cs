@@ -1123,7 +1123,7 @@ namespace MIVERIX.Data.AnalysisServices {
             string colAxis, rowAxis;
             string mdxCalcMem = "", mdxSelect = SELECT;
 
-            int xstart = 0;
+            int lastSolveOrder = 0;
             XmlElement calcs = (XmlElement)xmdxlEl.SelectSingleNode("Formulas");
             if (calcs != null) {
                 XmlNodeList calculatedMembers = calcs.ChildNodes;
@@ -1131,7 +1131,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     createFormulaMDX(calc, ref mdxCalcMem, ver8);
                     // check for solve order
                     string solveOrder = calc.GetAttribute("SolveOrder");
-                    mdxCalcMem += ", SOLVE_ORDER = " + (isNull(ref solveOrder) ? Convert.ToString(++xstart) : solveOrder);
+                    mdxCalcMem += ", SOLVE_ORDER = " + (isNull(ref solveOrder) ? Convert.ToString(++lastSolveOrder) : solveOrder);
                 }
             }
             XmlElement sets = (XmlElement)xmdxlEl.SelectSingleNode("NamedSets");
@@ -1234,7 +1234,7 @@ namespace MIVERIX.Data.AnalysisServices {
             }
             string mdxSelect = SELECT;
             string mdxCalcMem = "";
-            int xstart = 0;
+            int lastSolveOrder = 0;
             XmlElement calcs = (XmlElement)xmdxlEl.SelectSingleNode("Formulas");
             if (calcs != null) {
                 XmlNodeList calculatedMembers = calcs.ChildNodes;
@@ -1242,7 +1242,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     createFormulaMDX(calc, ref mdxCalcMem, ver8);
                     // check for solve order
                     string solveOrder = calc.GetAttribute("SolveOrder");
-                    mdxCalcMem += ", SOLVE_ORDER = " + (isNull(ref solveOrder) ? Convert.ToString(++xstart) : solveOrder);
+                    mdxCalcMem += ", SOLVE_ORDER = " + (isNull(ref solveOrder) ? Convert.ToString(++lastSolveOrder) : solveOrder);
                 }
             }
             XmlElement sets = (XmlElement)xmdxlEl.SelectSingleNode("NamedSets");
