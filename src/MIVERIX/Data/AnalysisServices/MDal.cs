@@ -1200,8 +1200,8 @@ namespace MIVERIX.Data.AnalysisServices {
             }
 
             string mdx = mdxCalcMem + " " + mdxSelect;
-            String test = System.Configuration.ConfigurationSettings.AppSettings["LogMdx"];
-            if (test != null && Convert.ToBoolean(test)) {
+            String logMdxStr = System.Configuration.ConfigurationSettings.AppSettings["LogMdx"];
+            if (logMdxStr != null && Convert.ToBoolean(logMdxStr)) {
                 logMdx(ref mdx);
             }
 
@@ -1300,8 +1300,8 @@ namespace MIVERIX.Data.AnalysisServices {
             }
 
             string mdx = mdxCalcMem + " " + mdxSelect;
-            String test = System.Configuration.ConfigurationSettings.AppSettings["LogMdx"];
-            if (test != null && Convert.ToBoolean(test)) {
+            String logMdxStr = System.Configuration.ConfigurationSettings.AppSettings["LogMdx"];
+            if (logMdxStr != null && Convert.ToBoolean(logMdxStr)) {
                 logMdx(ref mdx);
             }
 
