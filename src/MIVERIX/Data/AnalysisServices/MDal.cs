@@ -21,7 +21,7 @@ namespace MIVERIX.Data.AnalysisServices {
         public const int actionTypeHtml = 2;
         public const int actionTypeStatement = 4;
         public const int actionTypeDataset = 8;
-        public const int actionTypeUrRowset = 16;
+        public const int actionTypeRowset = 16;
         public const int actionTypeCommandline = 32;
         public const int actionTypeReport = 128;
         public const int actionTypeDrillThrough = 256;
