@@ -1385,13 +1385,13 @@ namespace MIVERIX.Data.AnalysisServices {
             XmlNodeList nl = xmdxl.SelectNodes("*//Member");
             StringBuilder sbTuple = new StringBuilder();
             sbTuple.Append("(");
-            Boolean firstTime = false;
+            Boolean notFirst = false;
             foreach (XmlElement member in nl) {
-                if (firstTime) {
+                if (notFirst) {
                     sbTuple.Append(",");
                 }
                 sbTuple.Append(member.GetAttribute(UNIQUE_NAME_ATTR));
-                firstTime = true;
+                notFirst = true;
             }
             sbTuple.Append(")");
             return sbTuple.ToString();
@@ -2262,13 +2262,13 @@ namespace MIVERIX.Data.AnalysisServices {
                     strSlicers += unq;
                     //'Define it's Aggregating SET In the with
                     String calc = "'aggregate({";
-                    Boolean firstTime = false;
+                    Boolean notFirst = false;
                     foreach (XmlElement el in element.ChildNodes) {
-                        if (firstTime) {
+                        if (notFirst) {
                             calc += COMMA;
                         }
                         else {
-                            firstTime = true;
+                            notFirst = true;
                         }
                         calc += el.GetAttribute(UNIQUE_NAME_ATTR);
                     }
