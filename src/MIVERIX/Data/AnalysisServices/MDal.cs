@@ -933,22 +933,22 @@ namespace MIVERIX.Data.AnalysisServices {
                                 xmlWriter.WriteEndElement();
                             }
                             else {
-                                Member ex = cs.Axes[0].Positions[j - closestBoundRows].Members[i];
+                                Member member = cs.Axes[0].Positions[j - closestBoundRows].Members[i];
                                 xmlWriter.WriteStartElement("ColHead");
-                                xmlWriter.WriteAttributeString("DD", ex.DrilledDown ? "1" : "0");
-                                xmlWriter.WriteAttributeString("PS", ex.ParentSameAsPrevious ? "1" : "0");
-                                xmlWriter.WriteAttributeString("L", ex.LevelDepth.ToString());
-                                xmlWriter.WriteAttributeString("V", ex.Caption);
+                                xmlWriter.WriteAttributeString("DD", member.DrilledDown ? "1" : "0");
+                                xmlWriter.WriteAttributeString("PS", member.ParentSameAsPrevious ? "1" : "0");
+                                xmlWriter.WriteAttributeString("L", member.LevelDepth.ToString());
+                                xmlWriter.WriteAttributeString("V", member.Caption);
                                 xmlWriter.WriteEndElement();
                             }
                         }
                         else if (j < closestBoundRows) {
-                            Member ex = cs.Axes[1].Positions[i - closestBoundCols].Members[j];
+                            Member member = cs.Axes[1].Positions[i - closestBoundCols].Members[j];
                             xmlWriter.WriteStartElement("RowHead");
-                            xmlWriter.WriteAttributeString("DD", ex.DrilledDown ? "1" : "0");
-                            xmlWriter.WriteAttributeString("PS", ex.ParentSameAsPrevious ? "1" : "0");
-                            xmlWriter.WriteAttributeString("L", ex.LevelDepth.ToString());
-                            xmlWriter.WriteAttributeString("V", ex.Caption);
+                            xmlWriter.WriteAttributeString("DD", member.DrilledDown ? "1" : "0");
+                            xmlWriter.WriteAttributeString("PS", member.ParentSameAsPrevious ? "1" : "0");
+                            xmlWriter.WriteAttributeString("L", member.LevelDepth.ToString());
+                            xmlWriter.WriteAttributeString("V", member.Caption);
                             xmlWriter.WriteEndElement();
                         }
                         else {
