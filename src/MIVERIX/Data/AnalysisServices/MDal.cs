@@ -1590,13 +1590,13 @@ namespace MIVERIX.Data.AnalysisServices {
                 xmlWriter.WriteStartElement("Members");
                 if (members != null) {
                     for (int i = 0; i < members.Count; i++) {
-                        Member m2 = members[i];
+                        Member member = members[i];
                         xmlWriter.WriteStartElement(MEMBER_TAGNAME);
                         xmlWriter.WriteAttributeString("Id", Convert.ToString(start + i));
-                        xmlWriter.WriteAttributeString(UNIQUE_NAME_ATTR, m2.UniqueName);
-                        xmlWriter.WriteAttributeString("Name", m2.Name);
-                        xmlWriter.WriteAttributeString("Level", Convert.ToString(m2.LevelDepth));
-                        xmlWriter.WriteAttributeString("Leaf", Convert.ToString(m2.ChildCount == 0 ? 1 : 0));
+                        xmlWriter.WriteAttributeString(UNIQUE_NAME_ATTR, member.UniqueName);
+                        xmlWriter.WriteAttributeString("Name", member.Name);
+                        xmlWriter.WriteAttributeString("Level", Convert.ToString(member.LevelDepth));
+                        xmlWriter.WriteAttributeString("Leaf", Convert.ToString(member.ChildCount == 0 ? 1 : 0));
                         xmlWriter.WriteEndElement();
                     }
                 }
