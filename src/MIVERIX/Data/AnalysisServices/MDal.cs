@@ -868,10 +868,10 @@ namespace MIVERIX.Data.AnalysisServices {
                         Cell cell = cs[cellOrdinal];
                         XmlElement xmlCell = xmlDoc.CreateElement("Cell");
                         try {
-                            String tt = cell.Value.GetType().Name;
+                            String typeName = cell.Value.GetType().Name;
                             String sv;
 
-                            if (tt == "Double") {
+                            if (typeName == "Double") {
                                 Double dv = Convert.ToDouble(cell.Value);
                                 sv = Convert.ToString(Math.Round(dv, 4));
                             }
@@ -879,7 +879,7 @@ namespace MIVERIX.Data.AnalysisServices {
                                 sv = Convert.ToString(cell.Value);
                             }
                             xmlCell.SetAttribute("Value", (cell.Value == null ? NAN : sv));
-                            xmlCell.SetAttribute("Type", (cell.Value == null ? "null" : tt));
+                            xmlCell.SetAttribute("Type", (cell.Value == null ? "null" : typeName));
                             xmlCell.SetAttribute("Ordinal", Convert.ToString(cellOrdinal));
                             xmlCell.SetAttribute("FV", (cell.Value == null ? NAN : cell.FormattedValue));
                         }
@@ -955,10 +955,10 @@ namespace MIVERIX.Data.AnalysisServices {
                             Cell c = cs[j - closestBoundRows, i - closestBoundCols];
                             xmlWriter.WriteStartElement("Cell");
                             try {
-                                string st = c.Value.GetType().Name;
+                                string typeName = c.Value.GetType().Name;
                                 string sv;
 
-                                if (st == "Double") {
+                                if (typeName == "Double") {
                                     Double dv = Convert.ToDouble(c.Value);
                                     sv = Convert.ToString(Math.Round(dv, 4));
                                 }
@@ -967,7 +967,7 @@ namespace MIVERIX.Data.AnalysisServices {
                                 }
                                 xmlWriter.WriteAttributeString("V", (c.Value == null ? NAN : sv));
                                 xmlWriter.WriteAttributeString("FV", (c.Value == null ? NAN : c.FormattedValue));
-                                xmlWriter.WriteAttributeString("T", (c.Value == null ? "null" : st));
+                                xmlWriter.WriteAttributeString("T", (c.Value == null ? "null" : typeName));
                             }
                             catch (Exception e) {
                                 xmlWriter.WriteAttributeString("V", NAN);
