@@ -143,16 +143,16 @@ namespace MIVERIX.Data.AnalysisServices
                 XmlElement dimValid = (XmlElement)dimsValid[i];
                 dim.SetAttribute("Id", dimValid.GetAttribute("Id"));
 
-                int valid = Convert.ToInt32(dimValid.GetAttribute("STATUS"));
+                int status = Convert.ToInt32(dimValid.GetAttribute("STATUS"));
                 // A denied dimension throws unless it lies under the slicers, where the branch below
                 // removes it as it removes a dimension with KPIs-only access.
-                if(valid!=(int)Status.SBSS_NONE)
+                if(status!=(int)Status.SBSS_NONE)
                 {
-                    if(valid==(int)Status.SBSS_DENIED && getNodeAncesstorType(dim.ParentNode)!=XMDXLNodeType.xmdxlSlicer)
+                    if(status==(int)Status.SBSS_DENIED && getNodeAncesstorType(dim.ParentNode)!=XMDXLNodeType.xmdxlSlicer)
                     {
                         throw(new Exception("User is not authorised to access the dimension " + dim.GetAttribute("UniqueName")));
                     }
-                    else if(valid==(int)Status.SBSS_KPIS_ONLY || (valid==(int)Status.SBSS_DENIED && getNodeAncesstorType(dim.ParentNode)==XMDXLNodeType.xmdxlSlicer)) //remove the dim if user has kpis only authorization
+                    else if(status==(int)Status.SBSS_KPIS_ONLY || (status==(int)Status.SBSS_DENIED && getNodeAncesstorType(dim.ParentNode)==XMDXLNodeType.xmdxlSlicer)) //remove the dim if user has kpis only authorization
                     {
                         dim.ParentNode.RemoveChild(dim);
                         dimValid.ParentNode.RemoveChild(dimValid);
@@ -188,8 +188,8 @@ namespace MIVERIX.Data.AnalysisServices
                 XmlElement memValid = (XmlElement)memsValid[j];
                 mem.SetAttribute("Id", memValid.GetAttribute("Id"));
 
-                int valid = Convert.ToInt32(memValid.GetAttribute("STATUS"));
-                switch(valid)
+                int status = Convert.ToInt32(memValid.GetAttribute("STATUS"));
+                switch(status)
                 {
                     case ((int)Status.SBSS_KPIS_ONLY):
                     case ((int)Status.SBSS_DENIED):
