@@ -21,7 +21,7 @@ namespace MIVERIX.Data.AnalysisServices {
         public const int actionTypeHtml = 2;
         public const int actionTypeStatement = 4;
         public const int actionTypeDataset = 8;
-        public const int actionTypeUrRowset = 16;
+        public const int actionTypeRowset = 16;
         public const int actionTypeCommandline = 32;
         public const int actionTypeReport = 128;
         public const int actionTypeDrillThrough = 256;
@@ -736,12 +736,12 @@ namespace MIVERIX.Data.AnalysisServices {
 
                         int intSameLvlCt = 0;
                         for (intSameLvlCt = 0; intSameLvlCt < intSameLvl; intSameLvlCt++) {
-                            preMember = (Member)position.Members[intSameLvlCt];
+                            preMember = position.Members[intSameLvlCt];
                             if (needMeasure && preMember.UniqueName.Contains("[Measures]")) {
                                 measures[i] = preMember.UniqueName;
                                 needMeasure = false;
                             }
-                            currentMember = (Member)oldPosition.Members[intSameLvlCt];
+                            currentMember = oldPosition.Members[intSameLvlCt];
                             if (preMember.UniqueName != currentMember.UniqueName) {
                                 break;
                             }
@@ -779,7 +779,7 @@ namespace MIVERIX.Data.AnalysisServices {
                         if (dimensionHierarchies.Count < j + 1) {
                             dimensionHierarchies.Add(new List<Member>());
                         }
-                        Member cm = (Member)p.Members[j];
+                        Member cm = p.Members[j];
                         if (dimensionHierarchies[j].Count == 0 || dimensionHierarchies[j][dimensionHierarchies[j].Count - 1].LevelDepth < cm.LevelDepth) {
                             dimensionHierarchies[j].Add(cm);
                         }
@@ -838,8 +838,8 @@ namespace MIVERIX.Data.AnalysisServices {
                         currentMember = null;
                         int intSameLvlCt = 0;
                         for (intSameLvlCt = 0; intSameLvlCt < intSameLvl; intSameLvlCt++) {
-                            preMember = (Member)position.Members[intSameLvlCt];
-                            currentMember = (Member)oldPosition.Members[intSameLvlCt];
+                            preMember = position.Members[intSameLvlCt];
+                            currentMember = oldPosition.Members[intSameLvlCt];
                             if (preMember.UniqueName != currentMember.UniqueName) {
                                 break;
                             }
@@ -868,10 +868,10 @@ namespace MIVERIX.Data.AnalysisServices {
                         Cell cell = cs[cellOrdinal];
                         XmlElement xmlCell = xmlDoc.CreateElement("Cell");
                         try {
-                            String tt = ((Object)cell.Value).GetType().Name;
+                            String typeName = cell.Value.GetType().Name;
                             String sv;
 
-                            if (tt == "Double") {
+                            if (typeName == "Double") {
                                 Double dv = Convert.ToDouble(cell.Value);
                                 sv = Convert.ToString(Math.Round(dv, 4));
                             }
@@ -879,7 +879,7 @@ namespace MIVERIX.Data.AnalysisServices {
                                 sv = Convert.ToString(cell.Value);
                             }
                             xmlCell.SetAttribute("Value", (cell.Value == null ? NAN : sv));
-                            xmlCell.SetAttribute("Type", (cell.Value == null ? "null" : tt));
+                            xmlCell.SetAttribute("Type", (cell.Value == null ? "null" : typeName));
                             xmlCell.SetAttribute("Ordinal", Convert.ToString(cellOrdinal));
                             xmlCell.SetAttribute("FV", (cell.Value == null ? NAN : cell.FormattedValue));
                         }
@@ -900,7 +900,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     }
                 }
                 conn.Close();
-                return (XmlElement)xmlDoc.DocumentElement;
+                return xmlDoc.DocumentElement;
             }
         }
 
@@ -933,32 +933,32 @@ namespace MIVERIX.Data.AnalysisServices {
                                 xmlWriter.WriteEndElement();
                             }
                             else {
-                                Member ex = cs.Axes[0].Positions[j - closestBoundRows].Members[i];
+                                Member member = cs.Axes[0].Positions[j - closestBoundRows].Members[i];
                                 xmlWriter.WriteStartElement("ColHead");
-                                xmlWriter.WriteAttributeString("DD", ex.DrilledDown ? "1" : "0");
-                                xmlWriter.WriteAttributeString("PS", ex.ParentSameAsPrevious ? "1" : "0");
-                                xmlWriter.WriteAttributeString("L", ex.LevelDepth.ToString());
-                                xmlWriter.WriteAttributeString("V", ex.Caption);
+                                xmlWriter.WriteAttributeString("DD", member.DrilledDown ? "1" : "0");
+                                xmlWriter.WriteAttributeString("PS", member.ParentSameAsPrevious ? "1" : "0");
+                                xmlWriter.WriteAttributeString("L", member.LevelDepth.ToString());
+                                xmlWriter.WriteAttributeString("V", member.Caption);
                                 xmlWriter.WriteEndElement();
                             }
                         }
                         else if (j < closestBoundRows) {
-                            Member ex = cs.Axes[1].Positions[i - closestBoundCols].Members[j];
+                            Member member = cs.Axes[1].Positions[i - closestBoundCols].Members[j];
                             xmlWriter.WriteStartElement("RowHead");
-                            xmlWriter.WriteAttributeString("DD", ex.DrilledDown ? "1" : "0");
-                            xmlWriter.WriteAttributeString("PS", ex.ParentSameAsPrevious ? "1" : "0");
-                            xmlWriter.WriteAttributeString("L", ex.LevelDepth.ToString());
-                            xmlWriter.WriteAttributeString("V", ex.Caption);
+                            xmlWriter.WriteAttributeString("DD", member.DrilledDown ? "1" : "0");
+                            xmlWriter.WriteAttributeString("PS", member.ParentSameAsPrevious ? "1" : "0");
+                            xmlWriter.WriteAttributeString("L", member.LevelDepth.ToString());
+                            xmlWriter.WriteAttributeString("V", member.Caption);
                             xmlWriter.WriteEndElement();
                         }
                         else {
                             Cell c = cs[j - closestBoundRows, i - closestBoundCols];
                             xmlWriter.WriteStartElement("Cell");
                             try {
-                                string st = ((Object)c.Value).GetType().Name;
+                                string typeName = c.Value.GetType().Name;
                                 string sv;
 
-                                if (st == "Double") {
+                                if (typeName == "Double") {
                                     Double dv = Convert.ToDouble(c.Value);
                                     sv = Convert.ToString(Math.Round(dv, 4));
                                 }
@@ -967,7 +967,7 @@ namespace MIVERIX.Data.AnalysisServices {
                                 }
                                 xmlWriter.WriteAttributeString("V", (c.Value == null ? NAN : sv));
                                 xmlWriter.WriteAttributeString("FV", (c.Value == null ? NAN : c.FormattedValue));
-                                xmlWriter.WriteAttributeString("T", (c.Value == null ? "null" : st));
+                                xmlWriter.WriteAttributeString("T", (c.Value == null ? "null" : typeName));
                             }
                             catch (Exception e) {
                                 xmlWriter.WriteAttributeString("V", NAN);
@@ -1123,7 +1123,7 @@ namespace MIVERIX.Data.AnalysisServices {
             string colAxis, rowAxis;
             string mdxCalcMem = "", mdxSelect = SELECT;
 
-            int xstart = 0;
+            int lastSolveOrder = 0;
             XmlElement calcs = (XmlElement)xmdxlEl.SelectSingleNode("Formulas");
             if (calcs != null) {
                 XmlNodeList calculatedMembers = calcs.ChildNodes;
@@ -1131,7 +1131,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     createFormulaMDX(calc, ref mdxCalcMem, ver8);
                     // check for solve order
                     string solveOrder = calc.GetAttribute("SolveOrder");
-                    mdxCalcMem += ", SOLVE_ORDER = " + (isNull(ref solveOrder) ? Convert.ToString(++xstart) : solveOrder);
+                    mdxCalcMem += ", SOLVE_ORDER = " + (isNull(ref solveOrder) ? Convert.ToString(++lastSolveOrder) : solveOrder);
                 }
             }
             XmlElement sets = (XmlElement)xmdxlEl.SelectSingleNode("NamedSets");
@@ -1200,8 +1200,8 @@ namespace MIVERIX.Data.AnalysisServices {
             }
 
             string mdx = mdxCalcMem + " " + mdxSelect;
-            String test = System.Configuration.ConfigurationSettings.AppSettings["LogMdx"];
-            if (test != null && Convert.ToBoolean(test)) {
+            String logMdxStr = System.Configuration.ConfigurationSettings.AppSettings["LogMdx"];
+            if (logMdxStr != null && Convert.ToBoolean(logMdxStr)) {
                 logMdx(ref mdx);
             }
 
@@ -1234,7 +1234,7 @@ namespace MIVERIX.Data.AnalysisServices {
             }
             string mdxSelect = SELECT;
             string mdxCalcMem = "";
-            int xstart = 0;
+            int lastSolveOrder = 0;
             XmlElement calcs = (XmlElement)xmdxlEl.SelectSingleNode("Formulas");
             if (calcs != null) {
                 XmlNodeList calculatedMembers = calcs.ChildNodes;
@@ -1242,7 +1242,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     createFormulaMDX(calc, ref mdxCalcMem, ver8);
                     // check for solve order
                     string solveOrder = calc.GetAttribute("SolveOrder");
-                    mdxCalcMem += ", SOLVE_ORDER = " + (isNull(ref solveOrder) ? Convert.ToString(++xstart) : solveOrder);
+                    mdxCalcMem += ", SOLVE_ORDER = " + (isNull(ref solveOrder) ? Convert.ToString(++lastSolveOrder) : solveOrder);
                 }
             }
             XmlElement sets = (XmlElement)xmdxlEl.SelectSingleNode("NamedSets");
@@ -1300,8 +1300,8 @@ namespace MIVERIX.Data.AnalysisServices {
             }
 
             string mdx = mdxCalcMem + " " + mdxSelect;
-            String test = System.Configuration.ConfigurationSettings.AppSettings["LogMdx"];
-            if (test != null && Convert.ToBoolean(test)) {
+            String logMdxStr = System.Configuration.ConfigurationSettings.AppSettings["LogMdx"];
+            if (logMdxStr != null && Convert.ToBoolean(logMdxStr)) {
                 logMdx(ref mdx);
             }
 
@@ -1385,13 +1385,13 @@ namespace MIVERIX.Data.AnalysisServices {
             XmlNodeList nl = xmdxl.SelectNodes("*//Member");
             StringBuilder sbTuple = new StringBuilder();
             sbTuple.Append("(");
-            Boolean firstTime = false;
+            Boolean notFirst = false;
             foreach (XmlElement member in nl) {
-                if (firstTime) {
+                if (notFirst) {
                     sbTuple.Append(",");
                 }
                 sbTuple.Append(member.GetAttribute(UNIQUE_NAME_ATTR));
-                firstTime = true;
+                notFirst = true;
             }
             sbTuple.Append(")");
             return sbTuple.ToString();
@@ -1590,13 +1590,13 @@ namespace MIVERIX.Data.AnalysisServices {
                 xmlWriter.WriteStartElement("Members");
                 if (members != null) {
                     for (int i = 0; i < members.Count; i++) {
-                        Member m2 = members[i];
+                        Member member = members[i];
                         xmlWriter.WriteStartElement(MEMBER_TAGNAME);
                         xmlWriter.WriteAttributeString("Id", Convert.ToString(start + i));
-                        xmlWriter.WriteAttributeString(UNIQUE_NAME_ATTR, m2.UniqueName);
-                        xmlWriter.WriteAttributeString("Name", m2.Name);
-                        xmlWriter.WriteAttributeString("Level", Convert.ToString(m2.LevelDepth));
-                        xmlWriter.WriteAttributeString("Leaf", Convert.ToString(m2.ChildCount == 0 ? 1 : 0));
+                        xmlWriter.WriteAttributeString(UNIQUE_NAME_ATTR, member.UniqueName);
+                        xmlWriter.WriteAttributeString("Name", member.Name);
+                        xmlWriter.WriteAttributeString("Level", Convert.ToString(member.LevelDepth));
+                        xmlWriter.WriteAttributeString("Leaf", Convert.ToString(member.ChildCount == 0 ? 1 : 0));
                         xmlWriter.WriteEndElement();
                     }
                 }
@@ -1957,7 +1957,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     
                 }
                 else if (elementType == "timeMember" || elementType == "timeSet") {
-                    eltMDX += createTimeMDX((XmlElement)formula, ref mdxCalcMem);
+                    eltMDX += createTimeMDX(formula, ref mdxCalcMem);
                 }
                 formulaMDX += eltMDX;
                 if (theSum || except) {
@@ -2071,14 +2071,14 @@ namespace MIVERIX.Data.AnalysisServices {
         /// <returns></returns>
         private string createAxisMDX(XmlNodeList nodeList, ref string mdxCalcMem, bool nonEmpty, bool ver8, bool except, ref String mdxExcept) {
             string axisMDX = " ";
-            Boolean ncflag = false;
+            Boolean needComma = false;
             Boolean topAnd = true;
             foreach (XmlElement member in nodeList) {
                 if (!except) {
                     mdxExcept = "";
                 }
                 string elementType = member.Name;
-                if (ncflag && elementType != "Operand") {
+                if (needComma && elementType != "Operand") {
                     axisMDX += COMMA;
                 }
                 if (elementType == MEMBER_TAGNAME) {
@@ -2106,13 +2106,13 @@ namespace MIVERIX.Data.AnalysisServices {
                     axisMDX += member.GetAttribute("Value");
                 }
                 else if (elementType == "timeMember" || elementType == "timeSet") {
-                    axisMDX += createTimeMDX((XmlElement)member);
+                    axisMDX += createTimeMDX(member);
                 }
                 else {
                     axisMDX += createMemberMDX(member);
                 }
 
-                ncflag = elementType != "Operand";
+                needComma = elementType != "Operand";
             }
 
             return axisMDX;
@@ -2221,7 +2221,7 @@ namespace MIVERIX.Data.AnalysisServices {
                     elementMDX = createFunctionMDX(element, ref mdxCalcMem, ver8);
                 }
                 else if (elementType == "timeMember" || elementType == "timeSet") {
-                    elementMDX = createTimeMDX((XmlElement)element, ref mdxCalcMem);
+                    elementMDX = createTimeMDX(element, ref mdxCalcMem);
                 }
                 tupleMDX += elementMDX;
                 if (theSum) {
@@ -2262,13 +2262,13 @@ namespace MIVERIX.Data.AnalysisServices {
                     strSlicers += unq;
                     //'Define it's Aggregating SET In the with
                     String calc = "'aggregate({";
-                    Boolean firstTime = false;
+                    Boolean notFirst = false;
                     foreach (XmlElement el in element.ChildNodes) {
-                        if (firstTime) {
+                        if (notFirst) {
                             calc += COMMA;
                         }
                         else {
-                            firstTime = true;
+                            notFirst = true;
                         }
                         calc += el.GetAttribute(UNIQUE_NAME_ATTR);
                     }

@@ -52,13 +52,13 @@ namespace MIVERIX.Data.Sources {
 
             // Parse Query
             string[] tokens = fsql.Split('$');
-            bool bSQL = false;
+            bool isOperator = false;
             string op = "";
             double result = 0;
             int i = 0;
             foreach (string token in tokens) {
                 double value = 0;
-                if (!bSQL) {
+                if (!isOperator) {
                     string sql = token;
                     if (filter!=null)
                         sql = token.Replace("{1}",filter);
@@ -90,29 +90,29 @@ namespace MIVERIX.Data.Sources {
                     op = token;
 
                 i++;
-                bSQL = !bSQL;
+                isOperator = !isOperator;
             }
             return result;
         }
 
 
         private static string  getConnectionString(int dataSourceId) {
-            string sql = "[_stp_getConnectionString]";
+            string spName = "[_stp_getConnectionString]";
             SqlParameter[] parameters = new SqlParameter[1];
             parameters[0] = SQLDal.makeParam("@id", SqlDbType.Int, dataSourceId);
 
-            return (string)SQLDal.execSPRetScalar(sql, parameters);
+            return (string)SQLDal.execSPRetScalar(spName, parameters);
         }
 
         
 
         private static string getConnectionString(int dataSourceId,ref int provider) {
             string cs = null;
-            string sql = "[_stp_getConnectionString]";
+            string spName = "[_stp_getConnectionString]";
             SqlParameter[] parameters = new SqlParameter[1];
             parameters[0] = SQLDal.makeParam("@id", SqlDbType.Int, dataSourceId);
 
-            using (SqlDataReader dr = SQLDal.execSPRetDR(sql, parameters)) {
+            using (SqlDataReader dr = SQLDal.execSPRetDR(spName, parameters)) {
                 dr.Read();
                 cs = Convert.ToString(dr[0]);
                 provider = Convert.ToInt32(dr[1]);
