@@ -428,13 +428,13 @@ namespace MIVERIX.Operational.Authorisation
         {
             string cmd = "Stp_getUserDictionary";
 
-            System.IO.Stream strim = 
+            System.IO.Stream dictionaryStream = 
                 SQLDal.execSPRetStream(cmd,
                     SQLDal.makeParam("@sessionKey",SqlDbType.UniqueIdentifier,sessionKey),
                     SQLDal.makeParam("@LangId",SqlDbType.NVarChar,10,sLang));
             XmlDocument xDoc = new XmlDocument();
             xDoc.XmlResolver = null;
-            xDoc.Load(strim);
+            xDoc.Load(dictionaryStream);
             
             XmlDocument retXml = new XmlDocument();
 
@@ -443,9 +443,9 @@ namespace MIVERIX.Operational.Authorisation
             // Each child of an Interface element becomes one attribute on the Language element.
             // Spaces in Id are replaced because attribute names cannot contain them. For example,
             // Id "Save As" with Name "Save" becomes Save_As="Save".
-            XmlNodeList document = xDoc.SelectNodes("*/Interface/*");
+            XmlNodeList interfaceEntries = xDoc.SelectNodes("*/Interface/*");
             // now build the keys inthe xmlDocument
-            foreach(XmlElement xe in document)
+            foreach(XmlElement xe in interfaceEntries)
             {
                 try
                 {
@@ -466,21 +466,21 @@ namespace MIVERIX.Operational.Authorisation
             // The Presentations, PresentationsData and Data sections are copied whole under
             // Language in that fixed order. Any section that is absent is skipped.
             retXml.AppendChild(xNewElement);
-            XmlNode presentation;
-            presentation = xDoc.SelectSingleNode("*/Presentations");
-            if(presentation != null)
+            XmlNode section;
+            section = xDoc.SelectSingleNode("*/Presentations");
+            if(section != null)
             {
-                xNewElement.AppendChild(retXml.ImportNode(presentation, true)); 
+                xNewElement.AppendChild(retXml.ImportNode(section, true)); 
             }
-            presentation = xDoc.SelectSingleNode("*/PresentationsData");
-            if(presentation != null)
+            section = xDoc.SelectSingleNode("*/PresentationsData");
+            if(section != null)
             {
-                xNewElement.AppendChild(retXml.ImportNode(presentation, true)); 
+                xNewElement.AppendChild(retXml.ImportNode(section, true)); 
             }
-            presentation = xDoc.SelectSingleNode("*/Data");
-            if(presentation != null)
+            section = xDoc.SelectSingleNode("*/Data");
+            if(section != null)
             {
-                xNewElement.AppendChild(retXml.ImportNode(presentation, true)); 
+                xNewElement.AppendChild(retXml.ImportNode(section, true)); 
             }
             return retXml;
         }
