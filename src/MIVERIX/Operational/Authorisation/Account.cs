@@ -174,8 +174,7 @@ namespace MIVERIX.Operational.Authorisation
         public static bool integratedWindowsLogin(ref string userName, ref string password)
         {
 
-            IIdentity curUser = WindowsIdentity.GetCurrent();
-            WindowsIdentity wUser = (WindowsIdentity)curUser;
+            WindowsIdentity wUser = WindowsIdentity.GetCurrent();
             userName = wUser.Name;
 
             // A null scalar means no account is linked to this Windows name yet.
