@@ -163,7 +163,7 @@ namespace MIVERIX.Operational.Authorisation
                 {
                     sessionKey = Guid.Empty;
                     // A UserType of -1 matches enUserTypes.None and marks a failed login.
-                    userInfo.UserType = -1;
+                    userInfo.UserType = (int)enUserTypes.None;
                     ret = enLoginStatus.loginFailed;
                 }
     
