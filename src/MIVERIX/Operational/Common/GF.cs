@@ -32,8 +32,6 @@ namespace MIVERIX.Operational.Common
 
             doc.Load(in_Stream);
 
-            String docSript = doc.InnerXml;
-
             return doc.InnerXml;
 
         }
