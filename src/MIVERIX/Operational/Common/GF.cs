@@ -39,8 +39,7 @@ namespace MIVERIX.Operational.Common
         {
             // ASCII encoding turns every non-ASCII character into '?', so such text does not
             // survive the round trip.
-            MemoryStream ms = new MemoryStream(System.Text.ASCIIEncoding.ASCII.GetBytes(d.InnerXml));
-            return ms;
+            return new MemoryStream(System.Text.ASCIIEncoding.ASCII.GetBytes(d.InnerXml));
         }
 
         public static string convertStreamToString(Stream stream)
@@ -79,9 +78,7 @@ namespace MIVERIX.Operational.Common
         {
             // Matches only a Legend that is a grandchild of xmlData, searching every depth below
             // Sections.
-            var templateNode = xmlData.SelectSingleNode(String.Format("*/Legend/Sections//Template[@Id = '{0}']", TemplateId));
-
-            return (XmlElement)templateNode;
+            return (XmlElement)xmlData.SelectSingleNode(String.Format("*/Legend/Sections//Template[@Id = '{0}']", TemplateId));
         }
         public static XmlElement locateAttribute(XmlElement xmlData, Int32 TemplateId, Int32 AttributeId)
         {
@@ -93,9 +90,7 @@ namespace MIVERIX.Operational.Common
             }
 
             // Looks only at direct children of the template, whatever their element name.
-            var attributeNode = templateNode.SelectSingleNode(String.Format("./*[@Id = '{0}']", AttributeId));
-
-            return (XmlElement)attributeNode;
+            return (XmlElement)templateNode.SelectSingleNode(String.Format("./*[@Id = '{0}']", AttributeId));
         }
     }
 }
