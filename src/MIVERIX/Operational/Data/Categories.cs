@@ -54,8 +54,7 @@ namespace MIVERIX.Operational.Data
 
 			xdoc.Load(in_Stream);
 
-			string t2 = xdoc.InnerXml;
-			return t2;
+			return xdoc.InnerXml;
 		}
 
 		/// <overloads>
