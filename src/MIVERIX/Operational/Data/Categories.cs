@@ -94,8 +94,8 @@ namespace MIVERIX.Operational.Data
 			{
 				SqlParameter[] sqlParamListS = new SqlParameter[3];
 				sqlParamListS[0] = SQLDal.makeParam("@sessionKey", SqlDbType.UniqueIdentifier, this._SessionKey);
-				sqlParamListS[1] = SQLDal.makeParam("@pageDirection", SqlDbType.Int, (int) 0);
-				sqlParamListS[2] = SQLDal.makeParam("@lastRecord", SqlDbType.Int, (int) 0);
+				sqlParamListS[1] = SQLDal.makeParam("@pageDirection", SqlDbType.Int, 0);
+				sqlParamListS[2] = SQLDal.makeParam("@lastRecord", SqlDbType.Int, 0);
 				// Both paging values are zero here, which the shared procedure receives as the
 				// first-page request.
 				return SQLDal.execSPRetStream(Categories.stp_getEntity, sqlParamListS);
@@ -114,11 +114,11 @@ namespace MIVERIX.Operational.Data
 				sqlParamList[0] = SQLDal.makeParam("@sessionKey", SqlDbType.UniqueIdentifier, this._SessionKey);
 				// Unlike lastRecord, pageDirection has no default: Convert.ToInt32 of an empty
 				// attribute throws FormatException.
-				sqlParamList[1] = SQLDal.makeParam("@pageDirection", SqlDbType.Int, (int) Convert.ToInt32(docElem.GetAttribute("pageDirection")));
-				sqlParamList[2] = SQLDal.makeParam("@lastRecord", SqlDbType.Int, (int) lastRecord);
+				sqlParamList[1] = SQLDal.makeParam("@pageDirection", SqlDbType.Int, Convert.ToInt32(docElem.GetAttribute("pageDirection")));
+				sqlParamList[2] = SQLDal.makeParam("@lastRecord", SqlDbType.Int, lastRecord);
 				// Absent sort attributes are sent as empty strings, not null.
-				sqlParamList[3] = SQLDal.makeParam("@sortBy", SqlDbType.NVarChar, (string) docElem.GetAttribute("sortFieldName"));
-				sqlParamList[4] = SQLDal.makeParam("@direction", SqlDbType.NVarChar, (string) docElem.GetAttribute("sortDirection"));
+				sqlParamList[3] = SQLDal.makeParam("@sortBy", SqlDbType.NVarChar, docElem.GetAttribute("sortFieldName"));
+				sqlParamList[4] = SQLDal.makeParam("@direction", SqlDbType.NVarChar, docElem.GetAttribute("sortDirection"));
 				return SQLDal.execSPRetStream(Categories.stp_getEntity, sqlParamList);
 			}
 			else
@@ -127,10 +127,10 @@ namespace MIVERIX.Operational.Data
 				// elem is never null here.
 				SqlParameter[] sqlParamList = new SqlParameter[6];
 				sqlParamList[0] = SQLDal.makeParam("@sessionKey", SqlDbType.UniqueIdentifier, _SessionKey);
-				sqlParamList[1] = SQLDal.makeParam("@pageDirection", SqlDbType.Int, (int)Convert.ToInt32(docElem.GetAttribute("pageDirection")));
-				sqlParamList[2] = SQLDal.makeParam("@lastRecord", SqlDbType.Int, (int) lastRecord);				
-				sqlParamList[3] = SQLDal.makeParam("@sortBy", SqlDbType.NVarChar, (string) docElem.GetAttribute("sortFieldName"));
-				sqlParamList[4] = SQLDal.makeParam("@direction", SqlDbType.NVarChar, (string) docElem.GetAttribute("sortDirection"));
+				sqlParamList[1] = SQLDal.makeParam("@pageDirection", SqlDbType.Int, Convert.ToInt32(docElem.GetAttribute("pageDirection")));
+				sqlParamList[2] = SQLDal.makeParam("@lastRecord", SqlDbType.Int, lastRecord);				
+				sqlParamList[3] = SQLDal.makeParam("@sortBy", SqlDbType.NVarChar, docElem.GetAttribute("sortFieldName"));
+				sqlParamList[4] = SQLDal.makeParam("@direction", SqlDbType.NVarChar, docElem.GetAttribute("sortDirection"));
 				// The whole FilterData element, including its own tag, is sent as the filter.
 				sqlParamList[5] = SQLDal.makeParam("@xmlFilter", SqlDbType.NText, (elem == null ? null : elem.OuterXml));
 				return SQLDal.execSPRetStream(Categories.stp_getEntity, sqlParamList);
