@@ -15,8 +15,7 @@ namespace MIVERIX.Operational.ScreenEntity
 		/// </summary>
 		public static string getFolderFiles(string path, string relPath)
 		{
-			bool bExists = Directory.Exists(path);
-			if (false == bExists)
+			if (!Directory.Exists(path))
 				return string.Empty;
 
 			string[] allFKFiles = Directory.GetFiles(path);
