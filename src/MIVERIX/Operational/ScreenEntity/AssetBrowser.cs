@@ -18,7 +18,7 @@ namespace MIVERIX.Operational.ScreenEntity
 			if (!Directory.Exists(path))
 				return string.Empty;
 
-			string[] allFKFiles = Directory.GetFiles(path);
+			string[] files = Directory.GetFiles(path);
 
 			StringWriter sw = null;
 			XmlTextWriter xWriter = null;
@@ -30,7 +30,7 @@ namespace MIVERIX.Operational.ScreenEntity
 
 				xWriter.WriteStartElement("Root");
 
-				foreach(string file in allFKFiles)
+				foreach(string file in files)
 				{
 					xWriter.WriteStartElement("File");
 					
