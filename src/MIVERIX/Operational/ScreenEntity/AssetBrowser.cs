@@ -61,10 +61,10 @@ namespace MIVERIX.Operational.ScreenEntity
 			}
 
 		}
-		public static string getResourcesPath(string sEntityType, int entittyId)
+		public static string getResourcesPath(string sEntityType, int entityId)
 		{
 			// Type "Doc" and id 7 give \Resources\Doc\ent_7\ with a trailing backslash.
-			return getBasePath() + sEntityType + @"\ent_" + entittyId.ToString() + @"\";
+			return getBasePath() + sEntityType + @"\ent_" + entityId.ToString() + @"\";
 		}
 	
 		public static string getBasePath()
