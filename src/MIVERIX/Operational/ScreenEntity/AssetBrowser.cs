@@ -15,11 +15,10 @@ namespace MIVERIX.Operational.ScreenEntity
 		/// </summary>
 		public static string getFolderFiles(string path, string relPath)
 		{
-			bool bExists = Directory.Exists(path);
-			if (false == bExists)
+			if (!Directory.Exists(path))
 				return string.Empty;
 
-			string[] allFKFiles = Directory.GetFiles(path);
+			string[] files = Directory.GetFiles(path);
 
 			StringWriter sw = null;
 			XmlTextWriter xWriter = null;
@@ -31,7 +30,7 @@ namespace MIVERIX.Operational.ScreenEntity
 
 				xWriter.WriteStartElement("Root");
 
-				foreach(string file in allFKFiles)
+				foreach(string file in files)
 				{
 					xWriter.WriteStartElement("File");
 					
@@ -62,10 +61,10 @@ namespace MIVERIX.Operational.ScreenEntity
 			}
 
 		}
-		public static string getResourcesPath(string sEntityType, int entittyId)
+		public static string getResourcesPath(string sEntityType, int entityId)
 		{
 			// Type "Doc" and id 7 give \Resources\Doc\ent_7\ with a trailing backslash.
-			return getBasePath() + sEntityType + @"\ent_" + entittyId.ToString() + @"\";
+			return getBasePath() + sEntityType + @"\ent_" + entityId.ToString() + @"\";
 		}
 	
 		public static string getBasePath()
