@@ -12,7 +12,7 @@ Public Class cCom
 
     Public Shared lstForms As New List(Of Form) 'list of forms
     Public Shared lstIIS As New List(Of iIIS) 'list of IIS objects
-    Public Shared lstSQL As New List(Of cSQL1) 'list of sql instances
+    Public Shared lstSQL As New List(Of cDatabase) 'list of sql instances
 
     Public Shared gcurInd As Integer 'index for moving between forms
     Public Shared gStartIndStatus As Integer = 0 'starting index of Status form
@@ -89,7 +89,7 @@ Public Class cCom
         clsLog = New cLog("BI_Install", gInstallDir & gLog_SDir)
         gIsIIS = IsIIS7(gIsIIS7)
 
-        Dim objSql As cSQL1
+        Dim objSql As cDatabase
         Dim sCurrStep As String
         Dim i1 As Integer
         'Adding forms into list for first start

@@ -200,7 +200,7 @@ Public Class cIni
     Private Sub ReadComPlus()
     End Sub
     Private Sub WriteSql(ByVal i As Integer)
-        Dim myObj As cSQL1 = cCom.lstSQL(i)
+        Dim myObj As cDatabase = cCom.lstSQL(i)
         Dim sMark As String = myObj.Mark
         xSQL = xDocW.CreateElement(sMark)
         Dim node As XmlNode = xDocW.CreateElement("Authentication")
@@ -241,7 +241,7 @@ Public Class cIni
         xRoot.AppendChild(xETL)
     End Sub
     Private Sub ReadSql(ByVal i As Integer)
-        Dim myObj As cSQL1 = cCom.lstSQL(i)
+        Dim myObj As cDatabase = cCom.lstSQL(i)
         Dim sMark As String = myObj.Mark
         myObj.Authentication = ReadValue(sMark, "Authentication")
         myObj.Database = ReadValue(sMark, "Database")

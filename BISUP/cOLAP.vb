@@ -4,7 +4,7 @@
 ''' reached.
 ''' </summary>
 Public Class cOLAP
-    Inherits cSQL1
+    Inherits cDatabase
     Private _ConnStrOLAP As String
     Private _DatabaseOLAP As String
     ''' <summary>

@@ -6,7 +6,7 @@ Imports System.IO
 Imports System.Threading
 
 Public Class cSQL
-    Inherits cSQL1
+    Inherits cDatabase
     Private m_ServerConnection As ServerConnection
     Private m_Server As Server
     Private m_clsInstall As cInstall

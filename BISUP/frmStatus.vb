@@ -65,7 +65,7 @@ Public Class frmStatus
     Private Function ComponentText(ByVal i As Integer) As String
         Select Case i
             Case 0 To 3
-                Dim sql As cSQL1 = lstSQL(i)
+                Dim sql As cDatabase = lstSQL(i)
                 Return sql.Title & " " & sql.Database & " (" & sql.ServerName & ")"
             Case 4
                 Return "ETL " & clsETL.Path

@@ -2,7 +2,7 @@
 ''' Base for one database component of the install: holds its connection, path, collation and
 ''' version settings, and subclasses supply the Create and Remove steps.
 ''' </summary>
-Public MustInherit Class cSQL1
+Public MustInherit Class cDatabase
 
 
     Public Property SqlParam() As String
