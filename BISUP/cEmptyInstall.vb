@@ -1,4 +1,4 @@
-Public Class aaa
+Public Class cEmptyInstall
     Implements IInstall
 
     ''' <summary>
