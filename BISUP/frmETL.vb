@@ -54,7 +54,7 @@ Public Class frmETL
     ''' Every close, including Cancel, asks for confirmation unless gCancelStart is set; answering
     ''' No keeps the form open.
     ''' </summary>
-    Private Sub frmTKSql_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmETL_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         If gCancelStart Then
             Exit Sub
         End If
@@ -65,7 +65,7 @@ Public Class frmETL
         End If
     End Sub
 
-    Private Sub frmTKSql_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub frmETL_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim str As String = ""
         If gcurInd = 0 Then btnBack.Visible = False
         Select Case m_ind
@@ -93,7 +93,7 @@ Public Class frmETL
         Me.Text = gTitle
     End Sub
 
-    Private Sub frmTKSql_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown
+    Private Sub frmETL_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown
         btnNext.Focus()
     End Sub
 
@@ -101,7 +101,7 @@ Public Class frmETL
         Finish(2)
     End Sub
 
-    Private Sub frmTKSql_VisibleChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Me.VisibleChanged
+    Private Sub frmETL_VisibleChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Me.VisibleChanged
         ' Finish is only shown in mode "3", and nothing here hides it again.
         If gModeInstallation = "3" Then
             btnFinish.Visible = True

@@ -67,7 +67,7 @@ Public Class frmOlap
 
     End Sub
 
-    Private Sub frmSql_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
+    Private Sub frmOlap_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
         ' Only when gCancelStart is not set is the user asked to confirm. Answering No cancels the
         ' close and keeps the wizard open.
         If Not gCancelStart Then
@@ -81,7 +81,7 @@ Public Class frmOlap
         End If
     End Sub
 
-    Private Sub frmSql_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmOlap_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         ' Setting this raises SelectedIndexChanged, which clears the user and password.
         ' Credentials are therefore loaded further down, after the final authentication index.
@@ -434,7 +434,7 @@ Public Class frmOlap
     Private Sub btnDatabase_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
     End Sub
-    Private Sub frmSql_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+    Private Sub frmOlap_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         btnNext.Focus()
     End Sub
     ''' <summary>
@@ -464,7 +464,7 @@ Public Class frmOlap
         cCom.Skip(2)
     End Sub
 
-    Private Sub frmSql_VisibleChanged(sender As Object, e As EventArgs) Handles MyBase.VisibleChanged
+    Private Sub frmOlap_VisibleChanged(sender As Object, e As EventArgs) Handles MyBase.VisibleChanged
         ' In mode "3" this step also offers Finish.
         If gModeInstallation = "3" Then btnFinish.Visible = True
     End Sub
