@@ -16,7 +16,7 @@ Public Class frmOlap
     Private _isServerNameChanged As Boolean = False
     Private txtSqlParam As String
     Dim m_ind As Integer
-    Dim clsSQL As cOLAP
+    Dim clsOLAP As cOLAP
 
     Public Sub New()
 
@@ -95,9 +95,9 @@ Public Class frmOlap
         lblLanguage.Visible = False
         cmbLanguage.Visible = False
 
-        clsSQL = lstSQL(m_ind)
+        clsOLAP = lstSQL(m_ind)
 
-        msg = clsSQL.Title
+        msg = clsOLAP.Title
         lblTitle.Text = msg
 
         If (gInstallPlan.Substring(1, 1) = "1") Then
@@ -109,23 +109,23 @@ Public Class frmOlap
 
         End If
 
-        cmbServerName.Text = clsSQL.ServerName
+        cmbServerName.Text = clsOLAP.ServerName
         ' An empty saved server falls back to the local machine name.
         If (cmbServerName.Text.Trim = "") Then cmbServerName.Text = My.Computer.Name
 
         Try
             ' The value saved for this step is the string "0" or "1". A missing, non-numeric or
             ' out-of-range value throws, and the catch falls back to Windows authentication.
-            cmbAuthentication.SelectedIndex = Integer.Parse(clsSQL.Authentication)
+            cmbAuthentication.SelectedIndex = Integer.Parse(clsOLAP.Authentication)
         Catch ex As Exception
             cmbAuthentication.SelectedIndex = 1
         End Try
         ' This must come after the authentication index is set, or the change handler would clear
         ' these values.
-        txtUser.Text = clsSQL.UserName
-        txtPassword.Text = clsSQL.Password
+        txtUser.Text = clsOLAP.UserName
+        txtPassword.Text = clsOLAP.Password
 
-        cmbDatabase.Text = clsSQL.Database
+        cmbDatabase.Text = clsOLAP.Database
         If cmbDatabase.Text.Trim = "" Then cmbDatabase.Text = gOLAP_DBName
 
         If gModeInstallation = "1" Or gModeInstallation = "2" Then
@@ -272,7 +272,7 @@ Public Class frmOlap
     End Function
     Private Sub btnNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNext.Click
 
-        Dim isV12, isDBExist As Boolean
+        Dim isOlapConnected, isDBExist As Boolean
 
         If Not testSQL() Then Exit Sub
 
@@ -299,28 +299,28 @@ Public Class frmOlap
             End If
         End If
 
-        clsSQL.IsFirstInstallation = Me.chkFirstInstallation.Checked
-        clsSQL.ServerName = cmbServerName.Text.Trim
+        clsOLAP.IsFirstInstallation = Me.chkFirstInstallation.Checked
+        clsOLAP.ServerName = cmbServerName.Text.Trim
         ' Authentication is stored as "1" for Windows and "0" for SQL Server login.
         If Me.cmbAuthentication.SelectedIndex = 1 Then
-            clsSQL.Authentication = "1"
+            clsOLAP.Authentication = "1"
         Else
-            clsSQL.Authentication = "0"
+            clsOLAP.Authentication = "0"
         End If
 
 
-        clsSQL.UserName = txtUser.Text.Trim
-        clsSQL.Password = txtPassword.Text.Trim
-        clsSQL.Database = cmbDatabase.Text.Trim
-        clsSQL.DataPath = txtDataPath.Text.Trim
-        clsSQL.Language = cmbLanguage.Text.ToUpper
+        clsOLAP.UserName = txtUser.Text.Trim
+        clsOLAP.Password = txtPassword.Text.Trim
+        clsOLAP.Database = cmbDatabase.Text.Trim
+        clsOLAP.DataPath = txtDataPath.Text.Trim
+        clsOLAP.Language = cmbLanguage.Text.ToUpper
 
         ' The buttons stay disabled through the OLAP and database checks. Every exit path below
         ' re-enables them.
         EnableButton(False)
-        isV12 = clsSQL.IsConnectOLAP(clsSQL.ServerName)
+        isOlapConnected = clsOLAP.IsConnectOLAP(clsOLAP.ServerName)
 
-        If isV12 Then
+        If isOlapConnected Then
 
         Else
             MessageBox.Show("Connection to OLAP Server failed.", gTitle)
@@ -332,19 +332,19 @@ Public Class frmOlap
 
         ' Reset so that an error left over from an earlier call is not mistaken for a failure of
         ' this check.
-        clsSQL.ErrDesc = ""
-        isDBExist = clsSQL.IsDBExist(clsSQL.Database)
-        If clsSQL.ErrDesc <> "" Then
-            MessageBox.Show(clsSQL.ErrDesc, gTitle)
+        clsOLAP.ErrDesc = ""
+        isDBExist = clsOLAP.IsDBExist(clsOLAP.Database)
+        If clsOLAP.ErrDesc <> "" Then
+            MessageBox.Show(clsOLAP.ErrDesc, gTitle)
             EnableButton(True)
             Exit Sub
         End If
 
         ' Checkbox checked with an existing database: proceeding needs confirmation, with No as
         ' the default. Checkbox unchecked: the database must already exist.
-        If clsSQL.IsFirstInstallation Then
+        If clsOLAP.IsFirstInstallation Then
             If isDBExist Then
-                If MessageBox.Show("Database " & clsSQL.Database & " quite exists. Do you want to proceed", gTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = System.Windows.Forms.DialogResult.No Then
+                If MessageBox.Show("Database " & clsOLAP.Database & " quite exists. Do you want to proceed", gTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = System.Windows.Forms.DialogResult.No Then
                     EnableButton(True)
                     Exit Sub
                 Else
@@ -355,7 +355,7 @@ Public Class frmOlap
             End If
         Else
             If Not isDBExist Then
-                MessageBox.Show("Database " & clsSQL.Database & " does not exist", gTitle)
+                MessageBox.Show("Database " & clsOLAP.Database & " does not exist", gTitle)
                 EnableButton(True)
                 Exit Sub
             End If
