@@ -144,11 +144,11 @@ Public Class frmSql
     End Sub
 
     Private Sub cmbDatabaseClick()
-        Dim b As Boolean
+        Dim isWinAuth As Boolean
         Dim dt As DataTable = Nothing
         Dim srv As String, errConnect As String, err As String
 
-        b = True
+        isWinAuth = True
         If cmbServerName.Text.Trim = "" Then
             System.Windows.Forms.MessageBox.Show("Choose Server Name")
             Exit Sub
@@ -156,7 +156,7 @@ Public Class frmSql
         srv = cmbServerName.Text
         ' SQL Server Authentication needs a user name; an empty password is accepted.
         If cmbAuthentication.SelectedIndex = 0 Then
-            b = False
+            isWinAuth = False
             If txtUser.Text.Trim = "" Then
                 System.Windows.Forms.MessageBox.Show("Enter User Name")
                 Exit Sub
@@ -176,7 +176,7 @@ Public Class frmSql
         ' Emptied before connecting so names from the previous server never stay listed, even when
         ' the connection fails.
         cmbDatabase.DataSource = Nothing : cmbDatabase.Items.Clear()
-        errConnect = clsSQL.ConnectSqlServer(srv, b, txtUser.Text.Trim(), txtPassword.Text.Trim())
+        errConnect = clsSQL.ConnectSqlServer(srv, isWinAuth, txtUser.Text.Trim(), txtPassword.Text.Trim())
         If errConnect <> "" Then
             EnableButton(True)
             System.Windows.Forms.Cursor.Current = Cursors.Default
@@ -466,7 +466,7 @@ Public Class frmSql
     ''' name first.
     ''' </summary>
     Private Sub btnDefault_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDefault.Click
-        Dim b As Boolean
+        Dim isConnect As Boolean
         Dim err As String
         If Not testSQL() Then
             Exit Sub
@@ -483,14 +483,14 @@ Public Class frmSql
         EnableButton(False)
         err = clsSQL.ConnectSqlServer()
         If err <> "" Then
-            b = False
+            isConnect = False
         Else
-            b = True
+            isConnect = True
             txtDataPath.Text = clsSQL.GetSqlDataPath()
         End If
         EnableButton(True)
 
-        If Not b Then
+        If Not isConnect Then
             MessageBox.Show("Connection to SQL Server failed.", gTitle)
 
         End If
