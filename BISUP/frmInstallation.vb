@@ -284,12 +284,12 @@ Public Class frmInstallation
                 clsIni.WriteIni()
             End If
             'Remove all files
-            Dim ua1 As Integer
+            Dim iProg As Integer
             For Each d As String In Directory.GetDirectories(gInstallDir)
                 Dim p As String = Path.GetFileName(d).ToLower
                 If p = gLog_SDir.ToLower Then
                 Else
-                    clsCopy.DeleteDir(clsInstall, d, ua1)
+                    clsCopy.DeleteDir(clsInstall, d, iProg)
                 End If
             Next
         End If
@@ -303,15 +303,15 @@ Public Class frmInstallation
                 ' gives C:\BI_back, not C:\BI\_back.
                 If d.EndsWith("\") Then d = d.Substring(0, d.Length - 1)
                 If Directory.Exists(d) Then
-                    Dim d2 As String = d & "_back"
-                    Dim ua As Integer = 0
+                    Dim sBackDir As String = d & "_back"
+                    Dim iProg As Integer = 0
                     ' Any earlier backup is deleted first. The copy and the ini copy only run if
                     ' that delete succeeded.
-                    If clsCopy.DeleteDir(clsInstall, d2, ua) Then
-                        ua = 0
-                        If Not clsCopy.CopyDir(clsInstall, d, d2, ua, "Copy ", False) Then
+                    If clsCopy.DeleteDir(clsInstall, sBackDir, iProg) Then
+                        iProg = 0
+                        If Not clsCopy.CopyDir(clsInstall, d, sBackDir, iProg, "Copy ", False) Then
                         Else
-                            If File.Exists(clsIni.GetIniSuppPath) And Directory.Exists(d2) Then File.Copy(clsIni.GetIniSuppPath, d2 & "\" & gIniName, True)
+                            If File.Exists(clsIni.GetIniSuppPath) And Directory.Exists(sBackDir) Then File.Copy(clsIni.GetIniSuppPath, sBackDir & "\" & gIniName, True)
                         End If
                     End If
                 End If
