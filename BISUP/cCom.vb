@@ -388,7 +388,7 @@ Public Class cCom
     ''' </summary>
     Public Shared Function CorrectWebConfig() As Boolean
         'correct web.config on IBrowse connection_string and DB name
-        Dim curXmlDoc As New System.Xml.XmlDocument, curAt As XmlAttribute, sn, sDBn As cSQL
+        Dim curXmlDoc As New System.Xml.XmlDocument, curAt As XmlAttribute, sqlCyrefen, sqlTK As cSQL
         Dim IsWrite As Boolean = False
         Try
             Dim sWeb As String = clsIIS.VD_Path & "\web.config"
@@ -396,8 +396,8 @@ Public Class cCom
                 clsLog.Write("error CorrectWebConfig : File " & sWeb & " does not exist")
                 Return False
             End If
-            sn = lstSQL(2)
-            sDBn = lstSQL(0)
+            sqlCyrefen = lstSQL(2)
+            sqlTK = lstSQL(0)
 
             curXmlDoc.Load(sWeb)
             ' On a document, "*" selects the root element, so only a root named configuration is
@@ -416,18 +416,16 @@ Public Class cCom
                                         If xn.Attributes("key").Value.ToLower = "ConnectionString".ToLower Then
                                             curAt = xn.Attributes("value")
                                             If Not curAt Is Nothing Then
-                                                Dim tString = sn.ConnectionString
                                                 ' Every "Database" is replaced, so
                                                 ' "Server=s;Database=TKSQL" is written as
                                                 ' "Server=s;Initial Catalog=TKSQL".
-                                                curAt.Value = tString.Replace("Database", "Initial Catalog")
+                                                curAt.Value = sqlCyrefen.ConnectionString.Replace("Database", "Initial Catalog")
                                                 IsWrite = True
                                             End If
                                         ElseIf xn.Attributes("key").Value.ToLower = "LavieDB".ToLower Then
                                             curAt = xn.Attributes("value")
                                             If Not curAt Is Nothing Then
-                                                Dim tString = sDBn.ConnectionString
-                                                curAt.Value = tString.Replace("Database", "Initial Catalog")
+                                                curAt.Value = sqlTK.ConnectionString.Replace("Database", "Initial Catalog")
                                                 IsWrite = True
                                             End If
                                         End If
@@ -455,7 +453,7 @@ Public Class cCom
     ''' </summary>
     Public Shared Function CorrectETLConfig() As Boolean
         'correct TimekeeperApp.exe.config connection string
-        Dim curXmlDoc As New System.Xml.XmlDocument, curAt As XmlAttribute, sn As cSQL
+        Dim curXmlDoc As New System.Xml.XmlDocument, curAt As XmlAttribute, sqlDWH As cSQL
         Dim IsWrite As Boolean = False
         Try
             Dim sWeb As String = clsETL.Path & "\Debug\TimekeeperApp.exe.config"
@@ -463,7 +461,7 @@ Public Class cCom
                 clsLog.Write("error CorrectETLConfig : File " & sWeb & " does not exist")
                 Return False
             End If
-            sn = lstSQL(1)
+            sqlDWH = lstSQL(1)
             curXmlDoc.Load(sWeb)
             Dim cxmlnodelist As Xml.XmlNodeList = curXmlDoc.SelectNodes("*")
             If cxmlnodelist Is Nothing Then
@@ -480,10 +478,9 @@ Public Class cCom
                                                 If Not curAt Is Nothing AndAlso curAt.Value = "Rep_ConnectionString" Then
                                                     For Each xn1 As XmlNode In xn2.ChildNodes
                                                         If xn1.Name = "value" Then
-                                                            Dim tString = sn.ConnectionString
                                                             ' Applies the same "Database" to "Initial Catalog"
                                                             ' rewrite as CorrectWebConfig.
-                                                            xn1.InnerText = tString.Replace("Database", "Initial Catalog")
+                                                            xn1.InnerText = sqlDWH.ConnectionString.Replace("Database", "Initial Catalog")
                                                             IsWrite = True
                                                         End If
                                                     Next
