@@ -580,25 +580,18 @@ Public Class cCopy
     End Function
 
     Private Function UnRegDll1(ByVal pathDll As String) As Boolean
-        Dim bres As Boolean
-
-        bres = RegisterServer(pathDll, False)
-        Return bres
+        Return RegisterServer(pathDll, False)
     End Function
 
     Public Function Date2Str(ByVal sDate As String) As String
         ' dd/MM/yyyy
-        Dim sRes As String
         ' Takes fixed positions 6-9, 3-4 and 0-1, turning dd/MM/yyyy into yyyyMMdd. The separators
         ' are not checked, and input shorter than 10 characters throws.
-        sRes = sDate.Substring(6, 4) + sDate.Substring(3, 2) + sDate.Substring(0, 2)
-        Return sRes
+        Return sDate.Substring(6, 4) + sDate.Substring(3, 2) + sDate.Substring(0, 2)
     End Function
     Public Function Str2Date(ByVal sDate As String) As String
         ' yyyyMMdd
-        Dim sRes As String
         ' Needs at least 8 characters. Anything after the eighth is ignored.
-        sRes = sDate.Substring(6, 2) + "/" + sDate.Substring(4, 2) + "/" + sDate.Substring(0, 4)
-        Return sRes
+        Return sDate.Substring(6, 2) + "/" + sDate.Substring(4, 2) + "/" + sDate.Substring(0, 4)
     End Function
 End Class

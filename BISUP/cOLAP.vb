@@ -133,11 +133,9 @@ Public Class cOLAP
     ''' This string targets the TimeKeeperBI_UDM cube database through MSOLAP on ServerName.
     ''' </summary>
     Public Function ConnectionString() As String
-        Dim sRes As String
-        sRes = String.Format("Provider=MSOLAP;Integrated Security=SSPI;Persist Security Info=False" & _
+        Return String.Format("Provider=MSOLAP;Integrated Security=SSPI;Persist Security Info=False" & _
       ";Data Source={0};Initial Catalog=TimeKeeperBI_UDM;", _
        ServerName)
-        Return sRes
     End Function
 
 

@@ -1069,9 +1069,7 @@ Public Class cSQL
             Return ""
         End If
 
-        Dim sValue As String = sFile.Substring(iPos, (iLast - iPos)).Trim
-
-        Return sValue
+        Return sFile.Substring(iPos, (iLast - iPos)).Trim
 
     End Function
 
