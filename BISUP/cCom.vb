@@ -311,7 +311,7 @@ Public Class cCom
     ''' <summary>
     ''' iMove is a relative step and may be negative. The same range rule as Move applies.
     ''' </summary>
-    Public Shared Sub Move1(ByVal iMove As Integer)
+    Public Shared Sub MoveBy(ByVal iMove As Integer)
         Dim lCurInd As Integer = gcurInd
         gcurInd += iMove
 

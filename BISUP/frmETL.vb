@@ -15,7 +15,7 @@ Public Class frmETL
 
     Private Sub btnNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNext.Click
 
-        ' A blank path blocks moving forward; Move1 only runs once the path is stored.
+        ' A blank path blocks moving forward; MoveBy only runs once the path is stored.
         If txtTKPath.Text.Trim = "" Then
             MessageBox.Show("Please, select Path", gTitle)
             Return
@@ -39,7 +39,7 @@ Public Class frmETL
                 End If
         End Select
 
-        Move1(1)
+        MoveBy(1)
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
@@ -47,7 +47,7 @@ Public Class frmETL
     End Sub
 
     Private Sub btnBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBack.Click
-        Move1(-1)
+        MoveBy(-1)
     End Sub
 
     ''' <summary>

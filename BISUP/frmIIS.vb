@@ -36,7 +36,7 @@ Public Class frmIIS
             Exit Sub
         End If
         ' The wizard advances only after the settings are validated and stored.
-        Move1(1)
+        MoveBy(1)
     End Sub
 
     Private Function SaveIIS() As Boolean
@@ -309,7 +309,7 @@ Public Class frmIIS
 
     Private Sub btnBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBack.Click
 
-        Move1(-1)
+        MoveBy(-1)
     End Sub
 
     Private Sub frmIIS_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown

@@ -362,7 +362,7 @@ Public Class frmOlap
         End If
 
         EnableButton(True)
-        Call Move1(1)
+        Call MoveBy(1)
 
     End Sub
 
@@ -391,7 +391,7 @@ Public Class frmOlap
     End Sub
 
     Private Sub btnBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBack.Click
-        Move1(-1)
+        MoveBy(-1)
     End Sub
 
     Private Sub btnServerName_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnServerName.Click

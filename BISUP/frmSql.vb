@@ -332,7 +332,7 @@ Public Class frmSql
             MessageBox.Show(msg, gTitle)
             clsLog.Write(msg)
         Else
-            cCom.Move1(1)
+            cCom.MoveBy(1)
         End If
 
 
@@ -358,7 +358,7 @@ Public Class frmSql
     End Sub
 
     Private Sub btnBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBack.Click
-        cCom.Move1(-1)
+        cCom.MoveBy(-1)
     End Sub
 
     Private Sub btnServerName_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnServerName.Click
