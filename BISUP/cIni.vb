@@ -5,7 +5,7 @@ Public Class cIni
     Dim xDocW As New XmlDocument
     Dim xDocR As New XmlDocument
     Private xIIS, xSQL, xComPlus, xPlan, xETL, xRoot As XmlElement
-    Dim bytes As Byte() = System.Text.Encoding.ASCII.GetBytes("CHANGEME")
+    Dim desKey As Byte() = System.Text.Encoding.ASCII.GetBytes("CHANGEME")
 
     Public Function RemoveIniSupp() As Boolean
         Dim pathIniSupp As String = GetIniSuppPath()
@@ -141,7 +141,7 @@ Public Class cIni
         node.InnerText = myObj.AnonymousUserName
         xIIS.AppendChild(node)
         node = xDocW.CreateElement("AnonymousUserPass")
-        node.InnerText = enc1(myObj.AnonymousUserPass)
+        node.InnerText = Encrypt(myObj.AnonymousUserPass)
         xIIS.AppendChild(node)
         node = xDocW.CreateElement("ApplicationPoolName")
         node.InnerText = myObj.ApplicationPoolName
@@ -182,7 +182,7 @@ Public Class cIni
         Dim sMark As String = "WEB"
         Dim myObj As iIIS = cCom.clsIIS
         myObj.AnonymousUserName = ReadValue(sMark, "AnonymousUserName")
-        myObj.AnonymousUserPass = dec1(ReadValue(sMark, "AnonymousUserPass"))
+        myObj.AnonymousUserPass = Decrypt(ReadValue(sMark, "AnonymousUserPass"))
         myObj.ApplicationPoolName = ReadValue(sMark, "ApplicationPoolName")
         myObj.IPAddress = ReadValue(sMark, "IPAddress")
         myObj.isApplicationPool = CBool(ReadValue(sMark, "isApplicationPool", "True"))
@@ -213,7 +213,7 @@ Public Class cIni
         node.InnerText = myObj.DataPath
         xSQL.AppendChild(node)
         node = xDocW.CreateElement("Password")
-        node.InnerText = enc1(myObj.Password)
+        node.InnerText = Encrypt(myObj.Password)
         xSQL.AppendChild(node)
         node = xDocW.CreateElement("ServerName")
         node.InnerText = myObj.ServerName
@@ -248,7 +248,7 @@ Public Class cIni
         myObj.DataPath = ReadValue(sMark, "DataPath")
         myObj.ServerName = ReadValue(sMark, "ServerName")
         myObj.UserName = ReadValue(sMark, "UserName")
-        myObj.Password = dec1(ReadValue(sMark, "Password"))
+        myObj.Password = Decrypt(ReadValue(sMark, "Password"))
     End Sub
     Private Sub ReadETL()
         Dim sMark As String = "ETL"
@@ -259,13 +259,13 @@ Public Class cIni
         Dim sMark As String = "BI"
         gInstall_TDir = ReadValue(sMark, "Path")
     End Sub
-    Public Function enc1(ByVal originalString As String) As String
+    Public Function Encrypt(ByVal originalString As String) As String
         If String.IsNullOrEmpty(originalString) Then
             Return ""
         End If
         Dim cryptoProvider As New System.Security.Cryptography.DESCryptoServiceProvider()
         Dim memoryStream As New System.IO.MemoryStream()
-        Dim cryptoStream As New System.Security.Cryptography.CryptoStream(memoryStream, cryptoProvider.CreateEncryptor(bytes, bytes), System.Security.Cryptography.CryptoStreamMode.Write)
+        Dim cryptoStream As New System.Security.Cryptography.CryptoStream(memoryStream, cryptoProvider.CreateEncryptor(desKey, desKey), System.Security.Cryptography.CryptoStreamMode.Write)
         Dim writer As New System.IO.StreamWriter(cryptoStream)
         writer.Write(originalString)
         writer.Flush()
@@ -273,13 +273,13 @@ Public Class cIni
         writer.Flush()
         Return Convert.ToBase64String(memoryStream.GetBuffer(), 0, CInt(memoryStream.Length))
     End Function
-    Public Function dec1(ByVal cryptedString As String) As String
+    Public Function Decrypt(ByVal cryptedString As String) As String
         If String.IsNullOrEmpty(cryptedString) Then
             Return ""
         End If
         Dim cryptoProvider As New System.Security.Cryptography.DESCryptoServiceProvider()
         Dim memoryStream As New System.IO.MemoryStream(Convert.FromBase64String(cryptedString))
-        Dim cryptoStream As New System.Security.Cryptography.CryptoStream(memoryStream, cryptoProvider.CreateDecryptor(bytes, bytes), System.Security.Cryptography.CryptoStreamMode.Read)
+        Dim cryptoStream As New System.Security.Cryptography.CryptoStream(memoryStream, cryptoProvider.CreateDecryptor(desKey, desKey), System.Security.Cryptography.CryptoStreamMode.Read)
         Dim reader As New System.IO.StreamReader(cryptoStream)
         Return reader.ReadToEnd()
     End Function
