@@ -66,14 +66,14 @@ Public Class frmETL
     End Sub
 
     Private Sub frmETL_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim str As String = ""
+        Dim title As String = ""
         If gcurInd = 0 Then btnBack.Visible = False
         Select Case m_ind
             Case 0
-                str = "BI Installation"
+                title = "BI Installation"
                 txtTKPath.Text = gInstall_TDir
             Case 1
-                str = "ETL Installation"
+                title = "ETL Installation"
                 If gIsNewInstall Then
                     ' For a new install the ETL folder defaults to a subfolder of the main folder,
                     ' e.g. "C:\BI" and "ETL" give "C:\BI\ETL".
@@ -89,7 +89,7 @@ Public Class frmETL
             btnTKPath.Enabled = False
         End If
 
-        lblTitle.Text = str
+        lblTitle.Text = title
         Me.Text = gTitle
     End Sub
 
