@@ -551,12 +551,12 @@ Public Class frmIIS
         If MessageBox.Show("You are planning to create " + lstIIS.Count.ToString + " Web Site(s). " + vbNewLine + _
             "Do you want to create an additional Web Site", gTitle, MessageBoxButtons.YesNo, _
                           MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
-            Dim obj As iIIS
+            Dim newIIS As iIIS
             Dim indN, ind As Integer
             If gIsIIS7 Then
-                obj = New cIIS7
+                newIIS = New cIIS7
             Else
-                obj = New cIIS
+                newIIS = New cIIS
             End If
 
             ind = lstIIS.Count
@@ -565,21 +565,21 @@ Public Class frmIIS
             ' edits. The anonymous user name, password and pool name are not copied, so the new
             ' step starts with them blank.
             With lstIIS.Item(ind - 1)
-                obj.IPAddress = .IPAddress
-                obj.isApplicationPool = .isApplicationPool
-                obj.isDefaultUser = .isDefaultUser
-                obj.IsNewInstallation = True
-                obj.ModeIIS = .ModeIIS
-                obj.NameSiteVD = .NameSiteVD
-                obj.NameSiteWS = .NameSiteWS
-                obj.Path = .Path
-                obj.Port = .Port
-                obj.VD_Path = .VD_Path
-                obj.WS_Path = .WS_Path
+                newIIS.IPAddress = .IPAddress
+                newIIS.isApplicationPool = .isApplicationPool
+                newIIS.isDefaultUser = .isDefaultUser
+                newIIS.IsNewInstallation = True
+                newIIS.ModeIIS = .ModeIIS
+                newIIS.NameSiteVD = .NameSiteVD
+                newIIS.NameSiteWS = .NameSiteWS
+                newIIS.Path = .Path
+                newIIS.Port = .Port
+                newIIS.VD_Path = .VD_Path
+                newIIS.WS_Path = .WS_Path
             End With
-            lstIIS.Add(obj)
+            lstIIS.Add(newIIS)
             ' The new step is inserted right after the current wizard position. ind is the old
-            ' count, which is exactly the index of obj just added to lstIIS, so the new form edits
+            ' count, which is exactly the index of newIIS just added to lstIIS, so the new form edits
             ' that entry.
             lstForms.Insert(indN, New frmIIS(ind))
             gStartIndStatus = gStartIndStatus + 1
