@@ -418,17 +418,17 @@ Public Class cIIS
 #End Region
 #Region "Info IIS"
     ''' <summary>
-    ''' Any error is kept only in CurPath and never reported. An empty list can mean no sites or a
+    ''' Any error is kept only in sErr and never reported. An empty list can mean no sites or a
     ''' failed connection.
     ''' </summary>
     Public Function WebSites() As System.Collections.Generic.List(Of String) Implements iIIS.WebSites
         Dim clsIIS As IIsService
         Dim ret As New List(Of String)
-        Dim CurPath As String
+        Dim sErr As String
         Try
             clsIIS = New IIsService(False)
         Catch ex As Exception
-            CurPath = ex.Message
+            sErr = ex.Message
         End Try
         Try
             For Each websitem As IIsSite In clsIIS.Sites
@@ -441,7 +441,7 @@ Public Class cIIS
                 End If
             Next
         Catch ex As Exception
-            CurPath = ex.Message
+            sErr = ex.Message
         Finally
             If Not clsIIS Is Nothing Then
                 clsIIS.Dispose()
@@ -455,11 +455,11 @@ Public Class cIIS
     Public Function IsWebSiteExists(ByVal siteDesc As String) As Boolean
         Dim clsIIS As IIsService
         Dim ret As Boolean = False
-        Dim CurPath As String
+        Dim sErr As String
         Try
             clsIIS = New IIsService(False)
         Catch ex As Exception
-            CurPath = ex.Message
+            sErr = ex.Message
         End Try
         Try
             For Each websitem As IIsSite In clsIIS.Sites
@@ -469,7 +469,7 @@ Public Class cIIS
                 End If
             Next
         Catch ex As Exception
-            CurPath = ex.Message
+            sErr = ex.Message
         Finally
             If Not clsIIS Is Nothing Then
                 clsIIS.Dispose()
@@ -484,11 +484,11 @@ Public Class cIIS
     Public Function VirDirs(ByVal siteDesc As String) As System.Collections.Generic.List(Of String) Implements iIIS.VirDirs
         Dim clsIIS As IIsService
         Dim ret As New List(Of String)
-        Dim CurPath As String
+        Dim sErr As String
         Try
             clsIIS = New IIsService(False)
         Catch ex As Exception
-            CurPath = ex.Message
+            sErr = ex.Message
         End Try
         Dim vdItem As IIsVirtualDirectory
         Try
@@ -500,7 +500,7 @@ Public Class cIIS
                 End If
             Next
         Catch ex As Exception
-            CurPath = ex.Message
+            sErr = ex.Message
         Finally
             If Not clsIIS Is Nothing Then
                 clsIIS.Dispose()
@@ -515,11 +515,11 @@ Public Class cIIS
     Public Function IsVirDirExists(ByVal siteDesc As String, ByVal virDirName As String) As Boolean
         Dim clsIIS As IIsService
         Dim ret As Boolean = False
-        Dim CurPath As String
+        Dim sErr As String
         Try
             clsIIS = New IIsService(False)
         Catch ex As Exception
-            CurPath = ex.Message
+            sErr = ex.Message
         End Try
         Dim vdItem As IIsVirtualDirectory
         Try
@@ -535,7 +535,7 @@ Public Class cIIS
                 End If
             Next
         Catch ex As Exception
-            CurPath = ex.Message
+            sErr = ex.Message
         End Try
         Return ret
     End Function
