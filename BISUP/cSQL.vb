@@ -501,7 +501,7 @@ Public Class cSQL
     End Function
 
     Public Function DropDataBase(ByVal DataBaseName As String) As Boolean
-        Dim bflag As Boolean = False
+        Dim bIsExist As Boolean = False
         Dim db As Database
 
         Try
@@ -516,7 +516,7 @@ Public Class cSQL
             db = m_Server.Databases(DataBaseName)
             If Not (db Is Nothing) Then
                 m_Server.KillAllProcesses(DataBaseName)
-                bflag = True
+                bIsExist = True
                 db.Drop()
                 cCom.clsLog.Write("Database " & DataBaseName & " was dropped")
                 Return True
