@@ -421,7 +421,7 @@ Public Class cCopy
     ''' <summary>
     ''' Only the top folder of sDirReg is processed. It returns True unless an exception is thrown.
     ''' </summary>
-    Public Function RegDlls1(ByRef clsInstall As cInstall, ByVal sDirReg As String) As Boolean
+    Public Function RegDllsInFolder(ByRef clsInstall As cInstall, ByVal sDirReg As String) As Boolean
         Dim bRes As Boolean
 
 
@@ -579,7 +579,7 @@ Public Class cCopy
         End Try
     End Function
 
-    Private Function UnRegDll1(ByVal pathDll As String) As Boolean
+    Private Function UnRegDllInProcess(ByVal pathDll As String) As Boolean
         Return RegisterServer(pathDll, False)
     End Function
 

@@ -896,16 +896,16 @@ Public Class cSQL
 
             Dim sValue, sUserName, sPassw As String
 
-            sValue = GetIniValue1("SERVER", aConfig)
+            sValue = GetIniValueFromLines("SERVER", aConfig)
             ServerName = sValue
 
-            sValue = GetIniValue1("AUTH_MODE", aConfig)
+            sValue = GetIniValueFromLines("AUTH_MODE", aConfig)
             Authentication = sValue
 
-            sValue = GetIniValue1("SQL_PARAM", aConfig)
+            sValue = GetIniValueFromLines("SQL_PARAM", aConfig)
             SqlParam = sValue
 
-            sValue = GetIniValue1("DATABASE", aConfig)
+            sValue = GetIniValueFromLines("DATABASE", aConfig)
             Database = sValue
 
             sUserName = ""
@@ -1023,7 +1023,7 @@ Public Class cSQL
         End Try
     End Function
 
-    Private Function GetIniValue1(ByVal sKey As String, ByVal aLines() As String) As String
+    Private Function GetIniValueFromLines(ByVal sKey As String, ByVal aLines() As String) As String
 
         Dim iPos As Integer
         Dim iLen As Integer

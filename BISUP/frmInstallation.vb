@@ -183,7 +183,7 @@ Public Class frmInstallation
                 Call clsLog.Write(clsIIS.ErrDesc)
                 Return False
             Else
-                clsCopy.RegDlls1(clsInstall, clsIIS_COPY.Path)
+                clsCopy.RegDllsInFolder(clsInstall, clsIIS_COPY.Path)
             End If
         End If
 
