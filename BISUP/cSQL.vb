@@ -6,7 +6,7 @@ Imports System.IO
 Imports System.Threading
 
 Public Class cSQL
-    Inherits cSQL1
+    Inherits cDatabase
     Private m_ServerConnection As ServerConnection
     Private m_Server As Server
     Private m_clsInstall As cInstall
@@ -501,7 +501,7 @@ Public Class cSQL
     End Function
 
     Public Function DropDataBase(ByVal DataBaseName As String) As Boolean
-        Dim bflag As Boolean = False
+        Dim bIsExist As Boolean = False
         Dim db As Database
 
         Try
@@ -516,7 +516,7 @@ Public Class cSQL
             db = m_Server.Databases(DataBaseName)
             If Not (db Is Nothing) Then
                 m_Server.KillAllProcesses(DataBaseName)
-                bflag = True
+                bIsExist = True
                 db.Drop()
                 cCom.clsLog.Write("Database " & DataBaseName & " was dropped")
                 Return True
@@ -896,16 +896,16 @@ Public Class cSQL
 
             Dim sValue, sUserName, sPassw As String
 
-            sValue = GetIniValue1("SERVER", aConfig)
+            sValue = GetIniValueFromLines("SERVER", aConfig)
             ServerName = sValue
 
-            sValue = GetIniValue1("AUTH_MODE", aConfig)
+            sValue = GetIniValueFromLines("AUTH_MODE", aConfig)
             Authentication = sValue
 
-            sValue = GetIniValue1("SQL_PARAM", aConfig)
+            sValue = GetIniValueFromLines("SQL_PARAM", aConfig)
             SqlParam = sValue
 
-            sValue = GetIniValue1("DATABASE", aConfig)
+            sValue = GetIniValueFromLines("DATABASE", aConfig)
             Database = sValue
 
             sUserName = ""
@@ -1023,7 +1023,7 @@ Public Class cSQL
         End Try
     End Function
 
-    Private Function GetIniValue1(ByVal sKey As String, ByVal aLines() As String) As String
+    Private Function GetIniValueFromLines(ByVal sKey As String, ByVal aLines() As String) As String
 
         Dim iPos As Integer
         Dim iLen As Integer
@@ -1069,9 +1069,7 @@ Public Class cSQL
             Return ""
         End If
 
-        Dim sValue As String = sFile.Substring(iPos, (iLast - iPos)).Trim
-
-        Return sValue
+        Return sFile.Substring(iPos, (iLast - iPos)).Trim
 
     End Function
 

@@ -15,7 +15,7 @@ Public Class frmETL
 
     Private Sub btnNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNext.Click
 
-        ' A blank path blocks moving forward; Move1 only runs once the path is stored.
+        ' A blank path blocks moving forward; MoveBy only runs once the path is stored.
         If txtTKPath.Text.Trim = "" Then
             MessageBox.Show("Please, select Path", gTitle)
             Return
@@ -39,7 +39,7 @@ Public Class frmETL
                 End If
         End Select
 
-        Move1(1)
+        MoveBy(1)
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
@@ -47,14 +47,14 @@ Public Class frmETL
     End Sub
 
     Private Sub btnBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBack.Click
-        Move1(-1)
+        MoveBy(-1)
     End Sub
 
     ''' <summary>
     ''' Every close, including Cancel, asks for confirmation unless gCancelStart is set; answering
     ''' No keeps the form open.
     ''' </summary>
-    Private Sub frmTKSql_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmETL_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         If gCancelStart Then
             Exit Sub
         End If
@@ -65,15 +65,15 @@ Public Class frmETL
         End If
     End Sub
 
-    Private Sub frmTKSql_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim str As String = ""
+    Private Sub frmETL_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        Dim title As String = ""
         If gcurInd = 0 Then btnBack.Visible = False
         Select Case m_ind
             Case 0
-                str = "BI Installation"
+                title = "BI Installation"
                 txtTKPath.Text = gInstall_TDir
             Case 1
-                str = "ETL Installation"
+                title = "ETL Installation"
                 If gIsNewInstall Then
                     ' For a new install the ETL folder defaults to a subfolder of the main folder,
                     ' e.g. "C:\BI" and "ETL" give "C:\BI\ETL".
@@ -89,11 +89,11 @@ Public Class frmETL
             btnTKPath.Enabled = False
         End If
 
-        lblTitle.Text = str
+        lblTitle.Text = title
         Me.Text = gTitle
     End Sub
 
-    Private Sub frmTKSql_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown
+    Private Sub frmETL_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown
         btnNext.Focus()
     End Sub
 
@@ -101,7 +101,7 @@ Public Class frmETL
         Finish(2)
     End Sub
 
-    Private Sub frmTKSql_VisibleChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Me.VisibleChanged
+    Private Sub frmETL_VisibleChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Me.VisibleChanged
         ' Finish is only shown in mode "3", and nothing here hides it again.
         If gModeInstallation = "3" Then
             btnFinish.Visible = True

@@ -4,11 +4,11 @@
 ''' </summary>
 Public Class frmStatus
     Private Sub btnNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNext.Click
-        Move1(1)
+        MoveBy(1)
     End Sub
 
     Private Sub btnBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBack.Click
-        Move1(-1)
+        MoveBy(-1)
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
@@ -65,7 +65,7 @@ Public Class frmStatus
     Private Function ComponentText(ByVal i As Integer) As String
         Select Case i
             Case 0 To 3
-                Dim sql As cSQL1 = lstSQL(i)
+                Dim sql As cDatabase = lstSQL(i)
                 Return sql.Title & " " & sql.Database & " (" & sql.ServerName & ")"
             Case 4
                 Return "ETL " & clsETL.Path
